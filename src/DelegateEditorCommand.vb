@@ -1,0 +1,35 @@
+''' <summary>
+''' A command whose undo and redo steps are supplied as delegates. Either may be Nothing, which
+''' makes that step a no-op.
+''' </summary>
+Public Class DelegateEditorCommand
+    Implements IEditorCommand
+
+    Private ReadOnly _description As String
+    Private ReadOnly _undoAction As Action
+    Private ReadOnly _redoAction As Action
+
+    Public Sub New(description As String, undoAction As Action, redoAction As Action)
+        _description = description
+        _undoAction = undoAction
+        _redoAction = redoAction
+    End Sub
+
+    Public ReadOnly Property Description As String Implements IEditorCommand.Description
+        Get
+            Return _description
+        End Get
+    End Property
+
+    Public Sub Undo() Implements IEditorCommand.Undo
+        If _undoAction IsNot Nothing Then
+            _undoAction.Invoke()
+        End If
+    End Sub
+
+    Public Sub Redo() Implements IEditorCommand.Redo
+        If _redoAction IsNot Nothing Then
+            _redoAction.Invoke()
+        End If
+    End Sub
+End Class

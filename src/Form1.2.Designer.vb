@@ -1,0 +1,53 @@
+Partial Class Form1
+    Inherits System.Windows.Forms.Form
+
+    Friend WithEvents pnlScrollContainer As Panel
+    Friend WithEvents picPdfViewer As PictureBox
+    Friend WithEvents btnToolSelect As Button
+    Friend WithEvents btnToolPan As Button
+    Friend WithEvents btnToolNote As Button
+    Friend WithEvents btnToolText As Button
+    Friend WithEvents btnToolLine As Button
+    Friend WithEvents btnToolArrow As Button
+    Friend WithEvents btnToolRectangle As Button
+    Friend WithEvents btnToolImage As Button
+    Friend WithEvents lblLineColor As Label
+    Friend WithEvents lblLineWidth As Label
+    Friend WithEvents nudLineWidth As NumericUpDown
+    Friend WithEvents lblArrowHeadLength As Label
+    Friend WithEvents nudArrowHeadLength As NumericUpDown
+    Friend WithEvents lblArrowHeadWidth As Label
+    Friend WithEvents nudArrowHeadWidth As NumericUpDown
+    Friend WithEvents lblPropertiesTitle As Label
+    Friend WithEvents tsMain As ToolStrip
+    Friend WithEvents tsbOpen As ToolStripButton
+    Friend WithEvents tsbSave As ToolStripButton
+    Friend WithEvents tsbSaveAs As ToolStripButton
+    Friend WithEvents tsbExport As ToolStripButton
+    Friend WithEvents ToolStripSeparator1 As ToolStripSeparator
+    Friend WithEvents tsbUndo As ToolStripButton
+    Friend WithEvents tsbRedo As ToolStripButton
+    Friend WithEvents ToolStripSeparator2 As ToolStripSeparator
+    Friend WithEvents tsbZoomOut As ToolStripButton
+    Friend WithEvents tsbZoomIn As ToolStripButton
+    Friend WithEvents ToolStripSeparator3 As ToolStripSeparator
+    Friend WithEvents tsbRotate As ToolStripButton
+    Friend WithEvents tslblZoom As ToolStripLabel
+    Friend WithEvents pnlProperties As Panel
+    Friend WithEvents btnLineColor As Button
+    Friend WithEvents pnlTop As Panel
+    Friend WithEvents pnlToolbox As Panel
+    Friend WithEvents pnlPropertiesSeparator1 As Panel
+    Friend WithEvents pnlPropertiesSeparator2 As Panel
+    Friend WithEvents chkNoFill As CheckBox
+    Friend WithEvents btnFillColor As Button
+    Friend WithEvents lblFillColor As Label
+    Friend WithEvents nudFillOpacity As NumericUpDown
+    Friend WithEvents lblFillOpacity As Label
+    Friend WithEvents lblFontSize As Label
+    Friend WithEvents cboFontFamily As ComboBox
+    Friend WithEvents lblFontFamily As Label
+    Friend WithEvents nudFontSize As NumericUpDown
+    Friend WithEvents chkItalic As CheckBox
+    Friend WithEvents chkBold As CheckBox
+End Class

@@ -1,0 +1,219 @@
+Partial Public Class Form1
+    Inherits Form
+
+#Region "Measurement labels"
+
+    Private Sub SimplifyMeasures(state As FilterState, measures As IEnumerable(Of MeasureObject), text As String)
+        If text <> "" Then
+            text = text.Trim
+        End If
+
+        Dim predA As Func(Of MeasureObject, Boolean) =
+            Function(c)
+                Return c.PageIndex = state.CurrentPage AndAlso text <> "" AndAlso String.Equals(If(c.Description, "").Trim, text, StringComparison.OrdinalIgnoreCase)
+            End Function
+
+        Dim predB As Func(Of MeasureObject, Boolean) =
+            Function(c)
+                ' With empty text, neither predicate matches, so nothing is cleared or recorded.
+                Return text <> "" AndAlso String.Equals(If(c.Description, "").Trim, text, StringComparison.OrdinalIgnoreCase)
+            End Function
+
+        Dim check As Boolean = False
+        If text <> "" Then
+            check = measures.Any(predA)
+        End If
+
+        Dim cmds As New List(Of DelegateCommand)
+        ' If any label on the current page matches, only that page is cleared. Otherwise every
+        ' page is. For example, with "Wall" once on the current page 3 and twice on page 5, only
+        ' the page-3 label is cleared.
+        For Each cmt In measures.Where(If(check, predA, predB))
+            cmt.Description = ""
+
+            Dim cmdAdd As DelegateCommand.ExecuteDelegate =
+                Sub()
+                    RemoveMeasureInternal(cmt)
+                End Sub
+
+            Dim cmdRemove As DelegateCommand.ExecuteDelegate =
+                Sub()
+                    AddMeasureInternal(cmt)
+                End Sub
+
+            cmds.Add(New DelegateCommand(cmdRemove, cmdAdd))
+        Next
+
+        If cmds.Any Then
+            If filterState.Measures.OfType(Of MeasureObject).Any(predA) Then
+                For Each measureObject In filterState.Measures.OfType(Of MeasureObject).Where(predA)
+                    RemoveMeasureInternal(measureObject)
+                Next
+            Else
+                ' ToList runs on each page's result before any removal happens.
+                For Each measureObject In filterState.GetDocumentValues(Function(s) s.Measures.OfType(Of MeasureObject).Where(predB).ToList()).SelectMany(Function(k) k)
+                    RemoveMeasureInternal(measureObject)
+                Next
+            End If
+
+            editorManager.AddToHistory(New DelegateCommand(cmds))
+        End If
+
+        Me.UpdateFormTitle()
+        Me.ScheduleCommentsRefresh()
+    End Sub
+
+#End Region
+
+    Private Sub ChangeTextMarkupColor(findtext As TextMarkupObject, newColor As Color)
+        Dim ds As TextMarkupObject = findtext
+        ' The color is captured once, so undo always returns to the color from before this edit,
+        ' even after a redo.
+        Dim oldColor = ds.MarkupColor
+
+        Dim cmdAdd As DelegateCommand.ExecuteDelegate =
+            Sub()
+                ds.MarkupColor = newColor
+                Me.continuousViewer?.RefreshEditorObjects(ds.PageIndex)
+            End Sub
+
+        Dim cmdRemove As DelegateCommand.ExecuteDelegate =
+            Sub()
+                ds.MarkupColor = oldColor
+                Me.continuousViewer?.RefreshEditorObjects(ds.PageIndex)
+            End Sub
+
+        Me.editorManager.AddToHistory(New DelegateCommand(cmdRemove, cmdAdd))
+    End Sub
+
+    Private Sub SimplifyTexts(state As FilterState, texts As IEnumerable(Of TextMarkupObject), text As String)
+        If text <> "" Then
+            text = text.Trim
+        End If
+
+        Dim predA As Func(Of TextMarkupObject, Boolean) =
+            Function(c)
+                Return c.PageIndex = state.CurrentPage AndAlso String.Equals(If(c.Comment, "").Trim, text, StringComparison.OrdinalIgnoreCase)
+            End Function
+
+        Dim predB As Func(Of TextMarkupObject, Boolean) =
+            Function(c)
+                ' Unlike in SimplifyMeasures, empty text is not excluded here. A blank text
+                ' matches markups whose comment is null or whitespace on any page.
+                Return String.Equals(If(c.Comment, "").Trim, text, StringComparison.OrdinalIgnoreCase)
+            End Function
+
+        Dim check As Boolean = False
+        If text <> "" Then
+            check = texts.Any(predA)
+        End If
+
+        Dim cmds As New List(Of DelegateCommand)
+        ' Each matching markup gets its own undo/redo pair. They are grouped into one history
+        ' entry, so one undo restores them all.
+        For Each cmt In texts.Where(If(check, predA, predB))
+            cmt.Comment = ""
+
+            Dim cmdAdd As DelegateCommand.ExecuteDelegate =
+                Sub()
+                    RemoveMarkupInternal(cmt)
+                End Sub
+
+            Dim cmdRemove As DelegateCommand.ExecuteDelegate =
+                Sub()
+                    AddMarkupInternal(cmt)
+                End Sub
+
+            cmds.Add(New DelegateCommand(cmdRemove, cmdAdd))
+        Next
+
+        If cmds.Any Then
+            If filterState.TextMarkups.Any(predA) Then
+                For Each textMarkupObject In filterState.TextMarkups.Where(predA)
+                    RemoveMarkupInternal(textMarkupObject)
+                Next
+            Else
+                For Each textMarkupObject In filterState.GetDocumentValues(Function(s) s.TextMarkups.Where(predB).ToList()).SelectMany(Function(k) k)
+                    RemoveMarkupInternal(textMarkupObject)
+                Next
+            End If
+            editorManager.AddToHistory(New DelegateCommand(cmds))
+        End If
+
+        Me.UpdateFormTitle()
+        Me.ScheduleCommentsRefresh()
+    End Sub
+
+#Region "Page label layers"
+
+    Private Sub ChangeLabelFilter(pageIndexes As List(Of Integer),
+                                  dimensions As List(Of DimensionObject),
+                                  measures As List(Of MeasureObject),
+                                  newScaleStates As List(Of PageScaleObject),
+                                  newDimStates As List(Of DimensionObject),
+                                  newMeasureStates As List(Of MeasureObject),
+                                  oldScaleStates As List(Of PageScaleObject),
+                                  oldDimStates As List(Of DimensionObject),
+                                  oldMeasureStates As List(Of MeasureObject))
+
+        Dim modifyStates As Action(Of List(Of PageScaleObject), List(Of DimensionObject), List(Of MeasureObject)) =
+            Sub(scaleStates, dimStates, measureStates)
+                For Each page In pageIndexes
+                    ' ToList takes a snapshot so the page's objects can be removed while looping
+                    ' over them.
+                    For Each label In Me.editorManager.Document.Pages(page).Objects.OfType(Of PageScaleObject)().ToList()
+                        Me.editorManager.RemoveObject(label.Id)
+                    Next
+                Next
+
+                For Each state In scaleStates
+                    ' A clone is added each time so the same saved state list can be reapplied on
+                    ' every undo and redo.
+                    Me.editorManager.AddObject(state.Clone())
+                Next
+
+                ' Copying by position requires dimStates to hold at least dimensions.Count
+                ' entries, in the same order. The objects are updated in place rather than
+                ' replaced.
+                For i = 0 To dimensions.Count - 1
+                    dimensions(i).CopyFrom(dimStates(i))
+                Next
+
+                ' Same positional rule: measureStates must line up with measures.
+                For m = 0 To measures.Count - 1
+                    measures(m).CopyFrom(measureStates(m))
+                Next
+
+                For Each page In pageIndexes
+                    Me.continuousViewer?.RefreshEditorObjects(page)
+                Next
+
+                Me.UpdateFormTitle()
+                Me.ScheduleCommentsRefresh()
+            End Sub
+
+        Dim cmdAdd As DelegateCommand.ExecuteDelegate =
+            Sub()
+                modifyStates(newScaleStates, newDimStates, newMeasureStates)
+            End Sub
+
+        Dim cmdRemove As DelegateCommand.ExecuteDelegate =
+            Sub()
+                modifyStates(oldScaleStates, oldDimStates, oldMeasureStates)
+            End Sub
+
+        Me.editorManager.AddToHistory(New DelegateCommand(cmdRemove, cmdAdd))
+        ' The new state is applied explicitly here, after the entry is recorded.
+        modifyStates(newScaleStates, newDimStates, newMeasureStates)
+    End Sub
+
+#End Region
+
+    Private Sub Pv_SnapClicked(sender As Object, ev As EventArgs)
+        PdfPageView.SnapEnabled = Not PdfPageView.SnapEnabled
+        ' The sender must be a ToolStripMenuItem, or DirectCast throws.
+        DirectCast(sender, ToolStripMenuItem).Checked = PdfPageView.SnapEnabled
+        ' The setting is stored as "1" or "0".
+        AppSettings.SetString("SnapToLines", If(PdfPageView.SnapEnabled, "1", "0"))
+    End Sub
+End Class
