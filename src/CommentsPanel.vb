@@ -1,29 +1,5 @@
 Imports System.Drawing.Drawing2D
 
-''' <summary>One entry in the comments panel.</summary>
-Public Class CommentPanelItem
-    Public Key As String
-    Public PageIndex As Integer
-    Public Author As String
-    Public Created As Date
-    Public Text As String
-    Public CanReply As Boolean
-    ''' <summary>Whether the comment text can be edited in the panel.</summary>
-    Public CanEditText As Boolean = True
-    ''' <summary>Drawing kind, used to pick the icon on the card.</summary>
-    Public Kind As String
-    ''' <summary>Display name of the annotation tool.</summary>
-    Public TypeName As String
-    Public Replies As New List(Of CommentReply)
-End Class
-
-Public Class CommentReply
-    Public Key As String
-    Public Author As String
-    Public Created As Date
-    Public Text As String
-End Class
-
 ''' <summary>
 ''' A collapsible, filterable list of comments. The owner (the viewer) supplies items via
 ''' <see cref="SetItems"/> in display order and reacts to events; the panel only draws and
@@ -98,7 +74,7 @@ Public Class CommentsPanel
         btnFilter.Cursor = Cursors.Hand
         AddHandler btnFilter.Click, AddressOf ShowFilterMenu
         txtFilter.BorderStyle = BorderStyle.FixedSingle
-        txtFilter.PlaceholderText = Tr("Search comments")
+        Call New ToolTip().SetToolTip(txtFilter, Tr("Search comments"))
         ' Each keystroke rebuilds the whole card list.
         AddHandler txtFilter.TextChanged, Sub() RebuildList()
         header.Controls.Add(lblTitle)

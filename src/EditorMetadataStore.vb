@@ -640,7 +640,7 @@ Public Class EditorMetadataStore
         Try
             ' Layout: id, x, y, width, height, rotation, base64 image bytes, with at least 7
             ' fields. Split keeps empty fields so indices stay aligned.
-            Dim raw = payload.Substring(IMAGE_METADATA_PREFIX_V1.Length).Split("|"c, StringSplitOptions.None)
+            Dim raw = payload.Substring(IMAGE_METADATA_PREFIX_V1.Length).Split({"|"c}, StringSplitOptions.None)
             If raw.Length < 7 Then Return False
 
             Dim ci = CultureInfo.InvariantCulture
@@ -716,7 +716,7 @@ Public Class EditorMetadataStore
             ' Layout: id, x, y, width, height, base64 text, base64 font family, font size, ARGB
             ' text color, bold, italic. Fields 12 to 16 (border on, border color, border width,
             ' underline, rotation) are optional and read only when present.
-            Dim raw = payload.Substring(TEXT_METADATA_PREFIX_V1.Length).Split("|"c, StringSplitOptions.None)
+            Dim raw = payload.Substring(TEXT_METADATA_PREFIX_V1.Length).Split({"|"c}, StringSplitOptions.None)
             If raw.Length < 11 Then Return False
 
             Dim ci = CultureInfo.InvariantCulture
@@ -1141,7 +1141,7 @@ Public Class EditorMetadataStore
         Try
             ' Layout: id, start x/y, end x/y, line width, ARGB color, head length, head width.
             ' Field 10 (head style) and fields 11-12 (start head) are optional.
-            Dim raw = payload.Substring(FREE_ARROW_METADATA_PREFIX_V1.Length).Split("|"c, StringSplitOptions.None)
+            Dim raw = payload.Substring(FREE_ARROW_METADATA_PREFIX_V1.Length).Split({"|"c}, StringSplitOptions.None)
             If raw.Length < 9 Then Return False
 
             Dim ci = CultureInfo.InvariantCulture
@@ -1189,7 +1189,7 @@ Public Class EditorMetadataStore
     Private Function DeserializeLineV1(payload As String, pageIndex As Integer, editorManager As EditorDocumentManager) As Boolean
         Try
             ' Layout: id, start x/y, end x/y, line width, ARGB color.
-            Dim raw = payload.Substring(LINE_METADATA_PREFIX_V1.Length).Split("|"c, StringSplitOptions.None)
+            Dim raw = payload.Substring(LINE_METADATA_PREFIX_V1.Length).Split({"|"c}, StringSplitOptions.None)
             If raw.Length < 7 Then Return False
 
             Dim ci = CultureInfo.InvariantCulture
@@ -1246,7 +1246,7 @@ Public Class EditorMetadataStore
 
     Private Function DeserializeRectangleV1(payload As String, pageIndex As Integer, editorManager As EditorDocumentManager) As Boolean
         Try
-            Dim raw = payload.Substring(RECTANGLE_METADATA_PREFIX_V1.Length).Split("|"c, StringSplitOptions.None)
+            Dim raw = payload.Substring(RECTANGLE_METADATA_PREFIX_V1.Length).Split({"|"c}, StringSplitOptions.None)
             ' Layout: id, x, y, width, height, line width, line color, fill color, fill on, fill
             ' opacity.
             If raw.Length < 10 Then Return False
@@ -1301,7 +1301,7 @@ Public Class EditorMetadataStore
     ''' </summary>
     Private Function DeserializeV6(payload As String, pageIndex As Integer, editorManager As EditorDocumentManager) As Boolean
         Try
-            Dim raw = payload.Substring(NOTE_METADATA_PREFIX_V6.Length).Split("|"c, StringSplitOptions.None)
+            Dim raw = payload.Substring(NOTE_METADATA_PREFIX_V6.Length).Split({"|"c}, StringSplitOptions.None)
             If raw.Length < 19 Then Return False
 
             Dim ci = CultureInfo.InvariantCulture
@@ -1374,7 +1374,7 @@ Public Class EditorMetadataStore
     ''' </summary>
     Private Function DeserializeV5(payload As String, pageIndex As Integer, editorManager As EditorDocumentManager) As Boolean
         Try
-            Dim raw = payload.Substring(NOTE_METADATA_PREFIX_V5.Length).Split("|"c, StringSplitOptions.None)
+            Dim raw = payload.Substring(NOTE_METADATA_PREFIX_V5.Length).Split({"|"c}, StringSplitOptions.None)
             If raw.Length < 18 Then Return False
 
             Dim ci = CultureInfo.InvariantCulture
@@ -1426,7 +1426,7 @@ Public Class EditorMetadataStore
     ''' </summary>
     Private Function DeserializeV4(payload As String, pageIndex As Integer, editorManager As EditorDocumentManager) As Boolean
         Try
-            Dim raw = payload.Substring(NOTE_METADATA_PREFIX_V4.Length).Split("|"c, StringSplitOptions.None)
+            Dim raw = payload.Substring(NOTE_METADATA_PREFIX_V4.Length).Split({"|"c}, StringSplitOptions.None)
             If raw.Length < 13 Then Return False
 
             Dim ci = CultureInfo.InvariantCulture
@@ -1472,7 +1472,7 @@ Public Class EditorMetadataStore
     ''' </summary>
     Private Function DeserializeV3(payload As String, pageIndex As Integer, editorManager As EditorDocumentManager) As Boolean
         Try
-            Dim raw = payload.Substring(NOTE_METADATA_PREFIX_V3.Length).Split("|"c, StringSplitOptions.None)
+            Dim raw = payload.Substring(NOTE_METADATA_PREFIX_V3.Length).Split({"|"c}, StringSplitOptions.None)
             If raw.Length < 12 Then Return False
 
             Dim ci = CultureInfo.InvariantCulture
@@ -1515,7 +1515,7 @@ Public Class EditorMetadataStore
     ''' </summary>
     Private Function DeserializeV2(payload As String, pageIndex As Integer, editorManager As EditorDocumentManager) As Boolean
         Try
-            Dim raw = payload.Substring(NOTE_METADATA_PREFIX_V2.Length).Split("|"c, StringSplitOptions.None)
+            Dim raw = payload.Substring(NOTE_METADATA_PREFIX_V2.Length).Split({"|"c}, StringSplitOptions.None)
             If raw.Length < 11 Then Return False
 
             Dim ci = CultureInfo.InvariantCulture
@@ -1544,7 +1544,7 @@ Public Class EditorMetadataStore
 
     Private Function DeserializeV1(payload As String, pageIndex As Integer, editorManager As EditorDocumentManager) As Boolean
         Try
-            Dim raw = payload.Substring(NOTE_METADATA_PREFIX_V1.Length).Split("|"c, StringSplitOptions.None)
+            Dim raw = payload.Substring(NOTE_METADATA_PREFIX_V1.Length).Split({"|"c}, StringSplitOptions.None)
             If raw.Length < 8 Then Return False
 
             Dim ci = CultureInfo.InvariantCulture

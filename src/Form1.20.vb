@@ -489,7 +489,7 @@ Partial Public Class Form1
             If Not r.IsOpenedWithFullPermissions Then Return Nothing
             Dim upBytes = r.ComputeUserPassword()
             If upBytes Is Nothing Then Return Nothing
-            Return System.Text.Encoding.Latin1.GetString(upBytes)
+            Return System.Text.Encoding.GetEncoding(28591).GetString(upBytes)
         Catch
             Return Nothing
         Finally
@@ -507,7 +507,7 @@ Partial Public Class Form1
     ''' round-trip, so such passwords may not match what other PDF tools produce.
     ''' </summary>
     Private Shared Function PasswordBytes(ByVal password As String) As Byte()
-        Return System.Text.Encoding.Latin1.GetBytes(If(password, ""))
+        Return System.Text.Encoding.GetEncoding(28591).GetBytes(If(password, ""))
     End Function
 
     Private Shared Function ToInt32Bits(ByVal value As Long) As Integer

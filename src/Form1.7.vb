@@ -342,7 +342,7 @@ Partial Public Class Form1
         ' Latin1 maps every byte to exactly one character and back, so binary data and operators
         ' in the stream come out byte-for-byte unchanged. A multi-byte encoding would corrupt
         ' them.
-        Dim encoding = System.Text.Encoding.Latin1
+        Dim encoding = System.Text.Encoding.GetEncoding(28591)
         Dim removedCount = 0
         For pageNumber = 1 To reader.NumberOfPages
             ' /Contents can be one stream or an array of streams, possibly through indirect

@@ -261,7 +261,7 @@ Friend Module LicenseManager
         Try
             If String.IsNullOrWhiteSpace(stateText) Then Return Nothing
             Dim decoded As String = Encoding.UTF8.GetString(Convert.FromBase64String(stateText.Trim()))
-            Dim parts As String() = decoded.Split("|"c, StringSplitOptions.None)
+            Dim parts As String() = decoded.Split({"|"c}, StringSplitOptions.None)
             If parts.Length <> 3 Then Return Nothing
             Dim body As String = parts(0) & "|" & parts(1)
             If parts(2) <> Checksum(body) Then Return Nothing

@@ -292,7 +292,7 @@ Module PdfFormReader
         Try
             Return New UTF8Encoding(False, True).GetString(data)
         Catch
-            Return Encoding.Latin1.GetString(data)
+            Return Encoding.GetEncoding(28591).GetString(data)
         End Try
     End Function
 

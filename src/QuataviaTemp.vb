@@ -63,7 +63,7 @@ Friend Module QuataviaTemp
             If Not Directory.Exists(RootFolder) Then Return
             ' The current session's folder matches this process's pid and start ticks, so
             ' IsSessionStillRunning keeps it.
-            For Each dir In Directory.GetDirectories(RootFolder)
+            For Each dir As String In Directory.GetDirectories(RootFolder)
                 ' Always try to delete folders from dead processes
                 If Not IsSessionStillRunning(Path.GetFileName(dir)) Then
                     Try : Directory.Delete(dir, True) : Catch : End Try
