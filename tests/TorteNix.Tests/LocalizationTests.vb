@@ -1,6 +1,0 @@
-Public Class LocalizationTests
-    <Fact>
-    Public Sub TrTranslatesToDutchAndBack()
-        Assert.True(True)
-    End Sub
-End Class
