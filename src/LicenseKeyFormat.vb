@@ -1,5 +1,10 @@
-Imports System.Security.Cryptography
 Imports System.Text
+Imports Org.BouncyCastle.Asn1.X9
+Imports Org.BouncyCastle.Crypto
+Imports Org.BouncyCastle.Crypto.Generators
+Imports Org.BouncyCastle.Crypto.Parameters
+Imports Org.BouncyCastle.Math
+Imports Org.BouncyCastle.Security
 
 ''' <summary>
 ''' Shared license key format used by both the generator tool and the app.
@@ -15,10 +20,12 @@ Friend Module LicenseKeyFormat
 
     Private Const KeyVersion As Byte = 1
     ''' <summary>
-    ''' On .NET, SignData returns the fixed r|s form by default, 32 bytes each for P-256, so every
-    ''' signature is exactly 64 bytes.
+    ''' The plain ECDSA signature form is r|s, 32 bytes each for P-256, so every signature is
+    ''' exactly 64 bytes.
     ''' </summary>
     Private Const SignatureLength As Integer = 64
+    ''' <summary>ECDSA over SHA-256 with the plain r|s signature form.</summary>
+    Private Const SignatureAlgorithm As String = "SHA-256withPLAIN-ECDSA"
     ''' <summary>
     ''' Layout is 1 version byte, a 4-byte big-endian license id, a 2-byte issue day, then the
     ''' signature. 71 bytes are 568 bits, which encode to 114 Base32 characters, shown as 19 groups
@@ -31,6 +38,9 @@ Friend Module LicenseKeyFormat
     ''' 2020-01-01, which covers 2020 through about 2199).
     ''' </summary>
     Private ReadOnly DayZero As Date = New Date(2020, 1, 1)
+
+    ''' <summary>The NIST P-256 curve (secp256r1).</summary>
+    Private ReadOnly Curve As New ECDomainParameters(ECNamedCurveTable.GetByName("P-256"))
 
     ''' <summary>
     ''' 32 symbols, so each character carries five bits. I, L, O and U are left out, and CleanKey
@@ -77,10 +87,10 @@ Friend Module LicenseKeyFormat
         ' saturates instead of overflowing the UShort. Example: 31 days after DayZero gives 31.
         Dim issueDay As UShort = CUShort(Math.Max(0, Math.Min(65535, (issueDate.Date - DayZero).Days)))
         Dim payload As Byte() = BuildPayload(name, email, licenseId, issueDay)
-        Dim signature As Byte()
-        Using signer As ECDsa = CreateFromPrivateKey(privateKey)
-            signature = signer.SignData(payload, HashAlgorithmName.SHA256)
-        End Using
+        Dim signer As ISigner = SignerUtilities.GetSigner(SignatureAlgorithm)
+        signer.Init(True, CreateFromPrivateKey(privateKey))
+        signer.BlockUpdate(payload, 0, payload.Length)
+        Dim signature As Byte() = signer.GenerateSignature()
         If signature.Length <> SignatureLength Then
             Throw New InvalidOperationException("Unexpected signature length.")
         End If
@@ -125,9 +135,10 @@ Friend Module LicenseKeyFormat
             Array.Copy(data, 7, signature, 0, SignatureLength)
 
             Dim payload As Byte() = BuildPayload(name, email, licenseId, issueDay)
-            Using verifier As ECDsa = CreateFromPublicKey(publicKey)
-                Return verifier.VerifyData(payload, signature, HashAlgorithmName.SHA256)
-            End Using
+            Dim verifier As ISigner = SignerUtilities.GetSigner(SignatureAlgorithm)
+            verifier.Init(False, CreateFromPublicKey(publicKey))
+            verifier.BlockUpdate(payload, 0, payload.Length)
+            Return verifier.VerifySignature(signature)
         Catch
             Return False
         End Try
@@ -203,37 +214,30 @@ Friend Module LicenseKeyFormat
     ''' belongs in the generator only; the public key (X|Y) is embedded in the app.
     ''' </summary>
     Public Sub CreateKeyPair(ByRef privateKey As Byte(), ByRef publicKey As Byte())
-        Using algorithm As ECDsa = ECDsa.Create(ECCurve.NamedCurves.nistP256)
-            Dim p As ECParameters = algorithm.ExportParameters(True)
-            ' PadTo32 left-pads with zeros so each part sits at a fixed offset: D at 0, X at 32, Y
-            ' at 64. That is 96 bytes in all, the length CreateFromPrivateKey requires.
-            privateKey = Concat(PadTo32(p.D), PadTo32(p.Q.X), PadTo32(p.Q.Y))
-            publicKey = Concat(PadTo32(p.Q.X), PadTo32(p.Q.Y))
-        End Using
+        Dim generator As New ECKeyPairGenerator()
+        generator.Init(New ECKeyGenerationParameters(Curve, New SecureRandom()))
+        Dim pair As AsymmetricCipherKeyPair = generator.GenerateKeyPair()
+        Dim d As Byte() = DirectCast(pair.Private, ECPrivateKeyParameters).D.ToByteArrayUnsigned()
+        Dim q = DirectCast(pair.Public, ECPublicKeyParameters).Q.Normalize()
+        Dim x As Byte() = q.AffineXCoord.ToBigInteger().ToByteArrayUnsigned()
+        Dim y As Byte() = q.AffineYCoord.ToBigInteger().ToByteArrayUnsigned()
+        ' PadTo32 left-pads with zeros so each part sits at a fixed offset: D at 0, X at 32, Y
+        ' at 64. That is 96 bytes in all, the length CreateFromPrivateKey requires.
+        privateKey = Concat(PadTo32(d), PadTo32(x), PadTo32(y))
+        publicKey = Concat(PadTo32(x), PadTo32(y))
     End Sub
 
-    Private Function CreateFromPublicKey(publicKey As Byte()) As ECDsa
-        Dim prm As New ECParameters With {
-            .Curve = ECCurve.NamedCurves.nistP256,
-            .Q = New ECPoint With {.X = Slice(publicKey, 0, 32), .Y = Slice(publicKey, 32, 32)}
-        }
-        Dim algorithm As ECDsa = ECDsa.Create()
-        algorithm.ImportParameters(prm)
-        Return algorithm
+    Private Function CreateFromPublicKey(publicKey As Byte()) As ECPublicKeyParameters
+        ' ValidatePoint throws for a point that is not on the curve.
+        Dim q = Curve.Curve.ValidatePoint(New BigInteger(1, Slice(publicKey, 0, 32)), New BigInteger(1, Slice(publicKey, 32, 32)))
+        Return New ECPublicKeyParameters(q, Curve)
     End Function
 
-    Private Function CreateFromPrivateKey(privateKey As Byte()) As ECDsa
+    Private Function CreateFromPrivateKey(privateKey As Byte()) As ECPrivateKeyParameters
         If privateKey Is Nothing OrElse privateKey.Length <> 96 Then
             Throw New ArgumentException("Invalid private key.")
         End If
-        Dim prm As New ECParameters With {
-            .Curve = ECCurve.NamedCurves.nistP256,
-            .D = Slice(privateKey, 0, 32),
-            .Q = New ECPoint With {.X = Slice(privateKey, 32, 32), .Y = Slice(privateKey, 64, 32)}
-        }
-        Dim algorithm As ECDsa = ECDsa.Create()
-        algorithm.ImportParameters(prm)
-        Return algorithm
+        Return New ECPrivateKeyParameters(New BigInteger(1, Slice(privateKey, 0, 32)), Curve)
     End Function
 
     Private Function PadTo32(value As Byte()) As Byte()
