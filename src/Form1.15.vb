@@ -138,10 +138,11 @@ Partial Public Class Form1
                                              "docx")
         If outputPath Is Nothing Then Return
         ' "Keep layout" additionally draws the page graphics (without text) behind the
-        ' text frames, so the copy looks like the PDF but the words can be edited.
-        Dim keepLayout = (chosen = 2)
+        ' text frames, so the copy looks like the PDF but the words can be edited. "Page
+        ' pictures" puts only a picture of each page in the layout document.
+        Dim keepLayout = (chosen = 0)
 
-        If chosen = 0 Then
+        If chosen = 1 Then
             RunOfficeExport(Localization.Tr("Export to Word"), outputPath, Sub(renderer)
                                                                                WriteFlowingDocx(outputPath, renderer, pages)
                                                                            End Sub)
@@ -336,7 +337,8 @@ Partial Public Class Form1
             ' An empty selection is treated as cancel. A parse error is shown as a warning and
             ' also returns Nothing.
             If result.Count = 0 Then Return Nothing
-            Return result
+            ' Page numbers count from 1; the exports take zero-based page indexes.
+            Return result.Select(Function(n) n - 1).ToList()
         Catch ex As Exception
             MessageBox.Show(Me, ex.Message, Localization.Tr("Invalid page selection"), MessageBoxButtons.OK, MessageBoxIcon.Warning)
             Return Nothing

@@ -548,6 +548,10 @@ Partial Public Class Form1
 
         Public Property Runs As List(Of KeyValuePair(Of String, Boolean))
         Public Property FontSize As Single
+        ' The paragraph's text with one bold flag per character, and whether it is a heading.
+        Public Property Text As StringBuilder
+        Public Property Bold As List(Of Boolean)
+        Public Property IsHeading As Boolean
     End Class
 
     Private Class WordLine

@@ -109,6 +109,8 @@ Partial Public Class Form1
                     ' avoid an overflow. For example, 0 becomes 1 and 40000 becomes 32767.
                     Dim printCopies As Integer = Math.Max(1, Math.Min(options.Copies, 32767))
                     document.PrinterSettings.Copies = CShort(printCopies)
+                    printJobRenderer = printRenderer
+                    printJobPages = selectedPrintPages
 
                     Using printDialogBox As New PrintDialog()
                         printDialogBox.Document = document

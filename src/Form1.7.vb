@@ -289,7 +289,7 @@ Partial Public Class Form1
                 Sub(template, align, x, y)
                     ' Gets totalPages for the whole document, not the number of pages in the
                     ' chosen range.
-                    Dim text = HeaderFooterText(template, number, totalPages, fileName)
+                    Dim text = settings.Expand(template, number, totalPages, fileName)
                     ' Empty parts are skipped, so no empty text is written.
                     If text = "" Then Return
                     ' 0 = left, 1 = center, 2 = right.
