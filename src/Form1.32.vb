@@ -135,7 +135,7 @@ Partial Public Class Form1
             dlg.FileName = Path.GetFileNameWithoutExtension(currentFilePath) & nameSuffix & ".pdf"
             If dlg.ShowDialog(Me) <> DialogResult.OK Then Return Nothing
             If String.Equals(Path.GetFullPath(dlg.FileName), Path.GetFullPath(currentFilePath), StringComparison.OrdinalIgnoreCase) Then
-                MessageBox.Show(Me, Localization.Tr("The export cannot be saved over the PDF file that is currently open.") & Environment.NewLine & Environment.NewLine &
+                MessageBox.Show(Me, Localization.Tr("The export may not overwrite the editable source file.") & Environment.NewLine & Environment.NewLine &
                                 Localization.Tr("Please choose a different file name."), title, MessageBoxButtons.OK, MessageBoxIcon.Warning)
                 Return Nothing
             End If
@@ -150,7 +150,9 @@ Partial Public Class Form1
         Dim title = Localization.Tr("Export")
         Dim outputPath = AskExportPdfPath(title, "_export")
         If outputPath Is Nothing Then Return
-        RunPdfExport(title, outputPath, Sub() WriteExportPdf(outputPath))
+        RunPdfExport(title, Sub() WriteExportPdf(outputPath),
+                     Localization.Tr("PDF exported successfully.") & Environment.NewLine & Environment.NewLine & outputPath & Environment.NewLine & Environment.NewLine &
+                     Localization.Tr("The editable source file was not changed."), title, Localization.Tr("Export failed:"))
     End Sub
 
     ''' <summary>File > Export Pages: the chosen pages of the export in a new PDF.</summary>
@@ -160,7 +162,9 @@ Partial Public Class Form1
         If pages Is Nothing Then Return
         Dim outputPath = AskExportPdfPath(title, "_pages")
         If outputPath Is Nothing Then Return
-        RunPdfExport(title, outputPath, Sub() WriteExportPages(pages, outputPath))
+        RunPdfExport(title, Sub() WriteExportPages(pages, outputPath),
+                     pages.Count.ToString() & Localization.Tr(" page(s) exported successfully.") & Environment.NewLine & Environment.NewLine & outputPath,
+                     Localization.Tr("Pages exported"), Localization.Tr("The pages could not be exported."))
     End Sub
 
     ''' <summary>Copies the zero-based pages of the export, in the given order, to outputPath.</summary>
@@ -180,7 +184,7 @@ Partial Public Class Form1
         End Try
     End Sub
 
-    Private Sub RunPdfExport(title As String, outputPath As String, work As Action)
+    Private Sub RunPdfExport(title As String, work As Action, doneMessage As String, doneTitle As String, failMessage As String)
         Dim oldCursor = Cursor
         Cursor = Cursors.WaitCursor
         Try
@@ -188,12 +192,12 @@ Partial Public Class Form1
         Catch ex As Exception
             Cursor = oldCursor
             ErrorLog.Write(ex, title)
-            MessageBox.Show(Me, Localization.Tr("The export failed:") & Environment.NewLine & Environment.NewLine & ex.Message, title, MessageBoxButtons.OK, MessageBoxIcon.Error)
+            MessageBox.Show(Me, failMessage & Environment.NewLine & Environment.NewLine & ex.Message, title, MessageBoxButtons.OK, MessageBoxIcon.Error)
             Return
         Finally
             Cursor = oldCursor
         End Try
-        MessageBox.Show(Me, Localization.Tr("Export completed:") & Environment.NewLine & Environment.NewLine & outputPath, title, MessageBoxButtons.OK, MessageBoxIcon.Information)
+        MessageBox.Show(Me, doneMessage, doneTitle, MessageBoxButtons.OK, MessageBoxIcon.Information)
     End Sub
 
     ''' <summary>File > Export Pages as Images: one PNG or JPG file per chosen page.</summary>
@@ -213,7 +217,7 @@ Partial Public Class Form1
         Dim basePath As String
         Using dlg As New SaveFileDialog()
             dlg.Title = title
-            dlg.Filter = If(imageFormat = "jpg", Localization.Tr("JPEG image (*.jpg)|*.jpg"), Localization.Tr("PNG image (*.png)|*.png"))
+            dlg.Filter = If(imageFormat = "jpg", Localization.Tr("JPG image (*.jpg)|*.jpg"), Localization.Tr("PNG image (*.png)|*.png"))
             dlg.DefaultExt = imageFormat
             dlg.AddExtension = True
             dlg.InitialDirectory = Path.GetDirectoryName(currentFilePath)
@@ -431,6 +435,7 @@ Partial Public Class Form1
             AddHandler document.QueryPageSettings, AddressOf PrintRenderedPdfQueryPageSettings
             AddHandler document.PrintPage, pagePrinter
             preview.Document = document
+            preview.Text = Localization.Tr("Print Preview")
             preview.ShowDialog(options)
         End Using
     End Sub
@@ -466,6 +471,7 @@ Partial Public Class Form1
         Dim w = size.Width * scale
         Dim h = size.Height * scale
         Using bmp = printJobRenderer.RenderPage(pageIndex, w / 100.0F * dpi / size.Width)
+            If bmp Is Nothing Then Throw New InvalidOperationException(Localization.Tr("Page ") & (pageIndex + 1).ToString() & Localization.Tr(" could not be rendered."))
             e.Graphics.DrawImage(bmp, New RectangleF(area.Left + (area.Width - w) / 2, area.Top + (area.Height - h) / 2, w, h))
         End Using
         printJobPosition += 1
