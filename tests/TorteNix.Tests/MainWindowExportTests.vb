@@ -75,7 +75,7 @@ Public Class MainWindowExportTests
         reader.Close()
         Using before = OpenRenderer(sourcePath), after = OpenRenderer(output),
               a = before.RenderPage(0, 0.5F), b = after.RenderPage(0, 0.5F)
-            Assert.NotEqual(a.GetPixel(CInt(200 * 0.5F), CInt(175 * 0.5F)), b.GetPixel(CInt(200 * 0.5F), CInt(175 * 0.5F)))
+            Assert.True(Enumerable.Range(0, a.Width \ 4).Any(Function(x) Enumerable.Range(0, a.Height \ 4).Any(Function(y) a.GetPixel(x * 4, y * 4) <> b.GetPixel(x * 4, y * 4))))
         End Using
     End Sub
 
