@@ -263,14 +263,14 @@ Partial Public Class ContinuousPdfViewer
     End Property
 
     Public Sub ClearTextSelections()
-        For Each pv In _pageViews
+        For Each pv As PdfPageView In _pageViews
             pv.ClearTextSelection()
         Next
     End Sub
 
     Public ReadOnly Property HasTextSelection As Boolean
         Get
-            For Each pv In _pageViews
+            For Each pv As PdfPageView In _pageViews
                 If pv.HasTextSelection Then Return True
             Next
             Return False
@@ -282,7 +282,7 @@ Partial Public Class ContinuousPdfViewer
     ''' page.
     ''' </summary>
     Public Function CopySelectedText() As Boolean
-        For Each pv In _pageViews
+        For Each pv As PdfPageView In _pageViews
             If pv.HasTextSelection Then Return pv.CopySelectedText()
         Next
         Return False
@@ -309,7 +309,7 @@ Partial Public Class ContinuousPdfViewer
     ''' </summary>
     Private Sub PageView_TextSelectionChanged(pageIndex As Integer, hasSelection As Boolean)
         If hasSelection Then
-            For Each pv In _pageViews
+            For Each pv As PdfPageView In _pageViews
                 If pv.PageIndex <> pageIndex AndAlso pv.HasTextSelection Then pv.ClearTextSelection()
             Next
         End If

@@ -579,9 +579,9 @@ Partial Public Class PdfPageView
         Dim menu As New ContextMenuStrip()
         menu.Items.Add(Localization.Tr("Dimension Properties..."), Nothing, Sub(s, a) DimensionEditRequested?.Invoke(d))
         menu.Items.Add(If(d.TextBelow, Localization.Tr("Text Above the Line"), Localization.Tr("Text Below the Line")), Nothing, Sub(s, a)
-                                                                                                                DimensionEditRequested?.Invoke(d)
+                                                                                                                Dim before = d.Clone()
                                                                                                                 d.TextBelow = Not d.TextBelow
-                                                                                                                OnObjectChanged(d)
+                                                                                                                DimensionChanged?.Invoke(d, before)
                                                                                                             End Sub)
 
         Dim typeMenu As New ToolStripMenuItem(Localization.Pick("Dimension Type", "Soort maatlijn"))
@@ -596,22 +596,21 @@ Partial Public Class PdfPageView
             ' returns.
             Dim [option] As New ToolStripMenuItem(item(1)) With {.Checked = String.Equals(d.Orientation, kind, StringComparison.Ordinal)}
             AddHandler [option].Click, Sub(s, a)
-                                           DimensionEditRequested?.Invoke(d)
+                                           Dim before = d.Clone()
                                            d.Orientation = kind
-                                           OnObjectChanged(d)
+                                           DimensionChanged?.Invoke(d, before)
                                        End Sub
             typeMenu.DropDownItems.Add([option])
         Next
         menu.Items.Add(typeMenu)
-        menu.Items.Add(Localization.Tr("Open Comment"), Nothing, Sub(s, a) DimensionComment?.Invoke(d))
+        menu.Items.Add(Localization.Tr("Open Comment"), Nothing, Sub(s, a) DimensionOpenCommentRequested?.Invoke(d))
         menu.Items.Add(New ToolStripSeparator())
         menu.Items.Add(Localization.Tr("Delete Dimension"), Nothing, Sub(s, a)
                                                                          ' The selection is cleared before the delete is
                                                                          ' raised, so no view keeps the removed object's Id
                                                                          ' selected.
                                                                          ClearDimensionSelectionGlobal()
-                                                                         ObjectDeleted?.Invoke(d)
-                                                                         OnObjectChanged(Nothing)
+                                                                         DimensionDeleteRequested?.Invoke(d)
                                                                      End Sub)
         AddHandler menu.Closed, Sub(s, a) DimensionMenuClosed?.Invoke(d)
         ' The menu position is shifted by _viewOffset.

@@ -245,7 +245,7 @@ Partial Public Class PdfPageView
     Private Sub ShowMeasureMenu(m As MeasureObject, location As Point)
         Dim menu As New ContextMenuStrip()
         menu.Items.Add(If(m.IsCount, Localization.Pick("Count Properties...", "Eigenschappen telling..."), Localization.Pick("Measurement Properties...", "Eigenschappen meting...")), Nothing, Sub(s, a) MeasureEditRequested?.Invoke(m))
-        menu.Items.Add(Localization.Tr("Open Comment"), Nothing, Sub(s, a) MeasureOpenRequested?.Invoke(m))
+        menu.Items.Add(Localization.Tr("Open Comment"), Nothing, Sub(s, a) MeasureOpenCommentRequested?.Invoke(m))
         menu.Items.Add(New ToolStripSeparator())
         menu.Items.Add(If(m.IsCount, Localization.Pick("Delete Count", "Telling verwijderen"), Localization.Pick("Delete Measurement", "Meting verwijderen")), Nothing, Sub(s, a) MeasureDeleteRequested?.Invoke(m))
         ' Disposal is queued rather than done in Closed, so the clicked item's handler can

@@ -421,16 +421,16 @@ Partial Public Class PdfPageView
     Private Sub ShowStampMenu(stamp As StampObject, pt As Point)
         Dim menu = New ContextMenuStrip()
         menu.Items.Add(Localization.Tr("Open Comment"), Nothing, Sub() StampOpenRequested?.Invoke(stamp))
-        menu.Items.Add(Localization.Tr("Edit Stamp..."), Nothing, Sub() StampOpenRequested?.Invoke(stamp))
+        menu.Items.Add(Localization.Tr("Edit Stamp..."), Nothing, Sub() StampEditRequested?.Invoke(stamp))
         menu.Items.Add(New ToolStripSeparator())
         menu.Items.Add(Localization.Tr("Rotate Right (90") & "°)", Nothing, Sub() RotateStampBy(stamp, 90.0F))
         menu.Items.Add(Localization.Tr("Rotate Left (90") & "°)", Nothing, Sub() RotateStampBy(stamp, -90.0F))
         ' Reads the rotation when the item is clicked, so the result is always 0.
         menu.Items.Add(Localization.Tr("Reset Rotation"), Nothing, Sub() RotateStampBy(stamp, -stamp.Rotation))
         menu.Items.Add(New ToolStripSeparator())
-        menu.Items.Add(Localization.Tr("Delete Stamp"), Nothing, Sub() StickyDeleteRequested?.Invoke(Nothing))
+        menu.Items.Add(Localization.Tr("Delete Stamp"), Nothing, Sub() StampDeleteRequested?.Invoke(stamp))
         ' Returns focus to the view after the menu closes.
-        AddHandler menu.Closed, Sub(sender, e) SetFocus()
+        AddHandler menu.Closed, Sub(sender, e) Focus()
         ' Offsets the click point by _viewOffset before showing the menu.
         menu.Show(Me, New Point(pt.X - _viewOffset.X, pt.Y - _viewOffset.Y))
     End Sub
@@ -443,7 +443,6 @@ Partial Public Class PdfPageView
     Public Shared Property StickyOpenRequested As Action(Of StickyNoteObject)
     Public Shared Property StickyMoved As Action(Of StickyNoteObject, PointF, PointF)
     Public Shared Property StickyDeleteRequested As Action(Of StickyNoteObject)
-    Public Shared Property StickyTooltipProvider As Func(Of StickyNoteObject, String())
 
     '' Damgalarla aynı paylaşımlı seçili kimlik modelini ve aynı
     '' tekli seçim kuralını izler.

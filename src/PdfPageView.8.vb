@@ -111,11 +111,13 @@ Partial Public Class PdfPageView
 
     ' ───── Sticky context menu ─────
 
+    Private _ctxMenuClosedAt As Integer
+
     Private Sub ShowStickyMenu(sticky As StickyNoteObject, location As Point)
         Dim menu As New ContextMenuStrip()
-        menu.Items.Add(Localization.Tr("Open Comment"), Nothing, Sub(s, e) CommentSelection())
+        menu.Items.Add(Localization.Tr("Open Comment"), Nothing, Sub(s, e) StickyOpenRequested?.Invoke(sticky))
         menu.Items.Add(Localization.Tr("Delete Sticky Note"), Nothing, Sub(s, e)
-                                                                           If StickyRequestDelete IsNot Nothing Then StickyRequestDelete()
+                                                                           If StickyDeleteRequested IsNot Nothing Then StickyDeleteRequested.Invoke(sticky)
                                                                        End Sub)
         ' This records the close time in Environment.TickCount milliseconds.
         AddHandler menu.Closed, Sub() _ctxMenuClosedAt = Environment.TickCount
@@ -443,12 +445,12 @@ Partial Public Class PdfPageView
             d.SetData(DataFormats.Text, text)
             d.SetData(DataFormats.Html, ToClipboardHtml(GetSelectedHtml()))   ' Create a column as an Excel/HTML table
             ' With True the data stays on the clipboard after the application exits.
-            Windows.Forms.Clipboard.SetDataObject(d, True)
+            Clipboard.SetDataObject(d, True)
             Return True
         Catch
             ' If the combined data object fails, plain text alone is tried.
             Try
-                Windows.Forms.Clipboard.SetText(text)
+                Clipboard.SetText(text)
                 Return True
             Catch
                 Return False

@@ -116,7 +116,7 @@ Partial Public Class PdfPageView
 
         ' Copy
         Dim copyItem As New ToolStripMenuItem(Localization.Tr("Copy")) With {.ShortcutKeyDisplayString = "Ctrl+C", .Enabled = HasTextSelection}
-        AddHandler copyItem.Click, Sub() CopyTextSelection()
+        AddHandler copyItem.Click, Sub() CopySelectedText()
         menu.Items.Add(copyItem)
 
         ' Select all
@@ -138,7 +138,7 @@ Partial Public Class PdfPageView
 
         ' Redact (permanently remove; text and annotation are purged at save time)
         Dim rdItem As New ToolStripMenuItem(Localization.Pick("&Redact (black out)", "&Zwartlakken")) With {.Enabled = HasTextSelection}
-        AddHandler rdItem.Click, Sub() MarkTextSelectionForRedaction()
+        AddHandler rdItem.Click, Sub() RedactTextSelection()
         menu.Items.Add(rdItem)
 
         ' A new menu is built on every right-click and is disposed once it closes.

@@ -31,6 +31,16 @@ Partial Public Class PdfPageView
         Invalidate()
     End Sub
 
+    Private Sub OnCommentFlashTick(sender As Object, e As EventArgs)
+        ' Six ticks give three visible blinks; then the highlight is removed.
+        _commentFlashTicks += 1
+        If _commentFlashTicks >= 6 Then
+            _commentFlashTimer.Stop()
+            _commentFlashRect = RectangleF.Empty
+        End If
+        Invalidate()
+    End Sub
+
     Private Sub DrawCommentFlash(g As Graphics)
         ' An empty rect means there is nothing to flash.
         If _commentFlashRect.IsEmpty Then Return
@@ -75,6 +85,7 @@ Partial Public Class PdfPageView
     Public Shared Property DimensionDeleteRequested As Action(Of DimensionObject) = Nothing
     Public Shared Property DimensionOpenCommentRequested As Action(Of DimensionObject) = Nothing
     Public Shared Property DimensionChanged As Action(Of DimensionObject, DimensionObject) = Nothing
+    Public Shared Property DimensionMenuClosed As Action(Of DimensionObject) = Nothing
     ''' <summary>
     ''' The selected dimension is shared across all page views, so only one dimension is selected in
     ''' the whole app. The owning view is kept so that clearing the selection can repaint that page.
