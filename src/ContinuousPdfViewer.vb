@@ -438,12 +438,41 @@ Partial Public Class ContinuousPdfViewer
     End Property
 
 #Region "DLL Imports"
-    <DllImport("user32.dll")>
-    Private Shared Function RedrawWindow(hWnd As IntPtr, lprcUpdate As IntPtr, hrgnUpdate As IntPtr, flags As Integer) As Boolean
+    <DllImport("user32.dll", EntryPoint:="RedrawWindow")>
+    Private Shared Function NativeRedrawWindow(hWnd As IntPtr, lprcUpdate As IntPtr, hrgnUpdate As IntPtr, flags As Integer) As Boolean
     End Function
 
-    <DllImport("user32.dll")>
-    Private Shared Function SendMessage(hWnd As IntPtr, msg As Integer, wParam As IntPtr, lParam As IntPtr) As IntPtr
+    <DllImport("user32.dll", EntryPoint:="SendMessage")>
+    Private Shared Function NativeSendMessage(hWnd As IntPtr, msg As Integer, wParam As IntPtr, lParam As IntPtr) As IntPtr
+    End Function
+
+    ' Without user32 (Mono off Windows) the first failed call turns the native path off; the
+    ' redraw lock (WM_SETREDRAW, the only message sent) becomes a layout suspension and
+    ' RedrawWindow a plain repaint of the viewer and its pages.
+    Private Shared _noUser32 As Boolean
+
+    Private Function SendMessage(hWnd As IntPtr, msg As Integer, wParam As IntPtr, lParam As IntPtr) As IntPtr
+        If Not _noUser32 Then
+            Try
+                Return NativeSendMessage(hWnd, msg, wParam, lParam)
+            Catch ex As Exception When TypeOf ex Is DllNotFoundException OrElse TypeOf ex Is EntryPointNotFoundException
+                _noUser32 = True
+            End Try
+        End If
+        If wParam = IntPtr.Zero Then SuspendLayout() Else ResumeLayout(True)
+        Return IntPtr.Zero
+    End Function
+
+    Private Function RedrawWindow(hWnd As IntPtr, lprcUpdate As IntPtr, hrgnUpdate As IntPtr, flags As Integer) As Boolean
+        If Not _noUser32 Then
+            Try
+                Return NativeRedrawWindow(hWnd, lprcUpdate, hrgnUpdate, flags)
+            Catch ex As Exception When TypeOf ex Is DllNotFoundException OrElse TypeOf ex Is EntryPointNotFoundException
+                _noUser32 = True
+            End Try
+        End If
+        Invalidate(True)
+        Return True
     End Function
 
     ''' <summary>

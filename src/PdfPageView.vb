@@ -67,6 +67,30 @@ Partial Public Class PdfPageView
 
 #End Region
 
+    ' Control.DeviceDpi is missing from Mono's Windows Forms (MissingMethodException), so every
+    ' DeviceDpi in the page view reads this one: the control's own where it exists, else the screen's.
+    Private Shared _screenDpi As Integer
+
+    Private Shadows ReadOnly Property DeviceDpi As Integer
+        Get
+            If _screenDpi = 0 Then
+                Try
+                    Return ControlDeviceDpi()
+                Catch ex As MissingMethodException
+                    Using g = Graphics.FromHwnd(IntPtr.Zero)
+                        _screenDpi = CInt(g.DpiX)
+                    End Using
+                End Try
+            End If
+            Return _screenDpi
+        End Get
+    End Property
+
+    <System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.NoInlining)>
+    Private Function ControlDeviceDpi() As Integer
+        Return MyBase.DeviceDpi
+    End Function
+
     ' ──────────────────────────────────────────────
     '  Dimension（寸法）ツール関連
     ' ──────────────────────────────────────────────
