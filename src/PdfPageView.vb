@@ -71,7 +71,7 @@ Partial Public Class PdfPageView
     ' DeviceDpi in the page view reads this one: the control's own where it exists, else the screen's.
     Private Shared _screenDpi As Integer
 
-    Private Shadows ReadOnly Property DeviceDpi As Integer
+    Private Overloads ReadOnly Property DeviceDpi As Integer
         Get
             If _screenDpi = 0 Then
                 Try
@@ -196,7 +196,7 @@ Partial Public Class PdfPageView
     ''' This is ReadOnly, so the list reference is fixed once set and drawing changes only its
     ''' contents.
     ''' </summary>
-    Private ReadOnly _inkPoints As List(Of PointF)
+    Private ReadOnly _inkPoints As New List(Of PointF)
     Private _selectedInkId As Guid?
 
     ' ── 自由線移動状態 ──
@@ -240,7 +240,7 @@ Partial Public Class PdfPageView
     ''' This is ReadOnly, so the list reference is fixed once set and points are added or removed in
     ''' place.
     ''' </summary>
-    Private ReadOnly _measurePoints As List(Of PointF)
+    Private ReadOnly _measurePoints As New List(Of PointF)
     Private _measureMouse As PointF
     Private _draggingMeasure As MeasureObject
     Private _measureDragVertex As Integer
@@ -262,8 +262,8 @@ Partial Public Class PdfPageView
     Private _redactStart As PointF?                       ' ドラッグ起点
     Private _redactCurrent As PointF                      ' ドラッグ現在点
 
-    Private _searchRects As List(Of RectangleF)           ' 検索結果のマーク
-    Private _searchCurrentRects As List(Of RectangleF)    ' 現在注目中の検索結果
+    Private _searchRects As New List(Of RectangleF)           ' 検索結果のマーク
+    Private _searchCurrentRects As New List(Of RectangleF)    ' 現在注目中の検索結果
 
     Private _snapMarker As PointF
     Private _snapMarkerKind As SnapKind
@@ -327,7 +327,7 @@ Partial Public Class PdfPageView
     Private _textSelAnchor As Integer        ' 起点文字インデックス
     Private _textSelCaret As Integer         ' 終点文字インデックス
     Private _isSelectingText As Boolean      ' ドラッグ中フラグ
-    Private _textSelRects As List(Of RectangleF)  ' 選択範囲矩形（PDF座標）
+    Private _textSelRects As New List(Of RectangleF)  ' 選択範囲矩形（PDF座標）
 
 #End Region
 
@@ -486,9 +486,9 @@ Partial Public Class PdfPageView
     ''' Current tiles and stale tiles are kept in separate maps, each with its own zoom value, so
     ''' tiles from the previous resolution are held apart from tiles at _tileZoom.
     ''' </summary>
-    Private ReadOnly _tiles As Dictionary(Of Long, Bitmap)                 ' 表示中解像度のタイル
+    Private ReadOnly _tiles As New Dictionary(Of Long, Bitmap)                 ' 表示中解像度のタイル
     Private _tileZoom As Single                                            ' 表示中タイルの基準解像度
-    Private ReadOnly _staleTiles As Dictionary(Of Long, Bitmap)            ' 直前解像度のタイル
+    Private ReadOnly _staleTiles As New Dictionary(Of Long, Bitmap)            ' 直前解像度のタイル
     Private _staleTileZoom As Single
     Private _logicalSize As Size
     Private _docLocation As Point

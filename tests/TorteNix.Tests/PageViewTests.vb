@@ -1,0 +1,57 @@
+Imports System.Reflection
+Imports System.Threading
+Imports System.Windows.Forms
+Imports TorteNix
+
+Public Class PageViewTests
+    <Fact>
+    Public Sub ViewerShowsPagesZoomsReloadsAndSelectsAnObject()
+        Dim path = IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid().ToString("N") & ".pdf")
+        PdfBuilder.Build(New NewPdfSettings With {.PageSizeName = "A4", .PageCount = 2}, path)
+        Dim failures As New List(Of Exception)
+        Dim onThreadException As ThreadExceptionEventHandler = Sub(s, e) failures.Add(e.Exception)
+        AddHandler Application.ThreadException, onThreadException
+        Try
+            Using renderer As New PdfiumRenderer(), form As New Form With {.ClientSize = New Size(900, 700)}
+                Assert.True(renderer.Open(path))
+                Dim manager As New EditorDocumentManager()
+                manager.NewDocument(path, renderer)
+                Dim viewer As New ContinuousPdfViewer With {.Dock = DockStyle.Fill}
+                form.Controls.Add(viewer)
+                form.Show()
+                viewer.LoadDocument(renderer, manager)
+                Application.DoEvents()
+
+                Dim pages = viewer.Controls.OfType(Of PdfPageView)().ToList()
+                Assert.Equal(2, pages.Count)
+                Dim z = viewer.ZoomFactor
+                Dim a4 As New Size(CInt(Math.Ceiling(595.28F * z)), CInt(Math.Ceiling(841.89F * z)))
+                Assert.True(pages.All(Function(p) Math.Abs(p.Width - a4.Width) <= 1 AndAlso Math.Abs(p.Height - a4.Height) <= 1))
+
+                viewer.ZoomAtPoint(z * 2, New Point(pages(0).Left + 20, pages(0).Top + 20))
+                Application.DoEvents()
+                Assert.InRange(pages(1).Width, a4.Width * 2 - 2, a4.Width * 2 + 2)
+                Assert.InRange(pages(1).Height, a4.Height * 2 - 2, a4.Height * 2 + 2)
+                viewer.BeginDocumentReload()
+                viewer.RefreshAfterDocumentReload(1)
+                Application.DoEvents()
+
+                ' A filled rectangle on the second page, clicked at its centre through that page's window.
+                Dim rect As New RectangleObject With {.PageIndex = 1, .X = 100, .Y = 100, .Width = 200, .Height = 100, .FillEnabled = True}
+                manager.AddObject(rect)
+                Dim selected As RectangleObject = Nothing
+                AddHandler viewer.RectangleSelected, Sub(r) selected = r
+                z = viewer.ZoomFactor
+                Dim onPage As New Point(CInt(200 * z), CInt((841.89F - 150) * z))
+                Dim inWindow = CType(pages(1), Control).PointToClient(pages(1).PointToScreen(onPage))
+                GetType(PdfPageView).GetMethod("OnMouseDown", BindingFlags.Instance Or BindingFlags.NonPublic).
+                    Invoke(pages(1), {New MouseEventArgs(MouseButtons.Left, 1, inWindow.X, inWindow.Y, 0)})
+                Assert.Same(rect, selected)
+                Assert.Empty(failures)
+            End Using
+        Finally
+            RemoveHandler Application.ThreadException, onThreadException
+            IO.File.Delete(path)
+        End Try
+    End Sub
+End Class
