@@ -44,7 +44,7 @@ Partial Public Class Form1
         )
         AddHandler propertiesItem.Click,
             Sub(sender, e)
-                AddRectangleProperties()
+                EditRectangleProperties(selectedRectangle)
             End Sub
 
         menu.Items.Add(propertiesItem)
@@ -54,7 +54,7 @@ Partial Public Class Form1
         Dim deleteItem As New ToolStripMenuItem(Localization.Tr("Delete..."))
         AddHandler deleteItem.Click,
             Sub(sender, e)
-                DeleteSelectedRectangle()
+                DeleteRectangle(selectedRectangle)
             End Sub
 
         menu.Items.Add(deleteItem)
@@ -91,14 +91,14 @@ Partial Public Class Form1
             Exit Sub
         End If
 
-        ' RotateSelectedImage and DeleteSelectedImage act on selectedImage, so it must be set
+        ' RotateSelectedImageClockwise and DeleteSelectedImage act on selectedImage, so it must be set
         ' before the menu is shown.
         selectedImage = imageObject
 
         Dim menu As New ContextMenuStrip()
 
         Dim rotateItem As New ToolStripMenuItem(Localization.Tr("Rotate 90° clockwise"))
-        AddHandler rotateItem.Click, AddressOf RotateSelectedImage
+        AddHandler rotateItem.Click, AddressOf RotateSelectedImageClockwise
 
         Dim deleteItem As New ToolStripMenuItem(Localization.Tr("Delete..."))
         AddHandler deleteItem.Click, AddressOf DeleteSelectedImage

@@ -445,7 +445,7 @@ Partial Public Class Form1
             ' Prevents the menu from resizing the preview, which is already sized with Ui scaling.
             item.ImageScaling = ToolStripItemImageScaling.None
             AddHandler item.Click, Sub(s, ev)
-                                       PlaceSignatureStamp(currentSignature)
+                                       StartPlacingSignature(currentSignature)
                                    End Sub
             items.Add(item)
         Next
@@ -455,7 +455,7 @@ Partial Public Class Form1
             items.Add(New ToolStripSeparator())
         End If
         Dim newItem As New ToolStripMenuItem(Localization.Pick("&New Signature...", "&Nieuwe handtekening..."))
-        AddHandler newItem.Click, Sub(s, ev) CreateNewSignature()
+        AddHandler newItem.Click, Sub(s, ev) CreateNewSignature(True)
         items.Add(newItem)
         If signatures.Count > 0 Then
             Dim deleteItem As New ToolStripMenuItem(Localization.Pick("&Delete Signature", "Handtekening &verwijderen"))

@@ -107,6 +107,13 @@ Public NotInheritable Class PageGeometry
         Return New RectangleF(visualRect.X, editorBottom, visualRect.Width, visualRect.Height)
     End Function
 
+    ''' <summary>
+    ''' The rectangle spanned by two opposite corners given in any order.
+    ''' </summary>
+    Public Shared Function NormalizeRect(x1 As Single, y1 As Single, x2 As Single, y2 As Single) As RectangleF
+        Return FromCorners(New PointF(x1, y1), New PointF(x2, y2))
+    End Function
+
     Private Shared Function FromCorners(p1 As PointF, p2 As PointF) As RectangleF
         Dim left = Math.Min(p1.X, p2.X)
         Dim top = Math.Min(p1.Y, p2.Y)
