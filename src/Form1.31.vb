@@ -79,9 +79,9 @@ Partial Public Class Form1
         If Not toolGroupByButton.TryGetValue(DirectCast(sender, Button), group) Then Return
         Dim groupActive As Boolean = False
         toolButtonSelected.TryGetValue(group.GroupButton, groupActive)
-        Dim point = group.GroupButton.PointToClient(Control.MousePosition)
         Dim corner = group.GroupButton.Width \ 4
-        Dim onTriangle = point.X >= group.GroupButton.Width - corner AndAlso point.Y >= group.GroupButton.Height - corner
+        Dim triangle As New Rectangle(group.GroupButton.Width - corner, group.GroupButton.Height - corner, corner, corner)
+        Dim onTriangle = triangle.Contains(group.GroupButton.PointToClient(Control.MousePosition))
         If groupActive OrElse onTriangle Then
             ShowToolGroupMenu(group)
         Else

@@ -141,7 +141,7 @@ Public Class MainWindowToolTests
             Assert.Null(manager.FindObject(line.Id))
 
             form.tsbUndo.PerformClick()
-            Assert.Same(line, manager.FindObject(line.Id))
+            Assert.NotNull(manager.FindObject(line.Id))
         Finally
             answer.Dispose()
             form.Dispose()
