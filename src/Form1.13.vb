@@ -15,24 +15,24 @@ Partial Public Class Form1
 
     Implements IMessageFilter
 
-    Private Shared ReadOnly NameOutlines As PdfName
-    Private Shared ReadOnly NameFirst As PdfName
-    Private Shared ReadOnly NameLast As PdfName
-    Private Shared ReadOnly NameNext As PdfName
-    Private Shared ReadOnly NamePrev As PdfName
-    Private Shared ReadOnly NameParent As PdfName
-    Private Shared ReadOnly NameCount As PdfName
-    Private Shared ReadOnly NameTitle As PdfName
-    Private Shared ReadOnly NameDest As PdfName
-    Private Shared ReadOnly NameA As PdfName
-    Private Shared ReadOnly NameNames As PdfName
-    Private Shared ReadOnly NameKids As PdfName
-    Private Shared ReadOnly NameType As PdfName
-    Private Shared ReadOnly NameXYZ As PdfName
-    Private Shared ReadOnly NameFit As PdfName
-    Private Shared ReadOnly NameC As PdfName
-    Private Shared ReadOnly NameF As PdfName
-    Private Shared ReadOnly NameSE As PdfName
+    Private Shared ReadOnly NameOutlines As New PdfName("Outlines")
+    Private Shared ReadOnly NameFirst As New PdfName("First")
+    Private Shared ReadOnly NameLast As New PdfName("Last")
+    Private Shared ReadOnly NameNext As New PdfName("Next")
+    Private Shared ReadOnly NamePrev As New PdfName("Prev")
+    Private Shared ReadOnly NameParent As New PdfName("Parent")
+    Private Shared ReadOnly NameCount As New PdfName("Count")
+    Private Shared ReadOnly NameTitle As New PdfName("Title")
+    Private Shared ReadOnly NameDest As New PdfName("Dest")
+    Private Shared ReadOnly NameA As New PdfName("A")
+    Private Shared ReadOnly NameNames As New PdfName("Names")
+    Private Shared ReadOnly NameKids As New PdfName("Kids")
+    Private Shared ReadOnly NameType As New PdfName("Type")
+    Private Shared ReadOnly NameXYZ As New PdfName("XYZ")
+    Private Shared ReadOnly NameFit As New PdfName("Fit")
+    Private Shared ReadOnly NameC As New PdfName("C")
+    Private Shared ReadOnly NameF As New PdfName("F")
+    Private Shared ReadOnly NameSE As New PdfName("SE")
 
     ''' <summary>
     ''' Depth-first search of a PDF name tree for the first key equal to wanted, checking this

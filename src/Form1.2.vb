@@ -6,15 +6,15 @@ Partial Public Class Form1
     Inherits Form
     Implements IMessageFilter
 
-    Private Shared ReadOnly NameFilter As PdfName
-    Private Shared ReadOnly NameColorSpace As PdfName
-    Private Shared ReadOnly NameSubtype As PdfName
-    Private Shared ReadOnly NameImage As PdfName
-    Private Shared ReadOnly NameDeviceRGB As PdfName
-    Private Shared ReadOnly NameDeviceGray As PdfName
-    Private Shared ReadOnly NameDeviceCMYK As PdfName
-    Private Shared ReadOnly NameICCBased As PdfName
-    Private Shared ReadOnly NameN As PdfName
+    Private Shared ReadOnly NameFilter As New PdfName("Filter")
+    Private Shared ReadOnly NameColorSpace As New PdfName("ColorSpace")
+    Private Shared ReadOnly NameSubtype As New PdfName("Subtype")
+    Private Shared ReadOnly NameImage As New PdfName("Image")
+    Private Shared ReadOnly NameDeviceRGB As New PdfName("DeviceRGB")
+    Private Shared ReadOnly NameDeviceGray As New PdfName("DeviceGray")
+    Private Shared ReadOnly NameDeviceCMYK As New PdfName("DeviceCMYK")
+    Private Shared ReadOnly NameICCBased As New PdfName("ICCBased")
+    Private Shared ReadOnly NameN As New PdfName("N")
 
 #Region "Comments (Sticky Notes)"
 
@@ -23,7 +23,7 @@ Partial Public Class Form1
     ' hang off the catalog.
 
     ' Catalog key that holds the comments of the whole document as JSON.
-    Private Shared ReadOnly CommentsCatalogKey As PdfName
+    Private Shared ReadOnly CommentsCatalogKey As New PdfName("QuataViaComments")
 
     ''' <summary>
     ''' Translates one of the stored object subtypes into the kind the comments

@@ -159,7 +159,7 @@ Partial Public Class Form1
 
     ' Catalog key with the settings that were used for the header/footer.
     ' A printable ASCII name that is unlikely to occur in other PDFs.
-    Private Shared ReadOnly NameQuataViaHeaderFooter As PdfName
+    Private Shared ReadOnly NameQuataViaHeaderFooter As New PdfName("QuataViaHeaderFooter")
 
     ' Markers that wrap every header/footer block so it can be removed again.
     Private Const HeaderFooterBegin As String = "%RdHHF-begin"

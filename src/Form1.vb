@@ -28,7 +28,7 @@ Partial Public Class Form1
     Private commentsSplitterDragX As Integer = -1
     Private commentsSplitterStartWidth As Integer = 0
 
-    Private textCompareWindow As TextCompareWindow = Nothing
+    Private textCompareWindow As TextCompareForm = Nothing
     Private btnToolDimension As Button = Nothing
 
     ''' <summary>DPI/DPI-modus-onafhankelijke schalingsfactor voor dialogen.</summary>
@@ -86,16 +86,16 @@ Partial Public Class Form1
     Private mnuBookmarks As ToolStripMenuItem = Nothing
     Private navigationRefreshTimer As Timer = Nothing
     Private layerApplyTimer As Timer = Nothing
-    Private pendingLayerStates As Dictionary(Of String, Boolean) = Nothing
+    Private pendingLayerStates As Dictionary(Of Integer, Boolean) = Nothing
     Private navigationLoadedKey As String = ""
-    Private ReadOnly hiddenLayerKeys As New HashSet(Of String)(StringComparer.Ordinal)
+    Private hiddenLayerKeys As New HashSet(Of String)(StringComparer.Ordinal)
     Private navigationSplitterDragX As Integer = -1
     Private navigationSplitterStartWidth As Integer = 0
     Private pendingBookmarkPage As Integer = -1
     Private pendingBookmarkTop As Single = 0
     Private untitledDocument As Boolean = False
     Private openingUntitled As Boolean = False
-    Private startScreen As Panel = Nothing
+    Private startScreen As StartPanel = Nothing
     Private propertiesSeparatorBaseLeft As Integer = -1
     Private propertiesTitleAreaRight As Integer = -1
     Private ReadOnly propertiesShiftedControls As New Dictionary(Of Control, (Left As Integer, Top As Integer))()
@@ -114,16 +114,16 @@ Partial Public Class Form1
 
     ' Search.
     Private pnlSearch As Panel = Nothing
-    Private txtSearch As ToolStripTextBox = Nothing
-    Private chkSearchMatchCase As ToolStripButton = Nothing
-    Private lblSearchResult As ToolStripLabel = Nothing
+    Private txtSearch As TextBox = Nothing
+    Private chkSearchMatchCase As CheckBox = Nothing
+    Private lblSearchResult As Label = Nothing
     Private searchHits As New List(Of SearchHit)()
     Private currentSearchHit As Integer = -1
     Private lastSearchQuery As String = Nothing
     Private lastSearchMatchCase As Boolean = False
     Private searchTextCache As New Dictionary(Of Integer, List(Of PdfTextChar))()
     Private searchDelayTimer As Timer = Nothing
-    Private documentSecurity As PdfDocumentSecurity = Nothing
+    Private documentSecurity As PdfSecurityState = Nothing
     ' Tool for drawing shapes: False = rectangle, True = ellipse.
     Private currentShapeIsEllipse As Boolean = False
     Private btnToolEllipse As Button = Nothing
@@ -135,7 +135,7 @@ Partial Public Class Form1
     Private currentStampColor As Color = Color.FromArgb(0, 140, 60)
     Private btnToolSticky As Button = Nothing
     Private btnToolTextSelect As Button = Nothing
-    Private thumbnailPanel As ThumbnailPanel = Nothing
+    Private thumbnailPanel As PageThumbnailPanel = Nothing
     Private thumbnailSplitter As Panel = Nothing
     Private mnuThumbnails As ToolStripMenuItem = Nothing
     Private ReadOnly toolGroups As New List(Of ToolGroup)()
@@ -145,7 +145,7 @@ Partial Public Class Form1
     Private continuousViewer As ContinuousPdfViewer = Nothing
 
     ' Enige editor manager.
-    Private editorManager As PDFEditorManager = Nothing
+    Private editorManager As EditorDocumentManager = Nothing
 
     Private currentFilePath As String = ""
     Private workingPdfPath As String = ""
@@ -154,7 +154,7 @@ Partial Public Class Form1
     ' Enige PDF renderer instance.
     Private pdfRenderer As IPdfRenderer = Nothing
     ' Enige metadata store.
-    Private metadataStore As PdfMetadataStore = Nothing
+    Private metadataStore As EditorMetadataStore = Nothing
     Private selectedNote As NoteObject = Nothing
 
     Private selectedLine As LineObject = Nothing
@@ -195,8 +195,8 @@ Partial Public Class Form1
     Private currentFreeArrowHeadStyle As ArrowHeadStyle = ArrowHeadStyle.ClosedArrow
     Private currentFreeArrowHasStartHead As Boolean = False
     Private currentFreeArrowStartHeadStyle As ArrowHeadStyle = ArrowHeadStyle.ClosedArrow
-    Private lblArrowHeadStyle As ToolStripLabel = Nothing
-    Private lblArrowStartHead As ToolStripLabel = Nothing
+    Private lblArrowHeadStyle As Label = Nothing
+    Private lblArrowStartHead As Label = Nothing
 
     Public Sub New()
         InitializeComponent()
