@@ -33,3 +33,31 @@ Public Class DelegateEditorCommand
         End If
     End Sub
 End Class
+
+''' <summary>
+''' A DelegateEditorCommand built from undo and redo delegates, or from a list of commands that
+''' undo in reverse order and redo in order as one step.
+''' </summary>
+Public Class DelegateCommand
+    Inherits DelegateEditorCommand
+
+    Public Delegate Sub ExecuteDelegate()
+
+    Public Sub New(undoAction As ExecuteDelegate, redoAction As ExecuteDelegate)
+        MyBase.New("", AddressOf undoAction.Invoke, AddressOf redoAction.Invoke)
+    End Sub
+
+    Public Sub New(commands As List(Of DelegateCommand))
+        MyBase.New("",
+                   Sub()
+                       For i = commands.Count - 1 To 0 Step -1
+                           commands(i).Undo()
+                       Next
+                   End Sub,
+                   Sub()
+                       For Each part As DelegateCommand In commands
+                           part.Redo()
+                       Next
+                   End Sub)
+    End Sub
+End Class

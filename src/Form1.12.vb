@@ -118,7 +118,9 @@ Partial Public Class Form1
         Get
             ' Pixels per PDF point at 100%. Example: 96 DPI gives 96/72 ≈ 1.333 and 144 DPI gives
             ' 2.0. Below 96 DPI the 96 value is used.
-            Return CSng(Math.Max(96, MyBase.DeviceDpi) / 72)
+            Using g = CreateGraphics()
+                Return CSng(Math.Max(96, g.DpiX) / 72)
+            End Using
         End Get
     End Property
 
@@ -126,7 +128,7 @@ Partial Public Class Form1
     '  Zoomlogica - alle stappen (10%-stappen tot 200%, daarna 25%, daarna grotere stappen)
     ' ----------------------------------------------------------------------------------
 
-    Private Shared ReadOnly ZoomSteps As Integer()
+    Private Shared ReadOnly ZoomSteps As Integer() = BuildZoomSteps()
     Private Shared Function BuildZoomSteps() As Integer()
         Dim l As New List(Of Integer)()
         For i As Integer = 10 To 200 Step 10
@@ -318,7 +320,7 @@ Partial Public Class Form1
         Select Case LicenseManager.State
             Case LicenseManager.LicenseState.Licensed
                 statusText = Tr("Licensed to: ") & LicenseManager.LicensedName
-            Case LicenseManager.LicenseState.TrialActive
+            Case LicenseManager.LicenseState.Trial
                 statusText = Tr("Trial version - ") &
                              LicenseManager.TrialDaysLeft.ToString() &
                              Tr(" day(s) left")
@@ -607,7 +609,7 @@ Partial Public Class Form1
             Return
         End If
 
-        Dim existing As Integer = outputPaths.Count(Function(p) File.Exists(p))
+        Dim existing As Integer = outputPaths.Where(Function(p) File.Exists(p)).Count()
 
         If existing > 0 Then
             ' No is the default button, so pressing Enter does not overwrite.

@@ -113,7 +113,7 @@ Partial Public Class Form1
             menu.Items.Add(Localization.Pick("Edit Header and Footer...",
                                              "Kop- en voettekst wijzigen..."),
                            Nothing,
-                           Sub() EditHeaderFooter())
+                           Sub() AddHeaderFooter())
             menu.Items.Add(Localization.Pick("Remove Header and Footer",
                                              "Kop- en voettekst verwijderen"),
                            Nothing,

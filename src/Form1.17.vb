@@ -276,7 +276,7 @@ Partial Public Class Form1
             Sub()
                 ' The callback given to the command refreshes the properties panel for the
                 ' restored style.
-                SibwHideAllOrOthers()
+                continuousViewer.RefreshEditorObjects(tekstO.PageIndex)
                 UpdatePropertiesPanel()
             End Sub
         )

@@ -34,7 +34,7 @@ Partial Public Class Form1
                 .OriginalPath = If(untitledDocument, Path.GetFileName(currentFilePath), currentFilePath),
                 .Untitled = untitledDocument,
                 .SavedAt = DateTime.Now,
-                .ProcessId = Environment.ProcessId,
+                .ProcessId = Process.GetCurrentProcess().Id,
                 .PageCount = If(pdfRenderer IsNot Nothing, pdfRenderer.PageCount, 0)
             }
             File.WriteAllText(RecoveryInfoPath, JsonSerializer.Serialize(info))
@@ -95,7 +95,7 @@ Partial Public Class Form1
                 End Try
                 ' Entries from this process, or from a live process named TorteNix, are skipped.
                 ' Unreadable JSON is skipped, but its files are kept.
-                If info IsNot Nothing AndAlso info.ProcessId <> Environment.ProcessId AndAlso Not IsTortenixRunning(info.ProcessId) Then
+                If info IsNot Nothing AndAlso info.ProcessId <> Process.GetCurrentProcess().Id AndAlso Not IsTortenixRunning(info.ProcessId) Then
                     found.Add(Tuple.Create(pdfFile, info))
                 End If
             Next
@@ -389,8 +389,7 @@ Partial Public Class Form1
         Dim flushWord As Action =
             Sub()
                 If word.Length > 0 Then
-                    line.Text = If(String.IsNullOrEmpty(line.Text), word.ToString(), line.Text & " " & word.ToString())
-                    line.Box = If(line.Box.IsEmpty, wordBox, RectangleF.Union(line.Box, wordBox))
+                    line.Words.Add(New OcrWordBox With {.Text = word.ToString(), .Box = wordBox})
                     word.Clear()
                 End If
                 wordBox = RectangleF.Empty
@@ -398,7 +397,7 @@ Partial Public Class Form1
         Dim flushLine As Action =
             Sub()
                 flushWord()
-                If Not String.IsNullOrEmpty(line.Text) Then
+                If line.Words.Count > 0 Then
                     lines.Add(line)
                 End If
                 line = New OcrLineBox()

@@ -195,7 +195,7 @@ Partial Public Class Form1
         Dim recognizedLines As New Dictionary(Of Integer, List(Of OcrLineBox))()
         Dim recognizedWords As Integer = 0
         Dim cancelled As Boolean = False
-        Using progressForm As New OcrProgressForm(Localization.Tr(Title), Me.Font)
+        Using progressForm As New OcrProgressForm(Localization.Tr(Title), Me.Font) With {.PageCount = pagesToDo.Count}
             ' Recognition runs on the thread pool so the modal progress dialog stays responsive.
             ' Cancellation is checked only between pages, so a page already started is finished.
             progressForm.Work = Function() Task.Run(Async Function()

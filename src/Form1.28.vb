@@ -45,13 +45,13 @@ Partial Public Class Form1
         Next
 
         If cmds.Any Then
-            If filterState.Measures.OfType(Of MeasureObject).Any(predA) Then
-                For Each measureObject In filterState.Measures.OfType(Of MeasureObject).Where(predA)
+            If state.Measures.OfType(Of MeasureObject).Any(predA) Then
+                For Each measureObject In state.Measures.OfType(Of MeasureObject).Where(predA)
                     RemoveMeasureInternal(measureObject)
                 Next
             Else
                 ' ToList runs on each page's result before any removal happens.
-                For Each measureObject In filterState.GetDocumentValues(Function(s) s.Measures.OfType(Of MeasureObject).Where(predB).ToList()).SelectMany(Function(k) k)
+                For Each measureObject In state.GetDocumentValues(Function(s) s.Measures.OfType(Of MeasureObject).Where(predB).ToList()).SelectMany(Function(k) k)
                     RemoveMeasureInternal(measureObject)
                 Next
             End If
@@ -128,12 +128,12 @@ Partial Public Class Form1
         Next
 
         If cmds.Any Then
-            If filterState.TextMarkups.Any(predA) Then
-                For Each textMarkupObject In filterState.TextMarkups.Where(predA)
+            If state.TextMarkups.Any(predA) Then
+                For Each textMarkupObject In state.TextMarkups.Where(predA)
                     RemoveMarkupInternal(textMarkupObject)
                 Next
             Else
-                For Each textMarkupObject In filterState.GetDocumentValues(Function(s) s.TextMarkups.Where(predB).ToList()).SelectMany(Function(k) k)
+                For Each textMarkupObject In state.GetDocumentValues(Function(s) s.TextMarkups.Where(predB).ToList()).SelectMany(Function(k) k)
                     RemoveMarkupInternal(textMarkupObject)
                 Next
             End If
@@ -166,7 +166,7 @@ Partial Public Class Form1
                     Next
                 Next
 
-                For Each state In scaleStates
+                For Each state As PageScaleObject In scaleStates
                     ' A clone is added each time so the same saved state list can be reapplied on
                     ' every undo and redo.
                     Me.editorManager.AddObject(state.Clone())

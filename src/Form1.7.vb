@@ -17,7 +17,7 @@ Partial Public Class Form1
         ' Only text fields that can be edited take part, ordered by page first and then by tab
         ' index within the page.
         Dim widgets = formFields.
-            Where(Function(f) f.FieldType = FormFieldType.Text AndAlso
+            Where(Function(f) f.FieldType = PdfFormFieldType.Text AndAlso
                              Not f.IsReadOnly).
             SelectMany(Function(f) f.Widgets).
             OrderBy(Function(w) w.PageIndex).
@@ -756,8 +756,8 @@ Partial Public Class Form1
         Dim languageMenu As New ToolStripMenuItem("&Language / Taal")
         Dim english As New ToolStripMenuItem("English") With {.Checked = Not Localization.IsDutch}
         Dim dutch As New ToolStripMenuItem("Nederlands") With {.Checked = Localization.IsDutch}
-        AddHandler english.Click, Sub() SetLanguage("en")
-        AddHandler dutch.Click, Sub() SetLanguage("nl")
+        AddHandler english.Click, Sub() ChangeLanguage("en")
+        AddHandler dutch.Click, Sub() ChangeLanguage("nl")
         languageMenu.DropDownItems.Add(english)
         languageMenu.DropDownItems.Add(dutch)
         Return languageMenu

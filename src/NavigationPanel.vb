@@ -612,6 +612,35 @@ Public Class NavigationPanel
         RaiseEvent BookmarksEdited(_bookmarks)
     End Sub
 
+    ''' <summary>Maakt een nieuwe bladwijzer naar de gegeven plek op een pagina.</summary>
+    Public Sub AddBookmarkForPage(pageIndex As Integer, visualTop As Single)
+        WithDestination(pageIndex, visualTop, Sub() AddBookmark(False))
+    End Sub
+
+    ''' <summary>Laat de geselecteerde bladwijzer naar de gegeven plek op een pagina wijzen.</summary>
+    Public Sub MoveSelectedBookmark(pageIndex As Integer, visualTop As Single)
+        WithDestination(pageIndex, visualTop, AddressOf SetDestinationOfSelected)
+    End Sub
+
+    ''' <summary>Tekent de tabs opnieuw, zodat een tijdelijke markering verdwijnt.</summary>
+    Public Sub ClearTemporaryHighlight()
+        tabs.Invalidate(True)
+    End Sub
+
+    ' Runs action while CreateBookmarkAtView answers the given spot instead of the current view.
+    Private Sub WithDestination(pageIndex As Integer, visualTop As Single, action As Action)
+        Dim atView = CreateBookmarkAtView
+        CreateBookmarkAtView = Function() New BookmarkItem With {
+            .Title = Localization.Pick("Page ", "Pagina ") & (pageIndex + 1).ToString(),
+            .PageIndex = pageIndex,
+            .VisualTop = visualTop}
+        Try
+            action()
+        Finally
+            CreateBookmarkAtView = atView
+        End Try
+    End Sub
+
     Private Sub BeginRenameAt(path As List(Of Integer))
         Dim node As TreeNode = GetNodeAtIndexPath(path)
         If node Is Nothing Then Return

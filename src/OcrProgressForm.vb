@@ -79,6 +79,22 @@ Public Class OcrProgressForm
         If total > 0 Then bar.Value = Math.Max(0, Math.Min(100, CInt(done * 100L \ total)))
     End Sub
 
+    ''' <summary>Number of pages Work goes through; ReportPageDone counts against it.</summary>
+    Public Property PageCount As Integer = 0
+    Private _pagesDone As Integer = 0
+
+    ''' <summary>Counts one more finished page. Work may call it from another thread.</summary>
+    Public Sub ReportPageDone()
+        If InvokeRequired Then
+            BeginInvoke(New Action(AddressOf ReportPageDone))
+            Return
+        End If
+        _pagesDone += 1
+        SetProgress(_pagesDone, PageCount, If(_pagesDone < PageCount,
+            Localization.Tr("Recognizing page ") & (_pagesDone + 1).ToString() & Localization.Tr(" of ") & PageCount.ToString(),
+            Localization.Tr("Done.")))
+    End Sub
+
     Private Sub RequestCancel()
         ' The stop is only a flag; Work must poll CancelRequested.
         _cancelRequested = True

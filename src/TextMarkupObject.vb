@@ -23,6 +23,9 @@ Public Class TextMarkupObject
     ''' </summary>
     Public Property MarkedText As String = ""
 
+    ''' <summary>Label text of the markup, cleared by the label filter.</summary>
+    Public Property Comment As String = ""
+
     ''' <summary>Recomputes X/Y/Width/Height to span all rects.</summary>
     Public Sub UpdateBounds()
         If Rects.Count = 0 Then Return
