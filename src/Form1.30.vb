@@ -75,6 +75,7 @@ Partial Public Class Form1
     Private Sub SetupRecovery()
         recoveryTimer = New Timer With {.Interval = 60000}
         AddHandler recoveryTimer.Tick, Sub() SaveRecoveryNow()
+        AddHandler Disposed, Sub() recoveryTimer.Dispose()
         recoveryTimer.Start()
         ' Asked once the window is up, not while it is still loading.
         BeginInvoke(New Action(AddressOf CheckForRecoveredWork))
