@@ -6,6 +6,10 @@
 Public Class HelpForm
 
     Private ReadOnly _topics As List(Of KeyValuePair(Of String, String))
+    ' Mono's WebBrowser has no engine to draw with; there the topics are shown as plain text.
+    Private Shared ReadOnly OnMono As Boolean = Type.GetType("Mono.Runtime") IsNot Nothing
+    Private ReadOnly plainText As New TextBox With {.Dock = DockStyle.Fill, .Multiline = True, .ReadOnly = True,
+                                                   .ScrollBars = ScrollBars.Vertical, .BackColor = Color.White, .TabStop = False}
 
     Public Sub New(Optional startTopic As String = "", Optional baseFont As Font = Nothing)
         ' Apply the font before BuildLayout, because every size there is derived from Me.Font.
@@ -93,7 +97,7 @@ Public Class HelpForm
         ' Docking runs from the last added control back, so the footer takes the full bottom
         ' strip, then the sidebar takes the left side above it, and the browser fills the rest.
         ' Changing this order changes the layout.
-        Me.Controls.Add(browser)
+        Me.Controls.Add(If(OnMono, CType(plainText, Control), browser))
         Me.Controls.Add(sidebar)
         Me.Controls.Add(footer)
 
@@ -117,7 +121,11 @@ Public Class HelpForm
         Dim idx As Integer = lstTopics.SelectedIndex
         ' Index is -1 when the selection is cleared.
         If idx < 0 OrElse idx >= _topics.Count Then Return
-        browser.DocumentText = WrapHtml(_topics(idx).Value)
+        If OnMono Then
+            plainText.Text = HtmlToPlainText(_topics(idx).Value)
+        Else
+            browser.DocumentText = WrapHtml(_topics(idx).Value)
+        End If
     End Sub
 
     Private Sub browser_Navigating(sender As Object, e As WebBrowserNavigatingEventArgs)
@@ -128,6 +136,12 @@ Public Class HelpForm
             e.Cancel = True
         End If
     End Sub
+
+    Private Shared Function HtmlToPlainText(body As String) As String
+        Dim plain = System.Text.RegularExpressions.Regex.Replace(body, "</(h1|h2|li|tr|p)>|<br\s*/?>", vbCrLf)
+        plain = System.Text.RegularExpressions.Regex.Replace(plain, "</t[dh]>", vbTab)
+        Return Net.WebUtility.HtmlDecode(System.Text.RegularExpressions.Regex.Replace(plain, "<[^>]+>", ""))
+    End Function
 
     Private Function WrapHtml(body As String) As String
         ' X-UA-Compatible stops the IE-based WebBrowser control from falling back to a legacy
