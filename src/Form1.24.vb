@@ -367,6 +367,7 @@ Partial Public Class Form1
         editorManager.PageLayout = New EditorPageLayout(editorManager.Document, AddressOf continuousViewer.RefreshEditorObjects)
 
         undoRedoManager = New UndoRedoManager()
+        editorManager.History = undoRedoManager
         ' The ToolTip must exist before ApplyToolboxStyle, or the toolbox and group buttons get no
         ' tooltips.
         undoRedoToolTip = New ToolTip()
