@@ -648,8 +648,8 @@ Partial Public Class Form1
 
         If undoRedoManager IsNot Nothing Then
             Dim cmd As New RotatePageCommand(
-            Sub() RotatePageInternal(pageIndex, True),
-            Sub() RotatePageInternal(pageIndex, False)
+            Sub() RotatePageInternal(pageIndex, False),
+            Sub() RotatePageInternal(pageIndex, True)
         )
             undoRedoManager.Push(cmd)
         End If
