@@ -20,6 +20,11 @@ Public Class PdfiumRenderer
     Private _data As GCHandle
     Private _pageCount As Integer
     Private _lastErrorCode As Long
+    ' Form fields (widgets) are not drawn by FPDF_RenderPageBitmap; FPDF_FFLDraw draws them through
+    ' this form environment. Its FPDF_FORMFILLINFO (version 1, no callbacks) is zeroed memory
+    ' that lives as long as the environment.
+    Private _form As IntPtr = IntPtr.Zero
+    Private _formInfo As IntPtr = IntPtr.Zero
 
     Public Function Open(filePath As String) As Boolean Implements IPdfRenderer.Open
         SyncLock PdfiumLock
@@ -27,6 +32,12 @@ Public Class PdfiumRenderer
             _document = LoadDocument(filePath, Nothing, _data, _lastErrorCode)
             If _document = IntPtr.Zero Then Return False
             _pageCount = fpdfview.FPDF_GetPageCount(_document)
+            _formInfo = Marshal.AllocHGlobal(512)
+            For offset = 0 To 511 Step 8
+                Marshal.WriteInt64(_formInfo, offset, 0L)
+            Next
+            Marshal.WriteInt32(_formInfo, 0, 1)
+            _form = fpdf_formfill.FPDFDOC_InitFormFillEnvironment(_document, _formInfo)
             Return True
         End SyncLock
     End Function
@@ -268,6 +279,10 @@ Public Class PdfiumRenderer
     End Function
 
     Private Sub CloseDocument()
+        If _form <> IntPtr.Zero Then fpdf_formfill.FPDFDOC_ExitFormFillEnvironment(_form)
+        _form = IntPtr.Zero
+        If _formInfo <> IntPtr.Zero Then Marshal.FreeHGlobal(_formInfo)
+        _formInfo = IntPtr.Zero
         If _document <> IntPtr.Zero Then fpdfview.FPDF_CloseDocument(_document)
         _document = IntPtr.Zero
         _pageCount = 0
@@ -305,6 +320,11 @@ Public Class PdfiumRenderer
                     Dim target = fpdfview.FPDFBitmap_CreateEx(area.Width, area.Height, fpdfview.FPDFBitmap_BGRA, bits.Scan0, bits.Stride)
                     fpdfview.FPDFBitmap_FillRect(target, 0, 0, area.Width, area.Height, &HFFFFFFFFUL)
                     fpdfview.FPDF_RenderPageBitmap(target, page, -area.X, -area.Y, pageSize.Width, pageSize.Height, 0, flags)
+                    If _form <> IntPtr.Zero AndAlso (flags And fpdfview.FPDF_ANNOT) <> 0 Then
+                        fpdf_formfill.FORM_OnAfterLoadPage(page, _form)
+                        fpdf_formfill.FPDF_FFLDraw(_form, target, page, -area.X, -area.Y, pageSize.Width, pageSize.Height, 0, flags)
+                        fpdf_formfill.FORM_OnBeforeClosePage(page, _form)
+                    End If
                     fpdfview.FPDFBitmap_Destroy(target)
                 Finally
                     bmp.UnlockBits(bits)
