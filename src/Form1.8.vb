@@ -5,7 +5,7 @@ Partial Public Class Form1
     Inherits System.Windows.Forms.Form
     Implements System.Windows.Forms.IMessageFilter
 
-    Private Shared ReadOnly MarkupSubtypes As String()
+    Private Shared ReadOnly MarkupSubtypes As String() = {"Highlight", "Underline", "StrikeOut", "Squiggly"}
 
     ' Stores the chosen language and offers to restart so it takes effect.
     Private Sub ChangeLanguage(ByVal languageCode As String)
