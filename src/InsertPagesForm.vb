@@ -107,7 +107,6 @@ Public Class InsertPagesForm
         .RowCount = 4,
         .AutoSize = True,
         .AutoSizeMode = AutoSizeMode.GrowAndShrink,
-        .Dock = DockStyle.Fill,
         .Margin = Padding.Empty,
         .Padding = Padding.Empty
     }
@@ -148,7 +147,7 @@ Public Class InsertPagesForm
         grpSource.Padding = New Padding(m * 2)
         grpSource.Margin = New Padding(m)
         grpSource.Dock = DockStyle.Fill
-        grpSource.Controls.Add(sourceTable)
+        grpSource.Controls.Add(sourceTable) : sourceTable.Location = grpSource.DisplayRectangle.Location
 
         ' ----- Layout of the position group -----
         Dim positionTable As New TableLayoutPanel() With {
@@ -156,7 +155,6 @@ Public Class InsertPagesForm
         .RowCount = 3,
         .AutoSize = True,
         .AutoSizeMode = AutoSizeMode.GrowAndShrink,
-        .Dock = DockStyle.Fill,
         .Margin = Padding.Empty,
         .Padding = Padding.Empty
     }
@@ -179,7 +177,7 @@ Public Class InsertPagesForm
         grpPosition.Padding = New Padding(m * 2)
         grpPosition.Margin = New Padding(m)
         grpPosition.Dock = DockStyle.Fill
-        grpPosition.Controls.Add(positionTable)
+        grpPosition.Controls.Add(positionTable) : positionTable.Location = grpPosition.DisplayRectangle.Location
 
         ' ----- Assemble the form: groups stacked, then a flat footer with Insert and Cancel -----
         Dim body As New TableLayoutPanel() With {

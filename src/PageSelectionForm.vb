@@ -130,7 +130,7 @@ Partial Public Class PageSelectionForm
 
         Dim pagesTable As New TableLayoutPanel() With {
             .ColumnCount = 2, .RowCount = 4, .AutoSize = True, .AutoSizeMode = AutoSizeMode.GrowAndShrink,
-            .Dock = DockStyle.Fill, .Margin = Padding.Empty, .Padding = Padding.Empty
+            .Margin = Padding.Empty, .Padding = Padding.Empty
         }
         pagesTable.ColumnStyles.Add(New ColumnStyle(SizeType.AutoSize))
         pagesTable.ColumnStyles.Add(New ColumnStyle(SizeType.AutoSize))
@@ -150,7 +150,7 @@ Partial Public Class PageSelectionForm
             .Margin = New Padding(gap),
             .Dock = DockStyle.Fill
         }
-        pagesGroup.Controls.Add(pagesTable)
+        pagesGroup.Controls.Add(pagesTable) : pagesTable.Location = pagesGroup.DisplayRectangle.Location
 
         Dim settingsPanel As New TableLayoutPanel() With {
             .ColumnCount = 1, .RowCount = If(_showImageOptions OrElse _choices IsNot Nothing, 2, 1),
@@ -195,7 +195,7 @@ Partial Public Class PageSelectionForm
             }
             Dim imgTable As New TableLayoutPanel() With {
                 .ColumnCount = 2, .RowCount = 2, .AutoSize = True, .AutoSizeMode = AutoSizeMode.GrowAndShrink,
-                .Dock = DockStyle.Fill, .Margin = Padding.Empty, .Padding = Padding.Empty
+                .Margin = Padding.Empty, .Padding = Padding.Empty
             }
             imgTable.ColumnStyles.Add(New ColumnStyle(SizeType.AutoSize))
             imgTable.ColumnStyles.Add(New ColumnStyle(SizeType.AutoSize))
@@ -211,7 +211,7 @@ Partial Public Class PageSelectionForm
                 .Margin = New Padding(gap),
                 .Dock = DockStyle.Fill
             }
-            imgGroup.Controls.Add(imgTable)
+            imgGroup.Controls.Add(imgTable) : imgTable.Location = imgGroup.DisplayRectangle.Location
             settingsPanel.Controls.Add(imgGroup, 0, 1)
         End If
 
@@ -221,7 +221,6 @@ Partial Public Class PageSelectionForm
                 .FlowDirection = FlowDirection.TopDown,
                 .AutoSize = True, .AutoSizeMode = AutoSizeMode.GrowAndShrink,
                 .WrapContents = False,
-                .Dock = DockStyle.Fill,
                 .Margin = Padding.Empty
             }
             For Each rbc As RadioButton In _choiceButtons
@@ -235,7 +234,7 @@ Partial Public Class PageSelectionForm
                 .Margin = New Padding(gap),
                 .Dock = DockStyle.Fill
             }
-            choiceGroup.Controls.Add(cbFlow)
+            choiceGroup.Controls.Add(cbFlow) : cbFlow.Location = choiceGroup.DisplayRectangle.Location
             settingsPanel.Controls.Add(choiceGroup, 0, 1)
         End If
 
