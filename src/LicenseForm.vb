@@ -66,7 +66,6 @@ Public Class LicenseForm
             .RowCount = 4,
             .AutoSize = True,
             .AutoSizeMode = AutoSizeMode.GrowAndShrink,
-            .Dock = DockStyle.Fill,
             .Margin = Padding.Empty,
             .Padding = Padding.Empty
         }
@@ -137,7 +136,7 @@ Public Class LicenseForm
             .Margin = New Padding(pad),
             .Dock = DockStyle.Fill
         }
-        activateBox.Controls.Add(inputRows)
+        activateBox.Controls.Add(inputRows) : inputRows.Location = activateBox.DisplayRectangle.Location
 
         Dim topArea As New TableLayoutPanel() With {
             .ColumnCount = 1,
