@@ -1,0 +1,128 @@
+Imports System.Reflection
+Imports System.Windows.Forms
+Imports iTextSharp.text.pdf
+Imports PdfDocument = iTextSharp.text.Document
+
+' View, Page, forms, comments and Help jobs on an open PDF, reached the way the main window
+' reaches them. Needs a screen (Xvfb under Mono).
+Public Class ViewPageHelpTests
+
+    Private Const Flags As BindingFlags = BindingFlags.Instance Or BindingFlags.Static Or BindingFlags.NonPublic
+
+    Private Shared Function GetValue(form As Form1, name As String) As Object
+        Dim field = GetType(Form1).GetField(name, Flags)
+        If field IsNot Nothing Then Return field.GetValue(form)
+        Return GetType(Form1).GetProperty(name, Flags).GetValue(form)
+    End Function
+
+    Private Shared Function Run(form As Form1, name As String, ParamArray args As Object()) As Object
+        Return GetType(Form1).GetMethod(name, Flags).Invoke(form, args)
+    End Function
+
+    ' The window with path open; every message box on the way (a recovery offer) is cancelled.
+    Private Shared Function OpenWindow(path As String) As Form1
+        Dim form As New Form1()
+        Using timer As New Timer With {.Interval = 100}
+            AddHandler timer.Tick, Sub()
+                                       For Each box In Application.OpenForms.OfType(Of Form)().Where(Function(f) f.Modal AndAlso Not TypeOf f Is Form1).ToList()
+                                           box.DialogResult = DialogResult.Cancel
+                                       Next
+                                   End Sub
+            timer.Start()
+            form.Show()
+            Application.DoEvents()
+            Run(form, "OpenPdfFileCore", path)
+            Application.DoEvents()
+        End Using
+        Return form
+    End Function
+
+    ' A one-page PDF; extra writes more onto it through the writer (fields, annotations).
+    Private Shared Function MakePdf(Optional extra As Action(Of PdfWriter) = Nothing) As String
+        Dim path = IO.Path.Combine(IO.Path.GetTempPath(), "tortenix_v3_" & Guid.NewGuid().ToString("N") & ".pdf")
+        Using stream As New FileStream(path, FileMode.Create)
+            Dim doc As New PdfDocument(iTextSharp.text.PageSize.A4)
+            Dim writer = PdfWriter.GetInstance(doc, stream)
+            doc.Open()
+            doc.Add(New iTextSharp.text.Paragraph("Page one"))
+            extra?.Invoke(writer)
+            doc.Close()
+        End Using
+        Return path
+    End Function
+
+    <Fact>
+    Public Sub UndoOfRotatePageTurnsThePageBack()
+        Dim form = OpenWindow(MakePdf())
+        Try
+            form.tsbRotate.PerformClick()
+            Using reader As New PdfReader(CStr(Run(form, "GetActivePdfPath")))
+                Assert.Equal(90, reader.GetPageRotation(1))
+            End Using
+            form.tsbUndo.PerformClick()
+            Using reader As New PdfReader(CStr(Run(form, "GetActivePdfPath")))
+                Assert.Equal(0, reader.GetPageRotation(1))
+            End Using
+        Finally
+            form.Dispose()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub CtrlShortcutShownInTheViewMenuZooms()
+        Dim form = OpenWindow(MakePdf())
+        Try
+            Dim args As Object() = {New Message(), Keys.Control Or Keys.D1}
+            Assert.True(CBool(Run(form, "ProcessCmdKey", args)))
+            Assert.Equal("100%", form.tslblZoom.Text)
+        Finally
+            form.Dispose()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub PdfWithACommentOpens()
+        Dim path = MakePdf(Sub(writer)
+                               Dim note = PdfAnnotation.CreateText(writer, New iTextSharp.text.Rectangle(100, 700, 120, 720), "Alice", "Check this", False, "Comment")
+                               writer.AddAnnotation(note)
+                           End Sub)
+        Dim form = OpenWindow(path)
+        Try
+            Assert.Equal(1, DirectCast(GetValue(form, "continuousViewer"), ContinuousPdfViewer).PageCount)
+            Assert.StartsWith(IO.Path.GetFileName(path), form.Text)
+        Finally
+            form.Dispose()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub FilledFormFieldIsDrawnOnThePage()
+        Dim path = MakePdf(Sub(writer)
+                               Dim field As New TextField(writer, New iTextSharp.text.Rectangle(100, 700, 300, 730), "name") With {.Text = "WWWW", .FontSize = 20}
+                               writer.AddAnnotation(field.GetTextField())
+                           End Sub)
+        Using renderer As New PdfiumRenderer()
+            Assert.True(renderer.Open(path))
+            Using page = renderer.RenderPage(0, 1.0F)
+                ' The field spans x 100..300 and, from the top, y 112..142.
+                Dim dark = 0
+                For x = 100 To 299
+                    For y = 112 To 141
+                        If page.GetPixel(x, y).GetBrightness() < 0.5F Then dark += 1
+                    Next
+                Next
+                Assert.True(dark > 50, "field value not drawn")
+            End Using
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub PageSelectionDialogFitsItsContent()
+        Using dlg As New PageSelectionForm("Delete Pages", "Delete", 3, 1, Nothing, False, "Language", {"English", "Dutch"}, 0)
+            dlg.Show()
+            Application.DoEvents()
+            Assert.True(dlg.Height < 500, "dialog height " & dlg.Height)
+        End Using
+    End Sub
+
+End Class
