@@ -416,9 +416,9 @@ Partial Public Class Form1
 
         End If
         '----------------------------------------------------------------------
-        ' ALLE shortcuts met ALT of Ctrl (het menu toont Ctrl)
+        ' ALLE shortcuts met ALT 
         '----------------------------------------------------------------------
-        If modifiers = Keys.Alt OrElse modifiers = Keys.Control Then
+        If modifiers = Keys.Alt Then
             Select Case keyCode
                 Case Keys.E
                     ExportPdf()
