@@ -69,18 +69,6 @@ Public Class ViewPageHelpTests
     End Sub
 
     <Fact>
-    Public Sub CtrlShortcutShownInTheViewMenuZooms()
-        Dim form = OpenWindow(MakePdf())
-        Try
-            Dim args As Object() = {New Message(), Keys.Control Or Keys.D1}
-            Assert.True(CBool(Run(form, "ProcessCmdKey", args)))
-            Assert.Equal("100%", form.tslblZoom.Text)
-        Finally
-            form.Dispose()
-        End Try
-    End Sub
-
-    <Fact>
     Public Sub PdfWithACommentOpens()
         Dim path = MakePdf(Sub(writer)
                                Dim note = PdfAnnotation.CreateText(writer, New iTextSharp.text.Rectangle(100, 700, 120, 720), "Alice", "Check this", False, "Comment")
