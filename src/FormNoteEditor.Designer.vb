@@ -278,6 +278,7 @@ Partial Class FormNoteEditor
         AutoScaleDimensions = New SizeF(17F, 41F)
         AutoScaleMode = AutoScaleMode.Font
         ClientSize = New Size(1906, 745)
+        ShowInTaskbar = False
         Controls.Add(Label7)
         Controls.Add(Label6)
         Controls.Add(Label5)
