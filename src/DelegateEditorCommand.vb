@@ -9,7 +9,7 @@ Public Class DelegateEditorCommand
     Private ReadOnly _undoAction As Action
     Private ReadOnly _redoAction As Action
 
-    Public Sub New(description As String, undoAction As Action, redoAction As Action)
+    Public Sub New(description As String, redoAction As Action, undoAction As Action)
         _description = description
         _undoAction = undoAction
         _redoAction = redoAction
@@ -44,19 +44,19 @@ Public Class DelegateCommand
     Public Delegate Sub ExecuteDelegate()
 
     Public Sub New(undoAction As ExecuteDelegate, redoAction As ExecuteDelegate)
-        MyBase.New("", AddressOf undoAction.Invoke, AddressOf redoAction.Invoke)
+        MyBase.New("", AddressOf redoAction.Invoke, AddressOf undoAction.Invoke)
     End Sub
 
     Public Sub New(commands As List(Of DelegateCommand))
         MyBase.New("",
                    Sub()
-                       For i = commands.Count - 1 To 0 Step -1
-                           commands(i).Undo()
+                       For Each part As DelegateCommand In commands
+                           part.Redo()
                        Next
                    End Sub,
                    Sub()
-                       For Each part As DelegateCommand In commands
-                           part.Redo()
+                       For i = commands.Count - 1 To 0 Step -1
+                           commands(i).Undo()
                        Next
                    End Sub)
     End Sub

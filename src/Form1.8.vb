@@ -277,8 +277,8 @@ Partial Public Class Form1
                 ' lookup keeps a redo from adding it twice.
                 undoRedoManager.Push(New DelegateEditorCommand(
                     Localization.Pick("Add " & TextMarkupObject.DisplayName(kind).ToLowerInvariant(), TextMarkupObject.DisplayName(kind) & " toevoegen"),
-                    Sub() RemoveMarkupInternal(markup),
-                    Sub() AddMarkupInternal(markup)))
+                    Sub() AddMarkupInternal(markup),
+                    Sub() RemoveMarkupInternal(markup)))
             End If
         End If
     End Sub
@@ -351,12 +351,12 @@ Partial Public Class Form1
             undoRedoManager.Push(New DelegateEditorCommand(
                 Localization.Tr("Change color"),
                 Sub()
-                    markup.MarkupColor = oldColor
+                    markup.MarkupColor = newColor
                     continuousViewer?.RefreshEditorObjects(markup.PageIndex)
                     UpdatePropertiesPanel()
                 End Sub,
                 Sub()
-                    markup.MarkupColor = newColor
+                    markup.MarkupColor = oldColor
                     continuousViewer?.RefreshEditorObjects(markup.PageIndex)
                     UpdatePropertiesPanel()
                 End Sub))
@@ -373,8 +373,8 @@ Partial Public Class Form1
             If undoRedoManager IsNot Nothing Then
                 undoRedoManager.Push(New DelegateEditorCommand(
                     Localization.Pick("Delete " & TextMarkupObject.DisplayName(markup.Kind).ToLowerInvariant(), TextMarkupObject.DisplayName(markup.Kind) & " verwijderen"),
-                    Sub() AddMarkupInternal(markup),
-                    Sub() RemoveMarkupInternal(markup)))
+                    Sub() RemoveMarkupInternal(markup),
+                    Sub() AddMarkupInternal(markup)))
             End If
         End If
     End Sub

@@ -1,0 +1,38 @@
+Imports System.Reflection
+Imports System.Windows.Forms
+
+' Annotation and measure jobs of the main window, run by use. Needs a screen (Xvfb under Mono).
+Public Class AnnotationToolTests
+
+    Private Const Flags As BindingFlags = BindingFlags.Instance Or BindingFlags.Static Or BindingFlags.NonPublic
+
+    Private Shared Function GetValue(form As Form1, name As String) As Object
+        Return GetType(Form1).GetField(name, Flags).GetValue(form)
+    End Function
+
+    Private Shared Function Run(form As Form1, name As String, ParamArray args As Object()) As Object
+        Return GetType(Form1).GetMethod(name, Flags).Invoke(form, args)
+    End Function
+
+    <Fact>
+    Public Sub UndoOfAnAddedMeasureRemovesItAndRedoBringsItBack()
+        Dim form As New Form1()
+        Try
+            form.Show()
+            Application.DoEvents()
+            Dim manager = DirectCast(GetValue(form, "editorManager"), EditorDocumentManager)
+            manager.Document.Pages.Add(New EditorPage With {.PageIndex = 0, .Width = 595, .Height = 842})
+
+            Run(form, "CreateMeasure", 0, "Length", New List(Of PointF) From {New PointF(10, 10), New PointF(110, 10)})
+            Assert.Single(manager.Document.Pages(0).Objects.OfType(Of MeasureObject)())
+
+            form.tsbUndo.PerformClick()
+            Assert.Empty(manager.Document.Pages(0).Objects.OfType(Of MeasureObject)())
+            form.tsbRedo.PerformClick()
+            Assert.Single(manager.Document.Pages(0).Objects.OfType(Of MeasureObject)())
+        Finally
+            form.Dispose()
+        End Try
+    End Sub
+
+End Class
