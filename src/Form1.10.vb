@@ -77,8 +77,10 @@ Partial Public Class Form1
         ' Items are cloned on insert, so the stored before and after lists never reach a page.
         ' They stay unchanged for any number of undo and redo runs.
         Dim apply As Action(Of List(Of PageScaleObject), List(Of DimensionObject), List(Of MeasureObject)) = Sub(scaleState, dimensionState, measureState)
-                For Each page In editorManager.Document.Pages
-                    page.Objects.RemoveAll(Function(x) TypeOf x Is PageScaleObject OrElse TypeOf x Is DimensionObject OrElse TypeOf x Is MeasureObject)
+                ' Only the target pages lose their scale, and only the dimensions and measures the
+                ' state holds are replaced; every other object stays.
+                For Each page In editorManager.Document.Pages.Where(Function(x) pageIndexes.Contains(x.PageIndex))
+                    page.Objects.RemoveAll(Function(x) TypeOf x Is PageScaleObject OrElse dimensionState.Any(Function(d) d.Id = x.Id) OrElse measureState.Any(Function(m) m.Id = x.Id))
                 Next
                 For Each item In scaleState
                     Dim page = editorManager.Document.GetPage(item.PageIndex)
@@ -97,6 +99,9 @@ Partial Public Class Form1
                     If page IsNot Nothing Then
                         page.Objects.Add(item.Clone())
                     End If
+                Next
+                For Each index In pageIndexes
+                    continuousViewer?.RefreshEditorObjects(index)
                 Next
             End Sub
 

@@ -35,4 +35,23 @@ Public Class AnnotationToolTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub CalibratingOnePageKeepsTheMeasuresOfOtherPages()
+        Dim form As New Form1()
+        Try
+            form.Show()
+            Application.DoEvents()
+            Dim manager = DirectCast(GetValue(form, "editorManager"), EditorDocumentManager)
+            manager.Document.Pages.Add(New EditorPage With {.PageIndex = 0, .Width = 595, .Height = 842})
+            manager.Document.Pages.Add(New EditorPage With {.PageIndex = 1, .Width = 595, .Height = 842})
+            Run(form, "CreateMeasure", 0, "Length", New List(Of PointF) From {New PointF(10, 10), New PointF(110, 10)})
+
+            Run(form, "ApplyPageScale", 1, 30.0F, "mm", False, False)
+            Assert.Single(manager.Document.Pages(0).Objects.OfType(Of MeasureObject)())
+            Assert.Single(manager.Document.Pages(1).Objects.OfType(Of PageScaleObject)())
+        Finally
+            form.Dispose()
+        End Try
+    End Sub
+
 End Class
