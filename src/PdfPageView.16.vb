@@ -615,10 +615,12 @@ Partial Public Class PdfPageView
 
         Dim editItem As New ToolStripMenuItem(Localization.Tr("Edit"))
         AddHandler editItem.Click, Sub()
+                                       RaiseEvent NoteDoubleClicked(note)
                                    End Sub
 
         Dim deleteItem As New ToolStripMenuItem(Localization.Tr("Delete"))
         AddHandler deleteItem.Click, Sub()
+                                        RaiseEvent DeleteNoteRequested(note)
                                     End Sub
 
         contextMenu.Items.Add(editItem)
