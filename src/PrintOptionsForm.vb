@@ -219,12 +219,14 @@ Public Partial Class PrintOptionsForm
 
         ' ── 7. TableLayoutPanel "Pages" ──────────────────────────────────────────
         ' Coluna 0 = rádio, Coluna 1 = workspace (txtPages ou label de dica).
+        ' Docked at the top, not filling: Mono sizes an AutoSize GroupBox from a filling child's
+        ' own bounds, and the two then grow each other off the screen.
         Dim pagesTable As New TableLayoutPanel() With {
             .ColumnCount = 2,
             .RowCount = 4,
             .AutoSize = True,
             .AutoSizeMode = AutoSizeMode.GrowAndShrink,
-            .Dock = DockStyle.Fill,
+            .Dock = DockStyle.Top,
             .Margin = Padding.Empty,
             .Padding = Padding.Empty
         }
@@ -265,7 +267,7 @@ Public Partial Class PrintOptionsForm
             .RowCount = 1,
             .AutoSize = True,
             .AutoSizeMode = AutoSizeMode.GrowAndShrink,
-            .Dock = DockStyle.Fill,
+            .Dock = DockStyle.Top,
             .Margin = Padding.Empty,
             .Padding = Padding.Empty
         }
