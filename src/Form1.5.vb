@@ -450,12 +450,15 @@ Partial Public Class Form1
             workingPdfPath = workingCopy
 
             ResetFormFields()
+            ' The tool goes back to Select before the new file's restrictions apply, so opening
+            ' a read-only PDF does not ask for its permissions password.
+            documentSecurity = Nothing
+            SetEditorTool(EditorTool.Select, False)
             documentSecurity = openSecurity
             UpdateSecurityUi()
             ' For secured files, the security message replaces any message from the file check.
             If openSecurity IsNot Nothing Then openMessage = GetSecurityOpenMessage()
             structuralDocumentModified = False
-            SetEditorTool(EditorTool.Select, False)
             currentFilePath = filePath
             currentPageIndex = 0
             ' untitledDocument takes over openingUntitled as it was set before this call.
