@@ -128,9 +128,10 @@ Partial Public Class PageSelectionForm
                                        txtPages.SelectAll()
                                    End Sub
 
+        ' Tables in the AutoSize group boxes dock at the top: filling, Mono grows box and table without end.
         Dim pagesTable As New TableLayoutPanel() With {
             .ColumnCount = 2, .RowCount = 4, .AutoSize = True, .AutoSizeMode = AutoSizeMode.GrowAndShrink,
-            .Dock = DockStyle.Fill, .Margin = Padding.Empty, .Padding = Padding.Empty
+            .Dock = DockStyle.Top, .Margin = Padding.Empty, .Padding = Padding.Empty
         }
         pagesTable.ColumnStyles.Add(New ColumnStyle(SizeType.AutoSize))
         pagesTable.ColumnStyles.Add(New ColumnStyle(SizeType.AutoSize))
@@ -195,7 +196,7 @@ Partial Public Class PageSelectionForm
             }
             Dim imgTable As New TableLayoutPanel() With {
                 .ColumnCount = 2, .RowCount = 2, .AutoSize = True, .AutoSizeMode = AutoSizeMode.GrowAndShrink,
-                .Dock = DockStyle.Fill, .Margin = Padding.Empty, .Padding = Padding.Empty
+                .Dock = DockStyle.Top, .Margin = Padding.Empty, .Padding = Padding.Empty
             }
             imgTable.ColumnStyles.Add(New ColumnStyle(SizeType.AutoSize))
             imgTable.ColumnStyles.Add(New ColumnStyle(SizeType.AutoSize))
@@ -221,7 +222,7 @@ Partial Public Class PageSelectionForm
                 .FlowDirection = FlowDirection.TopDown,
                 .AutoSize = True, .AutoSizeMode = AutoSizeMode.GrowAndShrink,
                 .WrapContents = False,
-                .Dock = DockStyle.Fill,
+                .Dock = DockStyle.Top,
                 .Margin = Padding.Empty
             }
             For Each rbc As RadioButton In _choiceButtons

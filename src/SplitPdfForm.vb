@@ -98,9 +98,10 @@ Partial Public Class SplitPdfForm
         everyNRow.Controls.Add(nudPagesPerFile)
         everyNRow.Controls.Add(lblPerFile)
 
+        ' Docked at the top: filling its AutoSize group box, Mono grows box and table without end.
         Dim radioGrid As New TableLayoutPanel() With {
             .ColumnCount = 2, .RowCount = 4, .AutoSize = True, .AutoSizeMode = AutoSizeMode.GrowAndShrink,
-            .Dock = DockStyle.Fill, .Margin = Padding.Empty, .Padding = Padding.Empty
+            .Dock = DockStyle.Top, .Margin = Padding.Empty, .Padding = Padding.Empty
         }
         radioGrid.ColumnStyles.Add(New ColumnStyle(SizeType.AutoSize))
         radioGrid.ColumnStyles.Add(New ColumnStyle(SizeType.AutoSize))
