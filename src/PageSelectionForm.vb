@@ -128,10 +128,10 @@ Partial Public Class PageSelectionForm
                                        txtPages.SelectAll()
                                    End Sub
 
-        ' Tables in the AutoSize group boxes dock at the top: filling, Mono grows box and table without end.
+        ' The group boxes' contents are placed, not docked: filling, Mono grows box and table without end.
         Dim pagesTable As New TableLayoutPanel() With {
             .ColumnCount = 2, .RowCount = 4, .AutoSize = True, .AutoSizeMode = AutoSizeMode.GrowAndShrink,
-            .Dock = DockStyle.Top, .Margin = Padding.Empty, .Padding = Padding.Empty
+            .Margin = Padding.Empty, .Padding = Padding.Empty
         }
         pagesTable.ColumnStyles.Add(New ColumnStyle(SizeType.AutoSize))
         pagesTable.ColumnStyles.Add(New ColumnStyle(SizeType.AutoSize))
@@ -151,6 +151,7 @@ Partial Public Class PageSelectionForm
             .Margin = New Padding(gap),
             .Dock = DockStyle.Fill
         }
+        pagesTable.Location = pagesGroup.DisplayRectangle.Location
         pagesGroup.Controls.Add(pagesTable)
 
         Dim settingsPanel As New TableLayoutPanel() With {
@@ -196,7 +197,7 @@ Partial Public Class PageSelectionForm
             }
             Dim imgTable As New TableLayoutPanel() With {
                 .ColumnCount = 2, .RowCount = 2, .AutoSize = True, .AutoSizeMode = AutoSizeMode.GrowAndShrink,
-                .Dock = DockStyle.Top, .Margin = Padding.Empty, .Padding = Padding.Empty
+                .Margin = Padding.Empty, .Padding = Padding.Empty
             }
             imgTable.ColumnStyles.Add(New ColumnStyle(SizeType.AutoSize))
             imgTable.ColumnStyles.Add(New ColumnStyle(SizeType.AutoSize))
@@ -212,6 +213,7 @@ Partial Public Class PageSelectionForm
                 .Margin = New Padding(gap),
                 .Dock = DockStyle.Fill
             }
+            imgTable.Location = imgGroup.DisplayRectangle.Location
             imgGroup.Controls.Add(imgTable)
             settingsPanel.Controls.Add(imgGroup, 0, 1)
         End If
@@ -222,7 +224,6 @@ Partial Public Class PageSelectionForm
                 .FlowDirection = FlowDirection.TopDown,
                 .AutoSize = True, .AutoSizeMode = AutoSizeMode.GrowAndShrink,
                 .WrapContents = False,
-                .Dock = DockStyle.Top,
                 .Margin = Padding.Empty
             }
             For Each rbc As RadioButton In _choiceButtons
@@ -236,6 +237,7 @@ Partial Public Class PageSelectionForm
                 .Margin = New Padding(gap),
                 .Dock = DockStyle.Fill
             }
+            cbFlow.Location = choiceGroup.DisplayRectangle.Location
             choiceGroup.Controls.Add(cbFlow)
             settingsPanel.Controls.Add(choiceGroup, 0, 1)
         End If

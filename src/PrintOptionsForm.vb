@@ -219,14 +219,13 @@ Public Partial Class PrintOptionsForm
 
         ' ── 7. TableLayoutPanel "Pages" ──────────────────────────────────────────
         ' Coluna 0 = rádio, Coluna 1 = workspace (txtPages ou label de dica).
-        ' Docked at the top, not filling: Mono sizes an AutoSize GroupBox from a filling child's
-        ' own bounds, and the two then grow each other off the screen.
+        ' Placed in the group box rather than docked: Mono sizes an AutoSize GroupBox from a
+        ' filling child's own bounds, and the two then grow each other off the screen.
         Dim pagesTable As New TableLayoutPanel() With {
             .ColumnCount = 2,
             .RowCount = 4,
             .AutoSize = True,
             .AutoSizeMode = AutoSizeMode.GrowAndShrink,
-            .Dock = DockStyle.Top,
             .Margin = Padding.Empty,
             .Padding = Padding.Empty
         }
@@ -259,6 +258,7 @@ Public Partial Class PrintOptionsForm
         grpPages.Padding = New Padding(spacing * 2)
         grpPages.Margin = New Padding(spacing)
         grpPages.Dock = DockStyle.Fill
+        pagesTable.Location = grpPages.DisplayRectangle.Location
         grpPages.Controls.Add(pagesTable)
 
         ' ── 8. TableLayoutPanel "Copies" ─────────────────────────────────────────
@@ -267,7 +267,6 @@ Public Partial Class PrintOptionsForm
             .RowCount = 1,
             .AutoSize = True,
             .AutoSizeMode = AutoSizeMode.GrowAndShrink,
-            .Dock = DockStyle.Top,
             .Margin = Padding.Empty,
             .Padding = Padding.Empty
         }
@@ -283,6 +282,7 @@ Public Partial Class PrintOptionsForm
         grpCopies.Padding = New Padding(spacing * 2)
         grpCopies.Margin = New Padding(spacing)
         grpCopies.Dock = DockStyle.Fill
+        copiesTable.Location = grpCopies.DisplayRectangle.Location
         grpCopies.Controls.Add(copiesTable)
 
         ' ── 9. Área de conteúdo ──────────────────────────────────────────────────

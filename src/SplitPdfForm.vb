@@ -98,10 +98,10 @@ Partial Public Class SplitPdfForm
         everyNRow.Controls.Add(nudPagesPerFile)
         everyNRow.Controls.Add(lblPerFile)
 
-        ' Docked at the top: filling its AutoSize group box, Mono grows box and table without end.
+        ' Placed, not docked: filling its AutoSize group box, Mono grows box and table without end.
         Dim radioGrid As New TableLayoutPanel() With {
             .ColumnCount = 2, .RowCount = 4, .AutoSize = True, .AutoSizeMode = AutoSizeMode.GrowAndShrink,
-            .Dock = DockStyle.Top, .Margin = Padding.Empty, .Padding = Padding.Empty
+            .Margin = Padding.Empty, .Padding = Padding.Empty
         }
         radioGrid.ColumnStyles.Add(New ColumnStyle(SizeType.AutoSize))
         radioGrid.ColumnStyles.Add(New ColumnStyle(SizeType.AutoSize))
@@ -120,6 +120,7 @@ Partial Public Class SplitPdfForm
             .Text = Localization.Tr("Split into"), .AutoSize = True, .AutoSizeMode = AutoSizeMode.GrowAndShrink,
             .Padding = New Padding(gap * 2), .Margin = New Padding(gap), .Dock = DockStyle.Fill
         }
+        radioGrid.Location = groupPanel.DisplayRectangle.Location
         groupPanel.Controls.Add(radioGrid)
 
         Dim contentPanel As New TableLayoutPanel() With {
