@@ -371,9 +371,10 @@ Partial Public Class Form1
 
         For Each filePath As String In selectedFiles
             Dim p As String = ""
-            ' Every file is checked before asking where to save. The first problem cancels the
-            ' whole combine.
-            Dim problem As String = PdfFileCheck.GetOpenProblem(filePath, p)
+            ' Every file is checked, as the file that will be read (the open protected document
+            ' reads as its working copy), before asking where to save. The first problem cancels
+            ' the whole combine.
+            Dim problem As String = PdfFileCheck.GetOpenProblem(GetReadablePathForCombine(filePath), p)
             If problem <> "" Then
                 MessageBox.Show(Me, Path.GetFileName(filePath) & Environment.NewLine &
                                        Environment.NewLine & problem, Tr("Combine PDFs"),
