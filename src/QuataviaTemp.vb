@@ -105,8 +105,9 @@ Friend Module QuataviaTemp
             Using proc = Process.GetProcessById(pid)
                 Try
                     ' If the pid now belongs to a different process, its start ticks differ and
-                    ' the folder counts as dead.
-                    Return proc.StartTime.Ticks = ticks
+                    ' the folder counts as dead. Within a second counts as the same start: Mono
+                    ' gives each process a slightly different start time for the same process.
+                    Return Math.Abs(proc.StartTime.Ticks - ticks) < TimeSpan.TicksPerSecond
                 Catch
                     ' StartTime may be unavailable — assume still running
                     Return True
