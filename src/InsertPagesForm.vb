@@ -107,7 +107,6 @@ Public Class InsertPagesForm
         .RowCount = 4,
         .AutoSize = True,
         .AutoSizeMode = AutoSizeMode.GrowAndShrink,
-        .Dock = DockStyle.Fill,
         .Margin = Padding.Empty,
         .Padding = Padding.Empty
     }
@@ -141,13 +140,15 @@ Public Class InsertPagesForm
         AddHandler rbFromPdf.CheckedChanged, Sub() hintLabel.Enabled = rbFromPdf.Checked
         hintLabel.Enabled = rbFromPdf.Checked
 
-        ' Put the table inside the source group with a comfortable inset
+        ' Put the table inside the source group with a comfortable inset. It is placed, not
+        ' docked: filling its AutoSize group box, Mono grows box and table without end.
         grpSource.Text = Tr("Source")
         grpSource.AutoSize = True
         grpSource.AutoSizeMode = AutoSizeMode.GrowAndShrink
         grpSource.Padding = New Padding(m * 2)
         grpSource.Margin = New Padding(m)
         grpSource.Dock = DockStyle.Fill
+        sourceTable.Location = grpSource.DisplayRectangle.Location
         grpSource.Controls.Add(sourceTable)
 
         ' ----- Layout of the position group -----
@@ -156,7 +157,6 @@ Public Class InsertPagesForm
         .RowCount = 3,
         .AutoSize = True,
         .AutoSizeMode = AutoSizeMode.GrowAndShrink,
-        .Dock = DockStyle.Fill,
         .Margin = Padding.Empty,
         .Padding = Padding.Empty
     }
@@ -179,6 +179,7 @@ Public Class InsertPagesForm
         grpPosition.Padding = New Padding(m * 2)
         grpPosition.Margin = New Padding(m)
         grpPosition.Dock = DockStyle.Fill
+        positionTable.Location = grpPosition.DisplayRectangle.Location
         grpPosition.Controls.Add(positionTable)
 
         ' ----- Assemble the form: groups stacked, then a flat footer with Insert and Cancel -----

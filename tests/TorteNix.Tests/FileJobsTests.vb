@@ -22,7 +22,7 @@ Public Class FileJobsTests
     Public Sub PrintAndPageDialogsFitOnTheScreen()
         For Each dialog As Form In New Form() {New PrintOptionsForm(17, 1),
                                                 New PageSelectionForm("Export Pages as Images", "Export...", 17, 1, Nothing, True),
-                                                New SplitPdfForm(17)}
+                                                New SplitPdfForm(17), New InsertPagesForm(17, 1)}
             Using dialog
                 dialog.Show()
                 Application.DoEvents()
