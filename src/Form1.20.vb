@@ -10,7 +10,8 @@ Partial Public Class Form1
     ' de doorlopende paginaweergave
     ' het bestandspad van het openstaande document
     ' alle rechten: geen rechten weggenomen
-    Private Shared ReadOnly ALL_PDF_PERMISSIONS As Integer
+    Private Shared ReadOnly ALL_PDF_PERMISSIONS As Integer = PdfWriter.ALLOW_PRINTING Or PdfWriter.ALLOW_MODIFY_CONTENTS Or PdfWriter.ALLOW_COPY Or PdfWriter.ALLOW_MODIFY_ANNOTATIONS Or
+        PdfWriter.ALLOW_FILL_IN Or PdfWriter.ALLOW_SCREENREADERS Or PdfWriter.ALLOW_ASSEMBLY Or PdfWriter.ALLOW_DEGRADED_PRINTING
 
 
 #Region "Tekst zoeken"

@@ -1,4 +1,6 @@
+Imports System.Reflection
 Imports System.Windows.Forms
+Imports iTextSharp.text.pdf
 
 ' Faults found by using the File menu jobs under Mono. Needs a screen (Xvfb under Mono).
 Public Class FileJobsTests
@@ -30,6 +32,38 @@ Public Class FileJobsTests
                 Assert.InRange(dialog.Width, 250, 800)
             End Using
         Next
+    End Sub
+
+    <Fact>
+    Public Sub PasswordProtectionKeepsEveryPermission()
+        ' Protect with Password: one password for opening and for the permissions, nothing taken away.
+        Dim folder = Path.Combine(Path.GetTempPath(), "tortenix_filejobs_" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(folder)
+        Try
+            Dim source = Path.Combine(folder, "source.pdf")
+            PdfBuilder.Build(New NewPdfSettings With {.PageCount = 1}, source)
+            Dim flags = BindingFlags.Instance Or BindingFlags.NonPublic
+            Using form As New Form1()
+                Dim security = Activator.CreateInstance(GetType(Form1).GetNestedType("PdfSecurityState", BindingFlags.NonPublic), True)
+                security.UserPassword = "pw"
+                security.OwnerPassword = "pw"
+                GetType(Form1).GetField("documentSecurity", flags).SetValue(form, security)
+                Dim reader As New PdfReader(source)
+                Using output As New FileStream(Path.Combine(folder, "protected.pdf"), FileMode.Create)
+                    Dim stamper As New PdfStamper(reader, output)
+                    GetType(Form1).GetMethod("ApplySecurityToStamper", flags).Invoke(form, {stamper})
+                    stamper.Close()
+                End Using
+                reader.Close()
+            End Using
+            Dim protectedReader As New PdfReader(Path.Combine(folder, "protected.pdf"), Text.Encoding.ASCII.GetBytes("pw"))
+            Assert.True(protectedReader.IsEncrypted())
+            Assert.Equal(PdfWriter.ALLOW_PRINTING Or PdfWriter.ALLOW_COPY Or PdfWriter.ALLOW_MODIFY_CONTENTS,
+                         protectedReader.Permissions And (PdfWriter.ALLOW_PRINTING Or PdfWriter.ALLOW_COPY Or PdfWriter.ALLOW_MODIFY_CONTENTS))
+            protectedReader.Close()
+        Finally
+            Directory.Delete(folder, True)
+        End Try
     End Sub
 
 End Class
