@@ -627,7 +627,7 @@ Partial Public Class Form1
         Dim fileName = System.IO.Path.GetFileName(filePath)
         Dim parentDir = System.IO.Path.GetFileName(System.IO.Path.GetDirectoryName(filePath))
         Dim root = System.IO.Path.GetPathRoot(filePath)
-        Return root & "..." & "\"c & parentDir & "\"c & fileName
+        Return root & "..." & System.IO.Path.DirectorySeparatorChar & parentDir & System.IO.Path.DirectorySeparatorChar & fileName
     End Function
 
 

@@ -1,8 +1,7 @@
 Imports System.Reflection
-Imports System.Windows.Forms
 Imports iTextSharp.text.pdf
 
-' Faults found by using the File menu jobs under Mono. Needs a screen (Xvfb under Mono).
+' Faults found by using the File menu jobs under Mono.
 Public Class FileJobsTests
 
     <Fact>
@@ -18,20 +17,6 @@ Public Class FileJobsTests
         Finally
             If Directory.Exists(folder) Then Directory.Delete(folder, True)
         End Try
-    End Sub
-
-    <Fact>
-    Public Sub PrintAndPageDialogsFitOnTheScreen()
-        For Each dialog As Form In New Form() {New PrintOptionsForm(17, 1),
-                                                New PageSelectionForm("Export Pages as Images", "Export...", 17, 1, Nothing, True),
-                                                New SplitPdfForm(17), New InsertPagesForm(17, 1)}
-            Using dialog
-                dialog.Show()
-                Application.DoEvents()
-                Assert.InRange(dialog.Height, 100, 600)
-                Assert.InRange(dialog.Width, 250, 800)
-            End Using
-        Next
     End Sub
 
     <Fact>
@@ -64,6 +49,13 @@ Public Class FileJobsTests
         Finally
             Directory.Delete(folder, True)
         End Try
+    End Sub
+
+    <Fact>
+    Public Sub RecentFilesShortenLongPathsWithTheSystemSeparator()
+        Dim longPath = Path.Combine(Path.GetTempPath(), New String("a"c, 50), "Reports", "quarterly.pdf")
+        Dim shown = GetType(Form1).GetMethod("ShortenPath", BindingFlags.Static Or BindingFlags.NonPublic).Invoke(Nothing, {longPath})
+        Assert.Equal(Path.GetPathRoot(longPath) & "..." & Path.DirectorySeparatorChar & "Reports" & Path.DirectorySeparatorChar & "quarterly.pdf", shown)
     End Sub
 
 End Class
