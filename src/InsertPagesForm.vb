@@ -140,14 +140,16 @@ Public Class InsertPagesForm
         AddHandler rbFromPdf.CheckedChanged, Sub() hintLabel.Enabled = rbFromPdf.Checked
         hintLabel.Enabled = rbFromPdf.Checked
 
-        ' Put the table inside the source group with a comfortable inset
+        ' Put the table inside the source group with a comfortable inset. It is placed, not
+        ' docked: filling its AutoSize group box, Mono grows box and table without end.
         grpSource.Text = Tr("Source")
         grpSource.AutoSize = True
         grpSource.AutoSizeMode = AutoSizeMode.GrowAndShrink
         grpSource.Padding = New Padding(m * 2)
         grpSource.Margin = New Padding(m)
         grpSource.Dock = DockStyle.Fill
-        grpSource.Controls.Add(sourceTable) : sourceTable.Location = grpSource.DisplayRectangle.Location
+        sourceTable.Location = grpSource.DisplayRectangle.Location
+        grpSource.Controls.Add(sourceTable)
 
         ' ----- Layout of the position group -----
         Dim positionTable As New TableLayoutPanel() With {
@@ -177,7 +179,8 @@ Public Class InsertPagesForm
         grpPosition.Padding = New Padding(m * 2)
         grpPosition.Margin = New Padding(m)
         grpPosition.Dock = DockStyle.Fill
-        grpPosition.Controls.Add(positionTable) : positionTable.Location = grpPosition.DisplayRectangle.Location
+        positionTable.Location = grpPosition.DisplayRectangle.Location
+        grpPosition.Controls.Add(positionTable)
 
         ' ----- Assemble the form: groups stacked, then a flat footer with Insert and Cancel -----
         Dim body As New TableLayoutPanel() With {

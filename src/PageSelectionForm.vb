@@ -128,6 +128,7 @@ Partial Public Class PageSelectionForm
                                        txtPages.SelectAll()
                                    End Sub
 
+        ' The group boxes' contents are placed, not docked: filling, Mono grows box and table without end.
         Dim pagesTable As New TableLayoutPanel() With {
             .ColumnCount = 2, .RowCount = 4, .AutoSize = True, .AutoSizeMode = AutoSizeMode.GrowAndShrink,
             .Margin = Padding.Empty, .Padding = Padding.Empty
@@ -150,7 +151,8 @@ Partial Public Class PageSelectionForm
             .Margin = New Padding(gap),
             .Dock = DockStyle.Fill
         }
-        pagesGroup.Controls.Add(pagesTable) : pagesTable.Location = pagesGroup.DisplayRectangle.Location
+        pagesTable.Location = pagesGroup.DisplayRectangle.Location
+        pagesGroup.Controls.Add(pagesTable)
 
         Dim settingsPanel As New TableLayoutPanel() With {
             .ColumnCount = 1, .RowCount = If(_showImageOptions OrElse _choices IsNot Nothing, 2, 1),
@@ -211,7 +213,8 @@ Partial Public Class PageSelectionForm
                 .Margin = New Padding(gap),
                 .Dock = DockStyle.Fill
             }
-            imgGroup.Controls.Add(imgTable) : imgTable.Location = imgGroup.DisplayRectangle.Location
+            imgTable.Location = imgGroup.DisplayRectangle.Location
+            imgGroup.Controls.Add(imgTable)
             settingsPanel.Controls.Add(imgGroup, 0, 1)
         End If
 
@@ -234,7 +237,8 @@ Partial Public Class PageSelectionForm
                 .Margin = New Padding(gap),
                 .Dock = DockStyle.Fill
             }
-            choiceGroup.Controls.Add(cbFlow) : cbFlow.Location = choiceGroup.DisplayRectangle.Location
+            cbFlow.Location = choiceGroup.DisplayRectangle.Location
+            choiceGroup.Controls.Add(cbFlow)
             settingsPanel.Controls.Add(choiceGroup, 0, 1)
         End If
 
