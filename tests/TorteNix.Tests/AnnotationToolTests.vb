@@ -4,16 +4,6 @@ Imports System.Windows.Forms
 ' Annotation and measure jobs of the main window, run by use. Needs a screen (Xvfb under Mono).
 Public Class AnnotationToolTests
 
-    Private Const Flags As BindingFlags = BindingFlags.Instance Or BindingFlags.Static Or BindingFlags.NonPublic
-
-    Private Shared Function GetValue(form As Form1, name As String) As Object
-        Return GetType(Form1).GetField(name, Flags).GetValue(form)
-    End Function
-
-    Private Shared Function Run(form As Form1, name As String, ParamArray args As Object()) As Object
-        Return GetType(Form1).GetMethod(name, Flags).Invoke(form, args)
-    End Function
-
     <Fact>
     Public Sub UndoOfAnAddedMeasureRemovesItAndRedoBringsItBack()
         Dim form As New Form1()

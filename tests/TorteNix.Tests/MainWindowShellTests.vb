@@ -5,18 +5,6 @@ Imports System.Windows.Forms
 ' language menu. Needs a screen (Xvfb under Mono).
 Public Class MainWindowShellTests
 
-    Private Const Flags As BindingFlags = BindingFlags.Instance Or BindingFlags.Static Or BindingFlags.NonPublic
-
-    Private Shared Function GetValue(form As Form1, name As String) As Object
-        Dim field = GetType(Form1).GetField(name, Flags)
-        If field IsNot Nothing Then Return field.GetValue(form)
-        Return GetType(Form1).GetProperty(name, Flags).GetValue(form)
-    End Function
-
-    Private Shared Sub Run(form As Form1, name As String, ParamArray args As Object())
-        GetType(Form1).GetMethod(name, Flags).Invoke(form, args)
-    End Sub
-
     ' The language is decided once per process; Nothing makes the next read decide it again, as at a start.
     Private Shared Sub SetLanguageCache(language As String)
         GetType(Localization).GetField("_language", BindingFlags.NonPublic Or BindingFlags.Static).SetValue(Nothing, language)

@@ -5,18 +5,6 @@ Imports System.Windows.Forms
 ' window reaches them. Needs a screen (Xvfb under Mono).
 Public Class MainWindowToolTests
 
-    Private Const Flags As BindingFlags = BindingFlags.Instance Or BindingFlags.Static Or BindingFlags.NonPublic
-
-    Private Shared Function GetValue(form As Form1, name As String) As Object
-        Dim field = GetType(Form1).GetField(name, Flags)
-        If field IsNot Nothing Then Return field.GetValue(form)
-        Return GetType(Form1).GetProperty(name, Flags).GetValue(form)
-    End Function
-
-    Private Shared Function Run(form As Form1, name As String, ParamArray args As Object()) As Object
-        Return GetType(Form1).GetMethod(name, Flags).Invoke(form, args)
-    End Function
-
     ' The window as Form1_Load builds it, with one empty page of its own.
     Private Shared Function OpenWindow() As Form1
         Dim form As New Form1()

@@ -43,7 +43,9 @@ Public Class PageViewTests
                 AddHandler viewer.RectangleSelected, Sub(r) selected = r
                 z = viewer.ZoomFactor
                 Dim onPage As New Point(CInt(200 * z), CInt((841.89F - 150) * z))
-                Dim inWindow = CType(pages(1), Control).PointToClient(pages(1).PointToScreen(onPage))
+                ' The page view's window covers only the visible part of the page, from its view offset on.
+                Dim offset = CType(GetType(PdfPageView).GetField("_viewOffset", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(pages(1)), Point)
+                Dim inWindow As New Point(onPage.X - offset.X, onPage.Y - offset.Y)
                 GetType(PdfPageView).GetMethod("OnMouseDown", BindingFlags.Instance Or BindingFlags.NonPublic).
                     Invoke(pages(1), {New MouseEventArgs(MouseButtons.Left, 1, inWindow.X, inWindow.Y, 0)})
                 Assert.Same(rect, selected)

@@ -7,18 +7,6 @@ Imports PdfDocument = iTextSharp.text.Document
 ' reaches them. Needs a screen (Xvfb under Mono).
 Public Class ViewPageHelpTests
 
-    Private Const Flags As BindingFlags = BindingFlags.Instance Or BindingFlags.Static Or BindingFlags.NonPublic
-
-    Private Shared Function GetValue(form As Form1, name As String) As Object
-        Dim field = GetType(Form1).GetField(name, Flags)
-        If field IsNot Nothing Then Return field.GetValue(form)
-        Return GetType(Form1).GetProperty(name, Flags).GetValue(form)
-    End Function
-
-    Private Shared Function Run(form As Form1, name As String, ParamArray args As Object()) As Object
-        Return GetType(Form1).GetMethod(name, Flags).Invoke(form, args)
-    End Function
-
     ' The window with path open; every message box on the way (a recovery offer) is cancelled.
     Private Shared Function OpenWindow(path As String) As Form1
         Dim form As New Form1()
