@@ -345,17 +345,17 @@ Partial Public Class Form1
         End Try
     End Function
 
-    Private Function AskOfficeOutputPath(title As String, filter As String, extension As String) As String
+    Private Function AskOfficeOutputPath(title As String, filter As String, extension As String, Optional nameSuffix As String = "") As String
         Using dlg As New SaveFileDialog()
             dlg.Title = title
             dlg.Filter = filter
             dlg.DefaultExt = extension
             dlg.AddExtension = True
             dlg.OverwritePrompt = True
-            ' The dialog suggests the current file's folder and name with the extension swapped,
-            ' and asks before overwriting.
+            ' The dialog suggests the current file's folder and name (plus nameSuffix) with the
+            ' extension swapped, and asks before overwriting.
             dlg.InitialDirectory = Path.GetDirectoryName(currentFilePath)
-            dlg.FileName = Path.GetFileNameWithoutExtension(currentFilePath) & "." & extension
+            dlg.FileName = Path.GetFileNameWithoutExtension(currentFilePath) & nameSuffix & "." & extension
             If dlg.ShowDialog(Me) <> DialogResult.OK Then Return Nothing
             Return dlg.FileName
         End Using

@@ -125,22 +125,14 @@ Partial Public Class Form1
     ''' <summary>Asks where an exported PDF goes; Nothing when cancelled or when the open file
     ''' was chosen.</summary>
     Private Function AskExportPdfPath(title As String, nameSuffix As String) As String
-        Using dlg As New SaveFileDialog()
-            dlg.Title = title
-            dlg.Filter = Localization.Tr("PDF Files (*.pdf)|*.pdf")
-            dlg.DefaultExt = "pdf"
-            dlg.AddExtension = True
-            dlg.OverwritePrompt = True
-            dlg.InitialDirectory = Path.GetDirectoryName(currentFilePath)
-            dlg.FileName = Path.GetFileNameWithoutExtension(currentFilePath) & nameSuffix & ".pdf"
-            If dlg.ShowDialog(Me) <> DialogResult.OK Then Return Nothing
-            If String.Equals(Path.GetFullPath(dlg.FileName), Path.GetFullPath(currentFilePath), StringComparison.OrdinalIgnoreCase) Then
-                MessageBox.Show(Me, Localization.Tr("The export may not overwrite the editable source file.") & Environment.NewLine & Environment.NewLine &
-                                Localization.Tr("Please choose a different file name."), title, MessageBoxButtons.OK, MessageBoxIcon.Warning)
-                Return Nothing
-            End If
-            Return dlg.FileName
-        End Using
+        Dim outputPath = AskOfficeOutputPath(title, Localization.Tr("PDF Files (*.pdf)|*.pdf"), "pdf", nameSuffix)
+        If outputPath Is Nothing Then Return Nothing
+        If String.Equals(Path.GetFullPath(outputPath), Path.GetFullPath(currentFilePath), StringComparison.OrdinalIgnoreCase) Then
+            MessageBox.Show(Me, Localization.Tr("The export may not overwrite the editable source file.") & Environment.NewLine & Environment.NewLine &
+                            Localization.Tr("Please choose a different file name."), title, MessageBoxButtons.OK, MessageBoxIcon.Warning)
+            Return Nothing
+        End If
+        Return outputPath
     End Function
 
     ''' <summary>File > Export: a PDF with the annotations drawn in, for sharing.</summary>
@@ -214,17 +206,9 @@ Partial Public Class Form1
         If pages Is Nothing Then Return
 
         Dim title = Localization.Tr("Export Pages as Images")
-        Dim basePath As String
-        Using dlg As New SaveFileDialog()
-            dlg.Title = title
-            dlg.Filter = If(imageFormat = "jpg", Localization.Tr("JPG image (*.jpg)|*.jpg"), Localization.Tr("PNG image (*.png)|*.png"))
-            dlg.DefaultExt = imageFormat
-            dlg.AddExtension = True
-            dlg.InitialDirectory = Path.GetDirectoryName(currentFilePath)
-            dlg.FileName = Path.GetFileNameWithoutExtension(currentFilePath) & "." & imageFormat
-            If dlg.ShowDialog(Me) <> DialogResult.OK Then Return
-            basePath = Path.Combine(Path.GetDirectoryName(dlg.FileName), Path.GetFileNameWithoutExtension(dlg.FileName))
-        End Using
+        Dim imagePath = AskOfficeOutputPath(title, If(imageFormat = "jpg", Localization.Tr("JPG image (*.jpg)|*.jpg"), Localization.Tr("PNG image (*.png)|*.png")), imageFormat)
+        If imagePath Is Nothing Then Return
+        Dim basePath = Path.Combine(Path.GetDirectoryName(imagePath), Path.GetFileNameWithoutExtension(imagePath))
 
         RunOfficeExport(title, Path.GetDirectoryName(basePath), Sub(renderer) WritePageImages(renderer, pages, dpi, imageFormat, basePath))
     End Sub
@@ -536,10 +520,8 @@ Partial Public Class Form1
                     g.InterpolationMode = Drawing2D.InterpolationMode.HighQualityBicubic
                     g.DrawImage(source, 0, 0, newWidth, newHeight)
                 End Using
-                Dim codec = ImageCodecInfo.GetImageEncoders().First(Function(c) c.FormatID = ImageFormat.Jpeg.Guid)
-                Using parameters As New EncoderParameters(1), ms As New MemoryStream()
-                    parameters.Param(0) = New EncoderParameter(Imaging.Encoder.Quality, quality)
-                    smaller.Save(ms, codec, parameters)
+                Using ms As New MemoryStream()
+                    PdfBuilder.SaveJpeg(smaller, ms, quality)
                     jpeg = ms.ToArray()
                 End Using
             End Using

@@ -27,16 +27,15 @@ Public Class FileJobsTests
         Try
             Dim source = Path.Combine(folder, "source.pdf")
             PdfBuilder.Build(New NewPdfSettings With {.PageCount = 1}, source)
-            Dim flags = BindingFlags.Instance Or BindingFlags.NonPublic
             Using form As New Form1()
                 Dim security = Activator.CreateInstance(GetType(Form1).GetNestedType("PdfSecurityState", BindingFlags.NonPublic), True)
                 security.UserPassword = "pw"
                 security.OwnerPassword = "pw"
-                GetType(Form1).GetField("documentSecurity", flags).SetValue(form, security)
+                GetType(Form1).GetField("documentSecurity", Flags).SetValue(form, security)
                 Dim reader As New PdfReader(source)
                 Using output As New FileStream(Path.Combine(folder, "protected.pdf"), FileMode.Create)
                     Dim stamper As New PdfStamper(reader, output)
-                    GetType(Form1).GetMethod("ApplySecurityToStamper", flags).Invoke(form, {stamper})
+                    Run(form, "ApplySecurityToStamper", stamper)
                     stamper.Close()
                 End Using
                 reader.Close()
@@ -54,7 +53,7 @@ Public Class FileJobsTests
     <Fact>
     Public Sub RecentFilesShortenLongPathsWithTheSystemSeparator()
         Dim longPath = Path.Combine(Path.GetTempPath(), New String("a"c, 50), "Reports", "quarterly.pdf")
-        Dim shown = GetType(Form1).GetMethod("ShortenPath", BindingFlags.Static Or BindingFlags.NonPublic).Invoke(Nothing, {longPath})
+        Dim shown = Run(Nothing, "ShortenPath", longPath)
         Assert.Equal(Path.GetPathRoot(longPath) & "..." & Path.DirectorySeparatorChar & "Reports" & Path.DirectorySeparatorChar & "quarterly.pdf", shown)
     End Sub
 

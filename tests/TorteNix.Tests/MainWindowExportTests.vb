@@ -30,8 +30,8 @@ Public Class MainWindowExportTests
             doc.Close()
         End Using
         form = New Form1()
-        CallForm("Form1_Load", form, EventArgs.Empty)
-        CallForm("OpenPdfFileCore", sourcePath)
+        Run(form, "Form1_Load", form, EventArgs.Empty)
+        Run(form, "OpenPdfFileCore", sourcePath)
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
@@ -42,17 +42,8 @@ Public Class MainWindowExportTests
         End Try
     End Sub
 
-    Private Function CallForm(name As String, ParamArray args As Object()) As Object
-        Dim method = GetType(Form1).GetMethod(name, BindingFlags.Instance Or BindingFlags.Static Or BindingFlags.NonPublic)
-        Return method.Invoke(If(method.IsStatic, Nothing, form), args)
-    End Function
-
-    Private Function FormField(name As String) As Object
-        Return GetType(Form1).GetField(name, BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(form)
-    End Function
-
     Private Function PageObjects(pageIndex As Integer) As List(Of EditorObject)
-        Return FormField("editorManager").Document.Pages(pageIndex).Objects
+        Return GetValue(form, "editorManager").Document.Pages(pageIndex).Objects
     End Function
 
     Private Shared Function OpenRenderer(path As String) As PdfiumRenderer
@@ -67,7 +58,7 @@ Public Class MainWindowExportTests
                                                 .LineColor = Color.Red, .LineWidth = 3, .FillEnabled = True, .FillColor = Color.Blue, .FillOpacity = 100}
         PageObjects(0).Add(rect)
         Dim output = Path.Combine(folder, "export.pdf")
-        CallForm("WriteExportPdf", output)
+        Run(form, "WriteExportPdf", output)
 
         Dim reader As New PdfReader(output)
         Dim annots = reader.GetPageN(1).GetAsArray(PdfName.Annots)
@@ -82,7 +73,7 @@ Public Class MainWindowExportTests
     <Fact>
     Public Sub ExportPagesWritesOnlyTheChosenPages()
         Dim output = Path.Combine(folder, "pages.pdf")
-        CallForm("WriteExportPages", New List(Of Integer) From {2}, output)
+        Run(form, "WriteExportPages", New List(Of Integer) From {2}, output)
         Dim reader As New PdfReader(output)
         Assert.Equal(1, reader.NumberOfPages)
         Assert.Equal(300.0F, reader.GetPageSize(1).Width)
@@ -92,7 +83,7 @@ Public Class MainWindowExportTests
     <Fact>
     Public Sub PageImagesHaveThePageAspectRatio()
         Using renderer = OpenRenderer(sourcePath)
-            Dim files As List(Of String) = CallForm("WritePageImages", renderer, New List(Of Integer) From {1, 2}, 72, "jpg", Path.Combine(folder, "img"))
+            Dim files As List(Of String) = Run(form, "WritePageImages", renderer, New List(Of Integer) From {1, 2}, 72, "jpg", Path.Combine(folder, "img"))
             Assert.Equal({"img_page_2.jpg", "img_page_3.jpg"}, files.Select(Function(f) Path.GetFileName(f)).ToArray())
             Using img = System.Drawing.Image.FromFile(files(1))
                 Assert.Equal(300.0 / 500.0, img.Width / CDbl(img.Height), 2)
@@ -101,12 +92,12 @@ Public Class MainWindowExportTests
     End Sub
 
     <Fact>
-    Public Sub WordExportsCarryThePageTextAndPptxOneSlidePerPage()
+    Public Sub WordExportsCarryThePageText()
         Dim flowing = Path.Combine(folder, "flowing.docx")
         Dim layout = Path.Combine(folder, "layout.docx")
         Using renderer = OpenRenderer(sourcePath)
-            CallForm("WriteFlowingDocx", flowing, renderer, New List(Of Integer) From {0, 1})
-            CallForm("WriteLayoutDocx", layout, renderer, New List(Of Integer) From {0}, True)
+            Run(form, "WriteFlowingDocx", flowing, renderer, New List(Of Integer) From {0, 1})
+            Run(form, "WriteLayoutDocx", layout, renderer, New List(Of Integer) From {0}, True)
         End Using
         For Each docx In {flowing, layout}
             Using zip = ZipFile.OpenRead(docx), reader As New StreamReader(zip.GetEntry("word/document.xml").Open())
@@ -121,7 +112,7 @@ Public Class MainWindowExportTests
         measure.Points.AddRange({New PointF(0, 0), New PointF(72, 0)})
         PageObjects(1).Add(measure)
         Dim csvPath = Path.Combine(folder, "q.csv")
-        CallForm("WriteQuantitiesCsv", CallForm("CreateQuantityRows"), csvPath)
+        Run(form, "WriteQuantitiesCsv", Run(form, "CreateQuantityRows"), csvPath)
         Dim lines = File.ReadAllLines(csvPath)
         Assert.Contains(lines, Function(l) l.StartsWith("""2""") AndAlso l.Contains("""Wall""") AndAlso l.Contains("""" & 25.4.ToString("F2") & """") AndAlso l.Contains("""mm"""))
     End Sub
@@ -132,7 +123,7 @@ Public Class MainWindowExportTests
         Dim reader As New PdfReader(sourcePath)
         Using fs As New FileStream(output, FileMode.Create)
             Dim stamper As New PdfStamper(reader, fs)
-            CallForm("WriteHeaderFooter", reader, stamper, New HeaderFooterSettings() With {.FooterCenter = "Page <<p>> of <<n>> <<f>>"}, "plan.pdf")
+            Run(form, "WriteHeaderFooter", reader, stamper, New HeaderFooterSettings() With {.FooterCenter = "Page <<p>> of <<n>> <<f>>"}, "plan.pdf")
             stamper.Close()
         End Using
         Dim result As New PdfReader(output)
@@ -144,16 +135,16 @@ Public Class MainWindowExportTests
     Public Sub PrintPreviewRendersEveryChosenPage()
         Using options As New PrintOptionsForm(3, 1), renderer = OpenRenderer(sourcePath)
             GetType(PrintOptionsForm).GetProperty("rbAllPages", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(options).Checked = True
-            GetType(Form1).GetField("printJobPages", BindingFlags.Instance Or BindingFlags.NonPublic).SetValue(form, CallForm("GetSelectedPrintPages", options, 3, 1))
-            GetType(Form1).GetField("printJobRenderer", BindingFlags.Instance Or BindingFlags.NonPublic).SetValue(form, renderer)
-            CallForm("PrintRenderedPdfBeginPrint", Nothing, New PrintEventArgs())
+            GetType(Form1).GetField("printJobPages", Flags).SetValue(form, Run(form, "GetSelectedPrintPages", options, 3, 1))
+            GetType(Form1).GetField("printJobRenderer", Flags).SetValue(form, renderer)
+            Run(form, "PrintRenderedPdfBeginPrint", Nothing, New PrintEventArgs())
             Dim printed = 0
             Dim more = True
             While more
                 Using sheet As New Bitmap(850, 1100), g = Graphics.FromImage(sheet)
                     g.Clear(Color.Gray)
                     Dim e As New PrintPageEventArgs(g, New System.Drawing.Rectangle(25, 25, 800, 1050), New System.Drawing.Rectangle(0, 0, 850, 1100), New PageSettings())
-                    CallForm("PrintRenderedPdfPreviewPage", Nothing, e)
+                    Run(form, "PrintRenderedPdfPreviewPage", Nothing, e)
                     ' The page is white paper drawn in the middle of the sheet.
                     Assert.Equal(Color.White.ToArgb(), sheet.GetPixel(425, 550).ToArgb())
                     printed += 1
@@ -183,7 +174,7 @@ Public Class MainWindowExportTests
         Dim stream = Enumerable.Range(1, reader.XrefSize - 1).Select(Function(n) TryCast(reader.GetPdfObject(n), PrStream)).
             First(Function(s) s IsNot Nothing AndAlso PdfName.Image.Equals(s.GetAsName(PdfName.Subtype)))
         Dim before = PdfReader.GetStreamBytesRaw(stream).Length
-        Assert.True(CallForm("ShrinkImage", stream, 800, 60L))
+        Assert.True(Run(form, "ShrinkImage", stream, 800, 60L))
         Assert.True(PdfReader.GetStreamBytesRaw(stream).Length < before)
         Assert.Equal(800, stream.GetAsNumber(PdfName.Width).IntValue)
         reader.Close()
