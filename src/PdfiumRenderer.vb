@@ -33,9 +33,7 @@ Public Class PdfiumRenderer
             If _document = IntPtr.Zero Then Return False
             _pageCount = fpdfview.FPDF_GetPageCount(_document)
             _formInfo = Marshal.AllocHGlobal(512)
-            For offset = 0 To 511 Step 8
-                Marshal.WriteInt64(_formInfo, offset, 0L)
-            Next
+            Marshal.Copy(New Byte(511) {}, 0, _formInfo, 512)
             Marshal.WriteInt32(_formInfo, 0, 1)
             _form = fpdf_formfill.FPDFDOC_InitFormFillEnvironment(_document, _formInfo)
             Return True

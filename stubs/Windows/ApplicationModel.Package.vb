@@ -3,7 +3,6 @@
 Namespace Windows.ApplicationModel
 
     Public Enum PackageSignatureKind
-        None = 0
         Store = 3
     End Enum
 

@@ -10,7 +10,6 @@ Namespace Windows.Services.Store
         AlreadyPurchased = 1
         NotPurchased = 2
         NetworkError = 3
-        ServerError = 4
     End Enum
 
     Public NotInheritable Class StoreContext

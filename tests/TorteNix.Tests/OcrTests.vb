@@ -1,5 +1,3 @@
-Imports System.Drawing.Imaging
-Imports Windows.Graphics.Imaging
 Imports Windows.Media.Ocr
 
 Public Class OcrTests
@@ -20,16 +18,8 @@ Public Class OcrTests
                 Next
             End Using
 
-            ' The same way as Form1.RecognizeBitmapAsync hands a page image to the engine.
-            Dim result As OcrResult
-            Using mem As New MemoryStream()
-                page.Save(mem, ImageFormat.Bmp)
-                mem.Position = 0
-                Dim decoder = Await BitmapDecoder.CreateAsync(mem.AsRandomAccessStream()).AsTask()
-                Using bmp = Await decoder.GetSoftwareBitmapAsync(BitmapPixelFormat.Bgra8, BitmapAlphaMode.Premultiplied).AsTask()
-                    result = Await engine.RecognizeAsync(bmp).AsTask()
-                End Using
-            End Using
+            ' The main window hands a page image to the engine through RecognizeBitmapAsync.
+            Dim result = Await DirectCast(Run(Nothing, "RecognizeBitmapAsync", engine, page), Task(Of OcrResult))
 
             Assert.Equal(2, result.Lines.Count)
             Assert.Equal({"HELLO", "WORLD"}, result.Lines(0).Words.Select(Function(w) w.Text))
