@@ -75,7 +75,7 @@ Public Class PdfiumRendererTests
             Assert.Equal(New RectangleF(0, 0, 10, 10), renderer.PageRectToVisual(1, 0, 0, 10, 10))
             Assert.Equal(New RectangleF(100, 0, 20, 10), renderer.PageRectToVisual(1, 0, 100, 10, 120))
 
-            ' Reopening the same instance on another file replaces the document.
+            ' Opening the overwritten file (no PDF now) fails with a format error and leaves nothing open.
             Assert.False(renderer.Open(file))
             Assert.Equal(3L, renderer.LastErrorCode)
             Assert.False(renderer.IsOpen)
