@@ -1,4 +1,5 @@
 Imports TorteNix
+Imports Windows.Services.Store
 
 Public Class LicensingTests
 
@@ -20,6 +21,8 @@ Public Class LicensingTests
     <Fact>
     Public Async Function UnpaidStoreAndForeignKeyLeaveTheTrialInForce() As Task
         Assert.False(StoreLicense.IsStoreVersion)
+        Dim license = Await StoreContext.GetDefault().GetAppLicenseAsync()
+        Assert.False(license.IsActive OrElse license.IsTrial)
         Assert.NotEqual("", Await StoreLicense.PurchaseAsync(IntPtr.Zero))
 
         ' A key signed with a key pair other than the embedded one is refused.
