@@ -451,29 +451,25 @@ Partial Public Class ContinuousPdfViewer
     ' RedrawWindow a plain repaint of the viewer and its pages.
     Private Shared _noUser32 As Boolean
 
-    Private Function SendMessage(hWnd As IntPtr, msg As Integer, wParam As IntPtr, lParam As IntPtr) As IntPtr
-        If Not _noUser32 Then
-            Try
-                Return NativeSendMessage(hWnd, msg, wParam, lParam)
-            Catch ex As Exception When TypeOf ex Is DllNotFoundException OrElse TypeOf ex Is EntryPointNotFoundException
-                _noUser32 = True
-            End Try
-        End If
-        If wParam = IntPtr.Zero Then SuspendLayout() Else ResumeLayout(True)
-        Return IntPtr.Zero
+    Private Shared Function TryUser32(nativeCall As Action) As Boolean
+        If _noUser32 Then Return False
+        Try
+            nativeCall()
+            Return True
+        Catch ex As Exception When TypeOf ex Is DllNotFoundException OrElse TypeOf ex Is EntryPointNotFoundException
+            _noUser32 = True
+            Return False
+        End Try
     End Function
 
-    Private Function RedrawWindow(hWnd As IntPtr, lprcUpdate As IntPtr, hrgnUpdate As IntPtr, flags As Integer) As Boolean
-        If Not _noUser32 Then
-            Try
-                Return NativeRedrawWindow(hWnd, lprcUpdate, hrgnUpdate, flags)
-            Catch ex As Exception When TypeOf ex Is DllNotFoundException OrElse TypeOf ex Is EntryPointNotFoundException
-                _noUser32 = True
-            End Try
-        End If
-        Invalidate(True)
-        Return True
-    End Function
+    Private Sub SendMessage(hWnd As IntPtr, msg As Integer, wParam As IntPtr, lParam As IntPtr)
+        If TryUser32(Sub() NativeSendMessage(hWnd, msg, wParam, lParam)) Then Return
+        If wParam = IntPtr.Zero Then SuspendLayout() Else ResumeLayout(True)
+    End Sub
+
+    Private Sub RedrawWindow(hWnd As IntPtr, lprcUpdate As IntPtr, hrgnUpdate As IntPtr, flags As Integer)
+        If Not TryUser32(Sub() NativeRedrawWindow(hWnd, lprcUpdate, hrgnUpdate, flags)) Then Invalidate(True)
+    End Sub
 
     ''' <summary>
     ''' RDW_ALLCHILDREN repaints the child page views and RDW_FRAME repaints the scrollbars after

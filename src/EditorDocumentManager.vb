@@ -13,11 +13,6 @@ Public Class EditorDocumentManager
     Public ReadOnly Property Document As EditorDocument
 
     ''' <summary>
-    ''' The page layout of the view that shows the document, or Nothing while no view shows it.
-    ''' </summary>
-    Public Property PageLayout As EditorPageLayout
-
-    ''' <summary>
     ''' Initializes a new instance of the <see cref="EditorDocumentManager"/> class.
     ''' </summary>
     Public Sub New()

@@ -260,7 +260,7 @@ Partial Public Class Form1
                         arrow.HeadStyle = selectedFreeArrow.HeadStyle
                         arrow.HasStartHead = selectedFreeArrow.HasStartHead
                         arrow.StartHeadStyle = selectedFreeArrow.StartHeadStyle
-                        editorManager.PageLayout?.ApplyFreeArrowHeads(pageIndex, arrow.Id, arrow.HeadStyle, arrow.HasStartHead, arrow.StartHeadStyle)
+                        continuousViewer?.RefreshEditorObjects(pageIndex)
                     End Sub
         If undoRedoManager IsNot Nothing Then
             undoRedoManager.Push(New EditFreeArrowHeadStyleCommand(editorManager, selectedFreeArrow.Id, pageIndex,

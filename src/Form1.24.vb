@@ -363,8 +363,6 @@ Partial Public Class Form1
         continuousViewer.Dock = DockStyle.Fill
         continuousViewer.ZoomFactor = BASE_ZOOM
         pnlScrollContainer.Controls.Add(continuousViewer)
-        ' Arrow head changes redraw their page through the layout.
-        editorManager.PageLayout = New EditorPageLayout(editorManager.Document, AddressOf continuousViewer.RefreshEditorObjects)
 
         undoRedoManager = New UndoRedoManager()
         editorManager.History = undoRedoManager

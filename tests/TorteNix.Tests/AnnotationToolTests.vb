@@ -1,4 +1,3 @@
-Imports System.Reflection
 Imports System.Windows.Forms
 
 ' Annotation and measure jobs of the main window, run by use. Needs a screen (Xvfb under Mono).
@@ -6,12 +5,9 @@ Public Class AnnotationToolTests
 
     <Fact>
     Public Sub UndoOfAnAddedMeasureRemovesItAndRedoBringsItBack()
-        Dim form As New Form1()
+        Dim form = MainWindowToolTests.OpenWindow()
         Try
-            form.Show()
-            Application.DoEvents()
             Dim manager = DirectCast(GetValue(form, "editorManager"), EditorDocumentManager)
-            manager.Document.Pages.Add(New EditorPage With {.PageIndex = 0, .Width = 595, .Height = 842})
 
             Run(form, "CreateMeasure", 0, "Length", New List(Of PointF) From {New PointF(10, 10), New PointF(110, 10)})
             Assert.Single(manager.Document.Pages(0).Objects.OfType(Of MeasureObject)())
@@ -27,12 +23,9 @@ Public Class AnnotationToolTests
 
     <Fact>
     Public Sub CalibratingOnePageKeepsTheMeasuresOfOtherPages()
-        Dim form As New Form1()
+        Dim form = MainWindowToolTests.OpenWindow()
         Try
-            form.Show()
-            Application.DoEvents()
             Dim manager = DirectCast(GetValue(form, "editorManager"), EditorDocumentManager)
-            manager.Document.Pages.Add(New EditorPage With {.PageIndex = 0, .Width = 595, .Height = 842})
             manager.Document.Pages.Add(New EditorPage With {.PageIndex = 1, .Width = 595, .Height = 842})
             Run(form, "CreateMeasure", 0, "Length", New List(Of PointF) From {New PointF(10, 10), New PointF(110, 10)})
 

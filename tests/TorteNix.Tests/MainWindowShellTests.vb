@@ -40,7 +40,7 @@ Public Class MainWindowShellTests
         Return form
     End Function
 
-    Private Shared Sub Answering(answer As DialogResult, action As Action)
+    Friend Shared Sub Answering(answer As DialogResult, action As Action)
         Using timer As New Timer With {.Interval = 100}
             AddHandler timer.Tick, Sub()
                                        For Each box In Application.OpenForms.OfType(Of Form)().Where(Function(f) f.Modal AndAlso Not TypeOf f Is Form1).ToList()

@@ -1,4 +1,3 @@
-Imports System.Reflection
 Imports System.Windows.Forms
 
 ' Toolbox buttons, property controls and object menus of the main window, reached the way the
@@ -6,7 +5,7 @@ Imports System.Windows.Forms
 Public Class MainWindowToolTests
 
     ' The window as Form1_Load builds it, with one empty page of its own.
-    Private Shared Function OpenWindow() As Form1
+    Friend Shared Function OpenWindow() As Form1
         Dim form As New Form1()
         form.Show()
         Application.DoEvents()
@@ -74,7 +73,7 @@ Public Class MainWindowToolTests
             Assert.Equal(20.0F, arrow.HeadLength)
             Assert.Equal(10.0F, arrow.HeadWidth)
 
-            ' The head style box finds the arrow in the document and applies it through the layout.
+            ' The head style box finds the arrow in the document and redraws its page.
             DirectCast(GetValue(form, "cboArrowHeadStyle"), ComboBox).SelectedIndex = 1
             Assert.Equal(ArrowHeadStyle.OpenArrow, arrow.HeadStyle)
 
@@ -110,28 +109,19 @@ Public Class MainWindowToolTests
     <Fact>
     Public Sub DeletingTheSelectedLineFromItsMenuIsUndone()
         Dim form = OpenWindow()
-        ' Answers Yes to the delete confirmation.
-        Dim answer As New Timer With {.Interval = 50}
-        AddHandler answer.Tick, Sub()
-                                    For Each box In Application.OpenForms.Cast(Of Form)().Where(Function(f) f IsNot form).ToList()
-                                        box.DialogResult = DialogResult.Yes
-                                    Next
-                                End Sub
         Try
             Dim manager = DirectCast(GetValue(form, "editorManager"), EditorDocumentManager)
             Dim line As New LineObject With {.PageIndex = 0, .StartX = 10, .StartY = 10, .EndX = 200, .EndY = 100, .LineWidth = 2.0F}
             AddObject(form, line)
             Run(form, "ContinuousViewer_LineSelected", line)
 
-            answer.Start()
-            Run(form, "LineDeleteItem_Click", Nothing, EventArgs.Empty)
-            answer.Stop()
+            ' Answers Yes to the delete confirmation.
+            MainWindowShellTests.Answering(DialogResult.Yes, Sub() Run(form, "LineDeleteItem_Click", Nothing, EventArgs.Empty))
             Assert.Null(manager.FindObject(line.Id))
 
             form.tsbUndo.PerformClick()
             Assert.NotNull(manager.FindObject(line.Id))
         Finally
-            answer.Dispose()
             form.Dispose()
         End Try
     End Sub

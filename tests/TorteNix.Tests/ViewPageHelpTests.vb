@@ -1,4 +1,3 @@
-Imports System.Reflection
 Imports System.Windows.Forms
 Imports iTextSharp.text.pdf
 Imports PdfDocument = iTextSharp.text.Document
@@ -10,18 +9,12 @@ Public Class ViewPageHelpTests
     ' The window with path open; every message box on the way (a recovery offer) is cancelled.
     Private Shared Function OpenWindow(path As String) As Form1
         Dim form As New Form1()
-        Using timer As New Timer With {.Interval = 100}
-            AddHandler timer.Tick, Sub()
-                                       For Each box In Application.OpenForms.OfType(Of Form)().Where(Function(f) f.Modal AndAlso Not TypeOf f Is Form1).ToList()
-                                           box.DialogResult = DialogResult.Cancel
-                                       Next
-                                   End Sub
-            timer.Start()
-            form.Show()
-            Application.DoEvents()
-            Run(form, "OpenPdfFileCore", path)
-            Application.DoEvents()
-        End Using
+        MainWindowShellTests.Answering(DialogResult.Cancel, Sub()
+                                                                form.Show()
+                                                                Application.DoEvents()
+                                                                Run(form, "OpenPdfFileCore", path)
+                                                                Application.DoEvents()
+                                                            End Sub)
         Return form
     End Function
 
