@@ -32,6 +32,9 @@ Public Class MainWindowToolTests
             DirectCast(Run(form, "GroupButtonFor", "measure"), Button).PerformClick()
             Assert.Equal("MeasureArea", GetValue(form, "currentEditorTool").ToString())
         Finally
+            ' The measure mode is shared by every page view in the process; Select clears it for
+            ' the tests that follow.
+            form.btnToolSelect.PerformClick()
             form.Dispose()
         End Try
     End Sub
