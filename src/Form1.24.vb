@@ -365,7 +365,6 @@ Partial Public Class Form1
         pnlScrollContainer.Controls.Add(continuousViewer)
 
         undoRedoManager = New UndoRedoManager()
-        editorManager.History = undoRedoManager
         ' The ToolTip must exist before ApplyToolboxStyle, or the toolbox and group buttons get no
         ' tooltips.
         undoRedoToolTip = New ToolTip()

@@ -56,7 +56,7 @@ Partial Public Class Form1
                 Next
             End If
 
-            editorManager.AddToHistory(New DelegateCommand(cmds))
+            undoRedoManager?.Push(New DelegateCommand(cmds))
         End If
 
         Me.UpdateFormTitle()
@@ -83,7 +83,7 @@ Partial Public Class Form1
                 Me.continuousViewer?.RefreshEditorObjects(ds.PageIndex)
             End Sub
 
-        Me.editorManager.AddToHistory(New DelegateCommand(cmdRemove, cmdAdd))
+        Me.undoRedoManager?.Push(New DelegateCommand(cmdRemove, cmdAdd))
     End Sub
 
     Private Sub SimplifyTexts(state As FilterState, texts As IEnumerable(Of TextMarkupObject), text As String)
@@ -137,7 +137,7 @@ Partial Public Class Form1
                     RemoveMarkupInternal(textMarkupObject)
                 Next
             End If
-            editorManager.AddToHistory(New DelegateCommand(cmds))
+            undoRedoManager?.Push(New DelegateCommand(cmds))
         End If
 
         Me.UpdateFormTitle()
@@ -202,7 +202,7 @@ Partial Public Class Form1
                 modifyStates(oldScaleStates, oldDimStates, oldMeasureStates)
             End Sub
 
-        Me.editorManager.AddToHistory(New DelegateCommand(cmdRemove, cmdAdd))
+        Me.undoRedoManager?.Push(New DelegateCommand(cmdRemove, cmdAdd))
         ' The new state is applied explicitly here, after the entry is recorded.
         modifyStates(newScaleStates, newDimStates, newMeasureStates)
     End Sub
