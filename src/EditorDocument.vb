@@ -55,20 +55,6 @@ Public Class EditorDocument
     End Function
 
     ''' <summary>
-    ''' Returns the free arrow with the given Id on any page, or Nothing when there is none. Objects
-    ''' of other types with that Id are passed over.
-    ''' </summary>
-    Public Function FindFreeArrow(ByVal id As Guid) As FreeArrowObject
-        For Each page In Pages
-            For Each obj In page.Objects
-                Dim arrow = TryCast(obj, FreeArrowObject)
-                If arrow IsNot Nothing AndAlso arrow.Id = id Then Return arrow
-            Next
-        Next
-        Return Nothing
-    End Function
-
-    ''' <summary>
     ''' Clears the document, removing all pages and objects.
     ''' </summary>
     Public Sub Clear()

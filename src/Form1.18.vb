@@ -253,7 +253,7 @@ Partial Public Class Form1
         Dim pageIndex = selectedFreeArrow.PageIndex
         Dim apply = Sub()
                         If selectedFreeArrow Is Nothing OrElse editorManager Is Nothing Then Exit Sub
-                        Dim arrow = editorManager.Document?.FindFreeArrow(selectedFreeArrow.Id)
+                        Dim arrow = TryCast(editorManager.FindObject(selectedFreeArrow.Id), FreeArrowObject)
                         ' The arrow may no longer be in the document. In that case the apply step
                         ' does nothing.
                         If arrow Is Nothing Then Exit Sub
