@@ -13,11 +13,6 @@ Public Class EditorDocumentManager
     Public ReadOnly Property Document As EditorDocument
 
     ''' <summary>
-    ''' The page layout of the view that shows the document, or Nothing while no view shows it.
-    ''' </summary>
-    Public Property PageLayout As EditorPageLayout
-
-    ''' <summary>
     ''' Initializes a new instance of the <see cref="EditorDocumentManager"/> class.
     ''' </summary>
     Public Sub New()
@@ -256,16 +251,4 @@ Public Class EditorDocumentManager
     Public Function ContainsObject(ByVal objectId As Guid) As Boolean
         Return FindObject(objectId) IsNot Nothing
     End Function
-
-    ''' <summary>
-    ''' The undo/redo history of the editor, which AddToHistory records into.
-    ''' </summary>
-    Public Property History As UndoRedoManager
-
-    ''' <summary>
-    ''' Records an already executed command in the undo/redo history.
-    ''' </summary>
-    Public Sub AddToHistory(ByVal command As IEditorCommand)
-        History?.Push(command)
-    End Sub
 End Class

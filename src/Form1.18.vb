@@ -253,14 +253,14 @@ Partial Public Class Form1
         Dim pageIndex = selectedFreeArrow.PageIndex
         Dim apply = Sub()
                         If selectedFreeArrow Is Nothing OrElse editorManager Is Nothing Then Exit Sub
-                        Dim arrow = editorManager.Document?.FindFreeArrow(selectedFreeArrow.Id)
+                        Dim arrow = TryCast(editorManager.FindObject(selectedFreeArrow.Id), FreeArrowObject)
                         ' The arrow may no longer be in the document. In that case the apply step
                         ' does nothing.
                         If arrow Is Nothing Then Exit Sub
                         arrow.HeadStyle = selectedFreeArrow.HeadStyle
                         arrow.HasStartHead = selectedFreeArrow.HasStartHead
                         arrow.StartHeadStyle = selectedFreeArrow.StartHeadStyle
-                        editorManager.PageLayout?.ApplyFreeArrowHeads(pageIndex, arrow.Id, arrow.HeadStyle, arrow.HasStartHead, arrow.StartHeadStyle)
+                        continuousViewer?.RefreshEditorObjects(pageIndex)
                     End Sub
         If undoRedoManager IsNot Nothing Then
             undoRedoManager.Push(New EditFreeArrowHeadStyleCommand(editorManager, selectedFreeArrow.Id, pageIndex,
