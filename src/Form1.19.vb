@@ -131,10 +131,11 @@ Partial Public Class Form1
     Private Shared Function IsTortenixRunning(processId As Integer) As Boolean
         ' Non-positive IDs cannot belong to a running instance. GetProcessById throws for an ID
         ' that is not running, which the Catch turns into False.
+        ' Another instance runs the same executable: TorteNix.exe, or under Mono the runtime.
         If processId <= 0 Then Return False
         Try
             Using proc = Process.GetProcessById(processId)
-                Return Not proc.HasExited AndAlso proc.ProcessName.StartsWith("TorteNix", StringComparison.OrdinalIgnoreCase)
+                Return Not proc.HasExited AndAlso proc.ProcessName.StartsWith(Path.GetFileNameWithoutExtension(Process.GetCurrentProcess().MainModule.FileName), StringComparison.OrdinalIgnoreCase)
             End Using
         Catch
             Return False

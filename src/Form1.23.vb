@@ -248,7 +248,7 @@ Partial Public Class Form1
 
     Private Sub SetEditorTool(tool As EditorTool, Optional preserveViewport As Boolean = True)
         ' Activating an editing tool makes changes; the pure view tools do not.
-        If tool <> EditorTool.Pan AndAlso tool <> EditorTool.SelectText AndAlso Not EnsureCanEdit("Adding notes, text, shapes and images") Then Exit Sub
+        If tool <> EditorTool.Select AndAlso tool <> EditorTool.Pan AndAlso tool <> EditorTool.SelectText AndAlso Not EnsureCanEdit("Adding notes, text, shapes and images") Then Exit Sub
         UpdateFormFillMode(tool)
         ' Capture the active page and scroll position before anything changes,
         ' so the viewport can be restored after the tool change.

@@ -40,10 +40,11 @@ Public Class MainWindowShellTests
         Return form
     End Function
 
-    Friend Shared Sub Answering(answer As DialogResult, action As Action)
+    Friend Shared Sub Answering(answer As DialogResult, action As Action, Optional seen As HashSet(Of Form) = Nothing)
         Using timer As New Timer With {.Interval = 100}
             AddHandler timer.Tick, Sub()
                                        For Each box In Application.OpenForms.OfType(Of Form)().Where(Function(f) f.Modal AndAlso Not TypeOf f Is Form1).ToList()
+                                           seen?.Add(box)
                                            box.DialogResult = answer
                                        Next
                                    End Sub
@@ -133,6 +134,34 @@ Public Class MainWindowShellTests
         Finally
             AppSettings.SetString("Language", saved)
             SetLanguageCache("en")
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub ExpiredTrialShowsTheLicenceDialogOnceAndEditingStaysRefused()
+        SetLanguageCache("en")
+        Dim path = TempPdf(2)
+        Dim firstRun = GetType(LicenseManager).GetField("_firstRun", BindingFlags.NonPublic Or BindingFlags.Static)
+        ' The stored trial state is loaded first, so that the first run set here is not read over.
+        LicenseManager.EnsureInitialized()
+        Dim savedFirstRun = firstRun.GetValue(Nothing)
+        firstRun.SetValue(Nothing, Date.Today.AddDays(-20))
+        Dim shown As New HashSet(Of Form)
+        Dim form As New Form1()
+        Try
+            Answering(DialogResult.Cancel, Sub()
+                                               form.Show()
+                                               Dim until = Date.Now.AddSeconds(1)
+                                               Do : Application.DoEvents() : Loop While Date.Now < until
+                                               Run(form, "OpenPdfFileCore", path)
+                                           End Sub, shown)
+            Assert.Equal(1, shown.OfType(Of LicenseForm)().Count())
+            Dim note = [Enum].Parse(GetType(Form1).GetNestedType("EditorTool", Flags), "Note")
+            Answering(DialogResult.Cancel, Sub() Run(form, "SetEditorTool", note, True))
+            Assert.Equal("Select", GetValue(form, "currentEditorTool").ToString())
+        Finally
+            form.Dispose()
+            firstRun.SetValue(Nothing, savedFirstRun)
         End Try
     End Sub
 
