@@ -233,7 +233,7 @@ Partial Public Class Form1
             If pdfX2 < pageSize2.Width / 2 Then
                 newNote.X = pdfX2 + 30
             Else
-                newNote.X = pdfX2 - DEFAULT_NOTE_WIDTH
+                newNote.X = pdfX2 - DEFAULT_NOTE_WIDTH - 30
             End If
 
             ' 2. Begrens de X-as om er zeker van te zijn dat hij niet verdwijnt

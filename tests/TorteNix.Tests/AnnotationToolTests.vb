@@ -37,4 +37,20 @@ Public Class AnnotationToolTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub ANotePlacedRightOfThePageMiddleEndsThirtyPointsLeftOfTheClick()
+        Dim form = ViewPageHelpTests.OpenWindow(ViewPageHelpTests.MakePdf())
+        Try
+            Run(form, "ClickToolButton", form.btnToolNote)
+            Dim zoom = DirectCast(GetValue(form, "continuousViewer"), ContinuousPdfViewer).ZoomFactor
+            ' A click at about x = 450 pt on the 595 pt wide page; the note dialog is answered OK.
+            Dim click As New Point(CInt(450 * zoom), CInt(300 * zoom))
+            MainWindowShellTests.Answering(DialogResult.OK, Sub() Run(form, "ContinuousViewer_PagePointClicked", 0, click))
+            Dim note = DirectCast(GetValue(form, "editorManager"), EditorDocumentManager).Document.Pages(0).Objects.OfType(Of NoteObject)().Single()
+            Assert.InRange(note.X + note.Width, 0F, click.X / zoom - 30 + 0.01F)
+        Finally
+            form.Dispose()
+        End Try
+    End Sub
+
 End Class

@@ -7,7 +7,7 @@ Imports PdfDocument = iTextSharp.text.Document
 Public Class ViewPageHelpTests
 
     ' The window with path open; every message box on the way (a recovery offer) is cancelled.
-    Private Shared Function OpenWindow(path As String) As Form1
+    Friend Shared Function OpenWindow(path As String) As Form1
         Dim form As New Form1()
         MainWindowShellTests.Answering(DialogResult.Cancel, Sub()
                                                                 form.Show()
@@ -19,7 +19,7 @@ Public Class ViewPageHelpTests
     End Function
 
     ' A one-page PDF; extra writes more onto it through the writer (fields, annotations).
-    Private Shared Function MakePdf(Optional extra As Action(Of PdfWriter) = Nothing) As String
+    Friend Shared Function MakePdf(Optional extra As Action(Of PdfWriter) = Nothing) As String
         Dim path = IO.Path.Combine(IO.Path.GetTempPath(), "tortenix_v3_" & Guid.NewGuid().ToString("N") & ".pdf")
         Using stream As New FileStream(path, FileMode.Create)
             Dim doc As New PdfDocument(iTextSharp.text.PageSize.A4)
