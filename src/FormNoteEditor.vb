@@ -126,7 +126,7 @@ Public Class FormNoteEditor
         ' Top anchor keeps the caption beside the first line of the multi-line box instead of its
         ' vertical centre.
         lblText.Anchor = AnchorStyles.Top Or AnchorStyles.Left
-        noteGroup.Controls.Add(noteTable)
+        noteGroup.Controls.Add(noteTable) : noteTable.Location = noteGroup.DisplayRectangle.Location
 
         Dim rendererGroup As GroupBox = CreateGroup(Localization.Tr("Appearance"), unit)
         Dim rendererTable As TableLayoutPanel = CreateFieldTable()
@@ -137,7 +137,7 @@ Public Class FormNoteEditor
         ' An empty filler row gives this table five fixed-height rows, the same as the arrow
         ' table.
         AddFieldRow(rendererTable, New Label() With {.AutoSize = True}, New Label() With {.AutoSize = True}, fieldRowHeight)
-        rendererGroup.Controls.Add(rendererTable)
+        rendererGroup.Controls.Add(rendererTable) : rendererTable.Location = rendererGroup.DisplayRectangle.Location
 
         grpArrow.Text = Localization.Tr("Arrow")
         grpArrow.AutoSize = True
@@ -151,7 +151,7 @@ Public Class FormNoteEditor
         AddFieldRow(arrowTable, Label1, numArrowLength, fieldRowHeight)
         AddFieldRow(arrowTable, Label2, numArrowWidth, fieldRowHeight)
         AddFieldRow(arrowTable, Label3, numLineWidth, fieldRowHeight)
-        grpArrow.Controls.Add(arrowTable)
+        grpArrow.Controls.Add(arrowTable) : arrowTable.Location = grpArrow.DisplayRectangle.Location
 
         Dim fieldsPanel As New TableLayoutPanel() With {
             .ColumnCount = 2,
@@ -261,7 +261,6 @@ Public Class FormNoteEditor
             .RowCount = 0,
             .AutoSize = True,
             .AutoSizeMode = AutoSizeMode.GrowAndShrink,
-            .Dock = DockStyle.Fill,
             .Margin = Padding.Empty,
             .Padding = Padding.Empty
         }
