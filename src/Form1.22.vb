@@ -635,6 +635,8 @@ Partial Public Class Form1
         End If
         If Not commentsPanel.Visible Then ApplyCommentsVisible(True, True)
         RefreshCommentsPanel()
+        ' The list is fresh; a refresh still pending would drop the editor opened below.
+        commentsRefreshTimer.Stop()
         commentsPanel.BeginEditText(sticky.Id.ToString("N"))
     End Sub
 
