@@ -71,7 +71,8 @@ Partial Public Class Form1
     Private Function HasSelectedObject() As Boolean
         Return selectedNote IsNot Nothing OrElse selectedLine IsNot Nothing OrElse
                selectedFreeArrow IsNot Nothing OrElse selectedRectangle IsNot Nothing OrElse
-               selectedText IsNot Nothing OrElse selectedImage IsNot Nothing OrElse selectedInk IsNot Nothing
+               selectedText IsNot Nothing OrElse selectedImage IsNot Nothing OrElse selectedInk IsNot Nothing OrElse
+               GetSelectedSticky() IsNot Nothing OrElse GetSelectedStamp() IsNot Nothing OrElse GetSelectedMarkup() IsNot Nothing
     End Function
 
     ' Zet de enabled-status van de menu-items: document-afhankelijke items grijs wanneer er
