@@ -14,12 +14,12 @@ Friend Module HelpContent
             "<h1>Getting started</h1>" &
             "<ul><li>Open a PDF with <b>File &gt; Open</b>, from the start screen, or by dropping it on the window.</li>" &
             "<li>Pick a tool on the left (note, text, line, arrow, shapes, pen, measuring) and click or drag on the page.</li>" &
-            "<li><b>File &gt; Save</b> keeps your additions editable; <b>File &gt; Export</b> writes them into the page.</li>" &
+            "<li><b>File &gt; Save</b> keeps your additions editable; <b>File &gt; Export</b> adds them as standard PDF annotations that other PDF readers show.</li>" &
             "<li>Unsaved work is copied aside now and then. After a crash it is offered again at the next start.</li></ul>",
             "<h1>Aan de slag</h1>" &
             "<ul><li>Open een PDF met <b>Bestand &gt; Openen</b>, vanuit het startscherm, of door hem op het venster te slepen.</li>" &
             "<li>Kies links een gereedschap (notitie, tekst, lijn, pijl, vormen, pen, meten) en klik of sleep op de pagina.</li>" &
-            "<li><b>Bestand &gt; Opslaan</b> houdt uw toevoegingen bewerkbaar; <b>Bestand &gt; Exporteren</b> schrijft ze in de pagina.</li>" &
+            "<li><b>Bestand &gt; Opslaan</b> houdt uw toevoegingen bewerkbaar; <b>Bestand &gt; Exporteren</b> voegt ze toe als standaard PDF-annotaties die andere PDF-lezers tonen.</li>" &
             "<li>Niet-opgeslagen werk wordt af en toe apart bewaard. Na een crash wordt het bij de volgende start weer aangeboden.</li></ul>")
 
         Dim rows As String(,) = {
