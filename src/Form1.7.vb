@@ -231,7 +231,11 @@ Partial Public Class Form1
         LoadNavigation(False)
         Dim json = JsonSerializer.Serialize(settings)
         If RewriteActivePdf(
-            Sub(reader, stamper) WriteHeaderFooter(reader, stamper, settings, fileName)) Then
+            Sub(reader, stamper)
+                StripHeaderFooter(reader)
+                WriteHeaderFooter(reader, stamper, settings, fileName)
+                reader.Catalog.Put(NameQuataViaHeaderFooter, New PdfString(json, PdfObject.TEXT_UNICODE))
+            End Sub) Then
             ' Remembered only when the rewrite succeeded.
             documentHeaderFooter = settings
         End If
@@ -322,6 +326,7 @@ Partial Public Class Form1
                 ' This changes the reader's content streams in place, and the stamper then writes
                 ' the modified streams out.
                 removed = StripHeaderFooter(reader)
+                reader.Catalog.Remove(NameQuataViaHeaderFooter)
             End Sub)
         ' Cleared after any successful rewrite, also when no block was found.
         If done Then documentHeaderFooter = Nothing

@@ -50,6 +50,30 @@ Public Class ViewPageHelpTests
     End Sub
 
     <Fact>
+    Public Sub EditedHeaderReplacesTheOldOneAndIsReadBackAfterReopening()
+        Dim form = OpenWindow(MakePdf())
+        Try
+            ' The dialog opens with the document's own settings, here set just before.
+            For Each header In {"ACME Report", "ACME Final"}
+                GetType(Form1).GetField("documentHeaderFooter", Flags).SetValue(form, New HeaderFooterSettings With {.HeaderCenter = header})
+                MainWindowShellTests.Answering(DialogResult.OK, Sub() Run(form, "AddHeaderFooter"))
+            Next
+            Dim saved = IO.Path.Combine(IO.Path.GetTempPath(), "tortenix_v3_" & Guid.NewGuid().ToString("N") & ".pdf")
+            IO.File.Copy(CStr(Run(form, "GetActivePdfPath")), saved)
+            Using reader As New PdfReader(saved)
+                Dim content = Text.Encoding.ASCII.GetString(reader.GetPageContent(1))
+                Assert.Contains("(ACME Final)", content)
+                Assert.DoesNotContain("(ACME Report)", content)
+            End Using
+            Run(form, "OpenPdfFileCore", saved)
+            Run(form, "LoadNavigation", False)
+            Assert.Equal("ACME Final", DirectCast(GetValue(form, "documentHeaderFooter"), HeaderFooterSettings).HeaderCenter)
+        Finally
+            form.Dispose()
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub PdfWithACommentOpens()
         Dim path = MakePdf(Sub(writer)
                                Dim note = PdfAnnotation.CreateText(writer, New iTextSharp.text.Rectangle(100, 700, 120, 720), "Alice", "Check this", False, "Comment")
