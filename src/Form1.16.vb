@@ -641,6 +641,7 @@ Partial Public Class Form1
             ' The pages must exist before imported objects are assigned to them. This call must
             ' not keep using tempPdfPath, because the Finally block deletes it in every case.
             ReplaceCurrentPdfAfterPageChange(tempPdfPath, insertIndex)
+            If undoRedoManager IsNot Nothing Then undoRedoManager.Clear()
 
             If importedObjects IsNot Nothing Then
                 AddImportedSourceObjects(importedObjects, sourcePages, insertIndex)

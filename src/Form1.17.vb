@@ -108,6 +108,7 @@ Partial Public Class Form1
             ' The Finally block deletes tempPath if it still exists, on success as well. The
             ' replacement must therefore not rely on tempPath surviving after this call.
             ReplaceCurrentPdfAfterPageChange(tempPath, insertIndex)
+            If undoRedoManager IsNot Nothing Then undoRedoManager.Clear()
         Finally
             ' These closes only run for objects still open after a failure part-way through.
             ' Errors are swallowed so cleanup cannot replace the original exception.

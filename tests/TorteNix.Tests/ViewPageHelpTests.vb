@@ -50,6 +50,22 @@ Public Class ViewPageHelpTests
     End Sub
 
     <Fact>
+    Public Sub UndoAfterAnInsertedPageLeavesTheShiftedPagesAlone()
+        Dim form = OpenWindow(MakePdf())
+        Try
+            form.tsbRotate.PerformClick()
+            Run(form, "InsertBlankPageInternal", 0, 0)
+            form.tsbUndo.PerformClick()
+            Using reader As New PdfReader(CStr(Run(form, "GetActivePdfPath")))
+                Assert.Equal(0, reader.GetPageRotation(1))
+                Assert.Equal(90, reader.GetPageRotation(2))
+            End Using
+        Finally
+            form.Dispose()
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub EditedHeaderReplacesTheOldOneAndIsReadBackAfterReopening()
         Dim form = OpenWindow(MakePdf())
         Try
