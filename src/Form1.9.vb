@@ -4,7 +4,7 @@ Partial Public Class Form1
     Inherits Form
     Implements IMessageFilter
 
-    Private Shared ReadOnly CountColors As Color()
+    Private Shared ReadOnly CountColors As Color() = {Color.FromArgb(200, 40, 40), Color.Blue, Color.Green, Color.DarkOrange, Color.Purple, Color.Teal}
 
     Private Sub CreateMeasureToolButtons()
         ' The buttons are created once, and this single field stands as the guard for all of them.

@@ -37,4 +37,32 @@ Public Class AnnotationToolTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub ASecondCountNameGetsItsOwnPaletteColour()
+        Dim form = MainWindowToolTests.OpenWindow()
+        Try
+            Dim page = DirectCast(GetValue(form, "editorManager"), EditorDocumentManager).Document.Pages(0)
+            ' A first count "Door", with the style the count tool gives it.
+            Dim door = DirectCast(Run(form, "GetMeasureDefaults", "Count"), MeasureObject)
+            door.Description = "Door"
+            door.Points.Add(New PointF(10, 10))
+            page.Objects.Add(door)
+            ' The count dialog is answered with a new name.
+            Using timer As New Timer With {.Interval = 100}
+                AddHandler timer.Tick, Sub()
+                                           For Each dlg In Application.OpenForms.OfType(Of CountNameForm)().ToList()
+                                               dlg.ActiveControl.Text = "Window"
+                                               dlg.DialogResult = DialogResult.OK
+                                           Next
+                                       End Sub
+                timer.Start()
+                Run(form, "CreateMeasure", 0, "Count", New List(Of PointF) From {New PointF(50, 50)})
+            End Using
+            Dim window = page.Objects.OfType(Of MeasureObject)().Single(Function(m) m.Description = "Window")
+            Assert.NotEqual(door.LineColor, window.LineColor)
+        Finally
+            form.Dispose()
+        End Try
+    End Sub
+
 End Class
