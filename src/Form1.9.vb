@@ -132,8 +132,9 @@ Partial Public Class Form1
     End Sub
 
     Private Function CreateSnapMenuItem() As ToolStripMenuItem
+        ' The menu is built before SetupMeasures loads the setting, so the mark reads it the same way.
         Dim item As New ToolStripMenuItem(Localization.Pick("Snap to &Drawing Lines", "&Vastklikken op lijnen")) With {
-            .Checked = PdfPageView.SnapEnabled}
+            .Checked = AppSettings.GetString("SnapToLines", "1") <> "0"}
         AddHandler item.Click, Sub()
                                    PdfPageView.SnapEnabled = Not PdfPageView.SnapEnabled
                                    item.Checked = PdfPageView.SnapEnabled
