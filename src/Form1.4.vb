@@ -137,11 +137,13 @@ Partial Public Class Form1
         AddHandler item5.Click, Sub() setChain("Baseline")
         AddHandler item1.Click, Sub()
                                     AppSettings.SetString("DimensionType", "Linear")
+                                    PdfPageView.DimensionLinear = True
                                     updateChecks()
                                 End Sub
 
         AddHandler item2.Click, Sub()
                                     AppSettings.SetString("DimensionType", "Aligned")
+                                    PdfPageView.DimensionLinear = False
                                     updateChecks()
                                 End Sub
 
