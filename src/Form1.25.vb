@@ -506,6 +506,11 @@ Partial Public Class Form1
             Return
         End If
 
+        ' The open form field editor handles its own Esc/Enter/Tab.
+        If PdfPageView.IsFormEditorActive Then
+            Return
+        End If
+
         ' Escape: clear all selections and measuring/tool modes.
         If e.KeyCode = Keys.Escape Then
             ClearSelectionAndTool()
