@@ -436,6 +436,8 @@ Partial Public Class Form1
         End If
 
         Try
+            ' The compare window refers to the document being replaced.
+            If textCompareWindow IsNot Nothing AndAlso Not textCompareWindow.IsDisposed Then textCompareWindow.Close()
             UnloadViewerEngine()
 
             ' Oude werkkopie verwijderen
