@@ -4,7 +4,7 @@ Partial Public Class Form1
     Inherits Form
     Implements IMessageFilter
 
-    Private Shared ReadOnly CountColors As Color()
+    Private Shared ReadOnly CountColors As Color() = {Color.FromArgb(200, 40, 40), Color.Blue, Color.Green, Color.DarkOrange, Color.Purple, Color.Teal}
 
     Private Sub CreateMeasureToolButtons()
         ' The buttons are created once, and this single field stands as the guard for all of them.
@@ -132,8 +132,9 @@ Partial Public Class Form1
     End Sub
 
     Private Function CreateSnapMenuItem() As ToolStripMenuItem
+        ' The menu is built before SetupMeasures loads the setting, so the mark reads it the same way.
         Dim item As New ToolStripMenuItem(Localization.Pick("Snap to &Drawing Lines", "&Vastklikken op lijnen")) With {
-            .Checked = PdfPageView.SnapEnabled}
+            .Checked = AppSettings.GetString("SnapToLines", "1") <> "0"}
         AddHandler item.Click, Sub()
                                    PdfPageView.SnapEnabled = Not PdfPageView.SnapEnabled
                                    item.Checked = PdfPageView.SnapEnabled
