@@ -233,7 +233,10 @@ Public Class CommentsPanel
         End If
         Dim active = IsFilterActive()
         btnFilter.ForeColor = If(active, Color.FromArgb(0, 103, 192), Color.FromArgb(60, 60, 60))
+        Dim oldFilterFont = btnFilter.Font
         btnFilter.Font = New Font(Font, If(active, FontStyle.Bold, FontStyle.Regular))
+        ' Before the first assignment the label shows the panel's own font, which is kept.
+        If oldFilterFont IsNot Font Then oldFilterFont.Dispose()
     End Sub
 
     Private Function IsFilterActive() As Boolean
@@ -324,9 +327,14 @@ Public Class CommentsPanel
         Dim u = Unit
         ' Fonts are set before any placement, because the widths of the AutoSize labels depend on
         ' them.
+        Dim oldFonts = {lblTitle.Font, btnClose.Font, btnMenu.Font}
         lblTitle.Font = New Font(Font.FontFamily, Font.Size * 1.35F, FontStyle.Bold)
         btnClose.Font = New Font(Font.FontFamily, Font.Size * 1.2F)
         btnMenu.Font = New Font(Font.FontFamily, Font.Size * 1.4F, FontStyle.Bold)
+        For Each f In oldFonts
+            ' Before the first layout the labels show the panel's own font, which is kept.
+            If f IsNot Font Then f.Dispose()
+        Next
         lblTitle.Location = New Point(u * 3, u * 3)
         ' The buttons are placed right to left, and each one uses the Left of the button placed
         ' before it, so this order must stay.
@@ -407,13 +415,13 @@ Public Class CommentsPanel
 
     Private Shared Function Matches(item As CommentPanelItem, filter As String) As Boolean
         Dim cmp = StringComparison.CurrentCultureIgnoreCase
-        ' Text, Author and TypeName of the item, and Text and Author of each reply, must not be
-        ' Nothing here, because IndexOf is called on them.
+        ' Text of the item and of each reply must not be Nothing here, because IndexOf is called
+        ' on them. A null Author or TypeName is searched as "".
         If item.Text.IndexOf(filter, cmp) >= 0 Then Return True
-        If item.Author.IndexOf(filter, cmp) >= 0 Then Return True
-        If item.TypeName.IndexOf(filter, cmp) >= 0 Then Return True
+        If If(item.Author, "").IndexOf(filter, cmp) >= 0 Then Return True
+        If If(item.TypeName, "").IndexOf(filter, cmp) >= 0 Then Return True
         For Each r In item.Replies
-            If r.Text.IndexOf(filter, cmp) >= 0 OrElse r.Author.IndexOf(filter, cmp) >= 0 Then Return True
+            If r.Text.IndexOf(filter, cmp) >= 0 OrElse If(r.Author, "").IndexOf(filter, cmp) >= 0 Then Return True
         Next
         Return False
     End Function
@@ -512,6 +520,7 @@ Public Class CommentsPanel
                     End Sub)
                 replyText.ContextMenuStrip = replyMenu
                 replyHead.ContextMenuStrip = replyMenu
+                AddHandler card.Disposed, Sub() replyMenu.Dispose()
             End If
             card.Controls.Add(replyHead)
             card.Controls.Add(replyDate)
@@ -533,6 +542,14 @@ Public Class CommentsPanel
         End If
         cardMenu.Items.Add(Tr("Go to Page ") & (item.PageIndex + 1).ToString(System.Globalization.CultureInfo.InvariantCulture), Nothing, Sub() RaiseEvent ItemClicked(item))
         card.ContextMenuStrip = cardMenu
+        AddHandler card.Disposed,
+            Sub()
+                ' The fonts and the card menu are not owned by any control, so they go with the card.
+                boldFont.Dispose()
+                smallFont.Dispose()
+                italicFont.Dispose()
+                cardMenu.Dispose()
+            End Sub
 
         ' Every child except the Reply link selects the card on click. A child gets the card menu
         ' unless it already has the reply-delete menu.
@@ -619,6 +636,16 @@ Public Class CommentsPanel
     End Sub
 
     Private Sub OpenEditor(card As CommentCard, isReply As Boolean)
+        If _editorKey <> "" Then
+            ' The open editor goes away with the queued rebuild, so the new one opens after it.
+            Dim key = card.Item.Key
+            CloseEditors()
+            BeginInvoke(New Action(Sub()
+                                       Dim fresh = FindCard(key)
+                                       If fresh IsNot Nothing Then OpenEditor(fresh, isReply)
+                                   End Sub))
+            Return
+        End If
         CloseEditors()
         Dim u = Unit
         Dim tb As New TextBox() With {.Multiline = True, .AcceptsReturn = True, .ScrollBars = ScrollBars.Vertical, .Height = Font.Height * 4}
@@ -714,6 +741,11 @@ Public Class CommentsPanel
     Private Sub ShowHeaderMenu(sender As Object, e As EventArgs)
         Dim menu = New ContextMenuStrip()
         menu.Items.Add(Tr("Set Author Name..."), Nothing, Sub() RaiseEvent SetAuthorRequested())
+        AddHandler menu.Closed,
+            Sub()
+                ' Dispose once the command has run and the menu has released its mouse capture.
+                BeginInvoke(New Action(Sub() menu.Dispose()))
+            End Sub
         menu.Show(btnMenu, New Point(0, btnMenu.Height))
     End Sub
 
