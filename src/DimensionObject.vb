@@ -208,13 +208,14 @@ Public Class DimensionGeometry
         ' line. Its sign follows the side of the offset.
         Dim gap1 As Double = Math.Min(Math.Abs(offset1), d.ExtensionGap) * If(offset1 >= 0, 1, -1)
         Dim gap2 As Double = Math.Min(Math.Abs(offset2), d.ExtensionGap) * If(offset2 >= 0, 1, -1)
-        ' Both extension lines overrun toward the side of offset1.
+        ' Each extension line overruns toward the side of its own offset.
         Dim overrun As Double = d.ExtensionOverrun * If(offset1 >= 0, 1, -1)
+        Dim overrun2 As Double = d.ExtensionOverrun * If(offset2 >= 0, 1, -1)
 
         result.Ext1Start = New PointF(CSng(d.P1X + perpX * gap1), CSng(d.P1Y + perpY * gap1))
         result.Ext1End = New PointF(CSng(result.D1.X + perpX * overrun), CSng(result.D1.Y + perpY * overrun))
         result.Ext2Start = New PointF(CSng(d.P2X + perpX * gap2), CSng(d.P2Y + perpY * gap2))
-        result.Ext2End = New PointF(CSng(result.D2.X + perpX * overrun), CSng(result.D2.Y + perpY * overrun))
+        result.Ext2End = New PointF(CSng(result.D2.X + perpX * overrun2), CSng(result.D2.Y + perpY * overrun2))
 
         ' Flipping the axis makes extend non-negative, so arrow bases always point from each tip
         ' inward toward the other end.
