@@ -71,7 +71,9 @@ Partial Public Class Form1
     Private Function HasSelectedObject() As Boolean
         Return selectedNote IsNot Nothing OrElse selectedLine IsNot Nothing OrElse
                selectedFreeArrow IsNot Nothing OrElse selectedRectangle IsNot Nothing OrElse
-               selectedText IsNot Nothing OrElse selectedImage IsNot Nothing OrElse selectedInk IsNot Nothing OrElse
+               selectedText IsNot Nothing OrElse selectedImage IsNot Nothing OrElse
+               selectedInk IsNot Nothing OrElse GetSelectedDimension() IsNot Nothing OrElse
+               GetSelectedMeasure() IsNot Nothing OrElse
                GetSelectedSticky() IsNot Nothing OrElse GetSelectedStamp() IsNot Nothing OrElse GetSelectedMarkup() IsNot Nothing
     End Function
 
@@ -589,10 +591,11 @@ Partial Public Class Form1
         ' twice. A later duplicate gets a suffix from the number of earlier matches, so the second
         ' "x_pages_1-3.pdf" becomes "x_pages_1-3_2.pdf". Paths are compared in full form and
         ' case-insensitively.
+        Dim originalPaths As New List(Of String)(outputPaths)
         For index As Integer = 0 To outputPaths.Count - 1
             Dim duplicateCount As Integer =
-                outputPaths.Take(index).Count(Function(p) String.Equals(
-                    Path.GetFullPath(p), Path.GetFullPath(outputPaths(index)),
+                originalPaths.Take(index).Count(Function(p) String.Equals(
+                    Path.GetFullPath(p), Path.GetFullPath(originalPaths(index)),
                     StringComparison.OrdinalIgnoreCase))
             If duplicateCount > 0 Then
                 outputPaths(index) = Path.Combine(outputFolder,
