@@ -96,7 +96,7 @@ Partial Public Class Form1
                        Nothing,
                        Sub(sender As Object, e As EventArgs)
                            Dim check = pageIndex
-                           navigationPanel.AddBookmarkForPage(check, targetTop)
+                           refreshTabs(Sub() navigationPanel.AddBookmarkForPage(check, targetTop))
                        End Sub)
         If navigationPanel.HasSelectedBookmark Then
             menu.Items.Add(Localization.Pick("Point Selected Bookmark Here",
@@ -104,7 +104,7 @@ Partial Public Class Form1
                            Nothing,
                            Sub(sender As Object, e As EventArgs)
                                Dim check = pageIndex
-                               navigationPanel.MoveSelectedBookmark(check, targetTop)
+                               refreshTabs(Sub() navigationPanel.MoveSelectedBookmark(check, targetTop))
                            End Sub)
         End If
 
@@ -261,7 +261,7 @@ Partial Public Class Form1
             Dim descendants = WriteOutlineLevel(reader, writer, item.Children, refs(index), dict)
             If item.Children.Count > 0 Then
                 ' A negative count tells viewers the subtree starts closed
-                dict.Put(NameCount, New PdfNumber(If(item.IsOpen, descendants, -item.Children.Count)))
+                dict.Put(NameCount, New PdfNumber(If(item.IsOpen, descendants, -descendants)))
             End If
 
             writer.AddToBody(dict, refs(index))
