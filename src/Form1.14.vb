@@ -58,6 +58,7 @@ Partial Public Class Form1
             End Sub
 
         menu.Items.Add(deleteItem)
+        AddHandler menu.Closed, AddressOf MainContextMenu_Closed
 
         menu.Show(screenLocation)
     End Sub
@@ -82,6 +83,7 @@ Partial Public Class Form1
         menu.Items.Add(editItem)
         menu.Items.Add(New ToolStripSeparator())
         menu.Items.Add(deleteItem)
+        AddHandler menu.Closed, AddressOf MainContextMenu_Closed
 
         menu.Show(screenLocation)
     End Sub
@@ -106,6 +108,7 @@ Partial Public Class Form1
         menu.Items.Add(rotateItem)
         menu.Items.Add(New ToolStripSeparator())
         menu.Items.Add(deleteItem)
+        AddHandler menu.Closed, AddressOf MainContextMenu_Closed
 
         menu.Show(screenLocation)
     End Sub
@@ -710,6 +713,7 @@ Partial Public Class Form1
 
         ' User clicked on empty space - deselect everything
         selectedInk = Nothing
+        selectedImage = Nothing
         selectedNote = Nothing
         selectedLine = Nothing
         selectedFreeArrow = Nothing
