@@ -202,13 +202,16 @@ Partial Public Class Form1
 
         Dim _reader As iTextSharp.text.pdf.PdfReader = Nothing
         Dim _stamper As iTextSharp.text.pdf.PdfStamper = Nothing
+        Dim _oldPageWidth As Single = 0
+        Dim _oldPageHeight As Single = 0
+        Dim _objectsRotated As Boolean = False
 
         Try
             ' The old size must be read before the renderer is closed. Editor objects are rotated
             ' against the dimensions from before the turn.
             Dim oldPageSize = pdfRenderer.GetPageSize(pageIndex)
-            Dim _oldPageWidth As Single = oldPageSize.Width
-            Dim _oldPageHeight As Single = oldPageSize.Height
+            _oldPageWidth = oldPageSize.Width
+            _oldPageHeight = oldPageSize.Height
 
             Dim sourcePdf = GetActivePdfPath()
 
@@ -242,6 +245,7 @@ Partial Public Class Form1
                     _newRotation = (_existingRotation + 270) Mod 360
                     RotateEditorObjectsCounterClockwise90(pageIndex, _oldPageWidth, _oldPageHeight)
                 End If
+                _objectsRotated = True
 
                 ' Put replaces any /Rotate already on the page.
                 _pageDict.Put(iTextSharp.text.pdf.PdfName.Rotate, New iTextSharp.text.pdf.PdfNumber(_newRotation))
@@ -268,6 +272,7 @@ Partial Public Class Form1
             If pdfRenderer IsNot Nothing Then pdfRenderer.Close()
 
             SetWorkingPdf(_tempPath)
+            _objectsRotated = False
             ' Once the file is the working PDF, clearing the path keeps the failure path from
             ' deleting it.
             _tempPath = String.Empty
@@ -315,6 +320,18 @@ Partial Public Class Form1
                 If _reader IsNot Nothing Then _reader.Close()
             Catch
             End Try
+
+            ' The page keeps its old rotation, so the editor objects are turned back to match it.
+            If _objectsRotated Then
+                Try
+                    If clockwise Then
+                        RotateEditorObjectsCounterClockwise90(pageIndex, _oldPageHeight, _oldPageWidth)
+                    Else
+                        RotateEditorObjectsClockwise90(pageIndex, _oldPageHeight, _oldPageWidth)
+                    End If
+                Catch
+                End Try
+            End If
 
             If File.Exists(_tempPath) Then
                 Try
