@@ -441,8 +441,9 @@ Partial Public Class Form1
             Dim pageSize = pageSizes(entry.Key)
             Dim page = reader.GetPageN(pageNumber)
             ' Removing Contents and swapping Resources for an empty dictionary drops every
-            ' reference to the old text, images and fonts. Removing Annots drops links and form
-            ' fields.
+            ' reference to the old text, images and fonts. The page's form fields are removed from
+            ' the form, and removing Annots drops links and widgets.
+            stamper.AcroFields.RemoveFieldsFromPage(pageNumber)
             page.Remove(PdfName.Contents)
             page.Remove(PdfName.Annots)
             page.Remove(New PdfName("Thumb"))
