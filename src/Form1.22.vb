@@ -108,7 +108,7 @@ Partial Public Class Form1
         Dim storedColor As Integer
         ' The colour is stored as an ARGB integer in invariant culture. A missing or unparsable
         ' value leaves currentStampColor at its default.
-        If Integer.TryParse(AppSettings.GetString("StampColor", ""), storedColor) Then
+        If Integer.TryParse(AppSettings.GetString("StampColor", ""), Globalization.NumberStyles.Integer, Globalization.CultureInfo.InvariantCulture, storedColor) Then
             currentStampColor = Color.FromArgb(storedColor)
         End If
     End Sub
