@@ -247,7 +247,8 @@ Partial Public Class Form1
     Private Sub ShowToolGroupMenu(group As ToolGroup)
         Dim menu As New ContextMenuStrip With {.ImageScalingSize = New Size(Ui(24), Ui(24))}
         menu.ShowCheckMargin = False
-        menu.Items.Add(New ToolStripLabel(group.Title) With {.Font = New Font(Font, FontStyle.Bold)})
+        Dim boldFont As New Font(Font, FontStyle.Bold)
+        menu.Items.Add(New ToolStripLabel(group.Title) With {.Font = boldFont})
         menu.Items.Add(New ToolStripSeparator())
         For i = 0 To group.Members.Count - 1
             Dim member = group.Members(i)
@@ -255,15 +256,22 @@ Partial Public Class Form1
             toolButtonSelected.TryGetValue(member, memberSelected)
             Dim item As New ToolStripMenuItem(group.Labels(i)) With {
                 .Image = member.Image,
-                .Font = If(memberSelected, New Font(Font, FontStyle.Bold), Font)}
+                .Font = If(memberSelected, boldFont, Font)}
             ' Member is declared inside the loop body, so each lambda captures its own button.
             ' Every menu item clicks the tool it shows.
             AddHandler item.Click, Sub() ClickToolButton(member)
             menu.Items.Add(item)
         Next
         ' After the menu closes, the group buttons are refreshed so the picked tool becomes the
-        ' group's icon and is remembered.
-        AddHandler menu.Closed, Sub() UpdateToolGroupButtons()
+        ' group's icon and is remembered. The menu and its bold font are released once the
+        ' close has finished.
+        AddHandler menu.Closed, Sub()
+                                    UpdateToolGroupButtons()
+                                    BeginInvoke(New Action(Sub()
+                                                               menu.Dispose()
+                                                               boldFont.Dispose()
+                                                           End Sub))
+                                End Sub
         menu.Show(group.GroupButton, New Point(group.GroupButton.Width, 0))
     End Sub
 
