@@ -304,6 +304,7 @@ Partial Public Class Form1
         ' still be reading the file that FileMode.Create would truncate. Save As writes straight
         ' to the chosen path.
         Dim outputPath As String = If(saveToSameFile, tempPath, targetPath)
+        Dim viewerUnloaded As Boolean = False
         Dim reader As PdfReader = Nothing
         Dim stamper As PdfStamper = Nothing
         ' The page and scroll anchor are captured before the viewer is unloaded, so the view can
@@ -346,6 +347,7 @@ Partial Public Class Form1
             ' The renderer and viewer are released after the reader closes and before the original
             ' is deleted, so no handle is left open on that file.
             UnloadViewerEngine()
+            viewerUnloaded = True
 
             '----------------------------------------------------------------
             ' Als dit een normale save is, gebruikten we eerst een tijdelijk
@@ -456,9 +458,23 @@ Partial Public Class Form1
             Catch
             End Try
 
-            If System.IO.File.Exists(tempPath) Then
+            If System.IO.File.Exists(tempPath) AndAlso System.IO.File.Exists(currentFilePath) Then
                 Try
                     System.IO.File.Delete(tempPath)
+                Catch
+                End Try
+            End If
+
+            If viewerUnloaded Then
+                Try
+                    If pdfRenderer Is Nothing Then
+                        pdfRenderer = New PdfiumRenderer()
+                    End If
+                    If pdfRenderer.Open(GetActivePdfPath()) AndAlso Me.continuousViewer IsNot Nothing Then
+                        Me.continuousViewer.BeginDocumentReload()
+                        Me.continuousViewer.LoadDocument(pdfRenderer, editorManager)
+                        Me.continuousViewer.RefreshAfterDocumentReload(activePageIndex, viewAnchor)
+                    End If
                 Catch
                 End Try
             End If
