@@ -211,10 +211,12 @@ Partial Public Class Form1
                 End If
             End Sub
         Dim menu As New ContextMenuStrip()
+        Dim swatches As New List(Of Bitmap)()
 
         For Each entry In TextMarkupObject.Palette
             Dim paletteColor As Color = entry.Item2
             Dim swatch As New Bitmap(16, 16)
+            swatches.Add(swatch)
             Dim item As ToolStripMenuItem
             Using g As Graphics = Graphics.FromImage(swatch)
                 Using br As New SolidBrush(paletteColor)
@@ -241,6 +243,7 @@ Partial Public Class Form1
         ' Disposal is posted to the message queue rather than done inside Closed, so anything
         ' still handling this close runs against a live menu.
         AddHandler menu.Closed, Sub(s, ev) BeginInvoke(New Action(AddressOf menu.Dispose))
+        AddHandler menu.Disposed, Sub(s, ev) swatches.ForEach(Sub(b) b.Dispose())
         menu.Show(btnLineColor, New Point(0, btnLineColor.Height))
         Return True
     End Function
