@@ -323,9 +323,11 @@ Partial Public Class Form1
         Dim layers As New List(Of LayerItem)()
         Dim bookmarks As New List(Of BookmarkItem)()
         Dim reader As PdfReader = Nothing
+        Dim raf As RandomAccessFileOrArray = Nothing
         Dim sw = Stopwatch.StartNew()
         Try
-            reader = New PdfReader(New RandomAccessFileOrArray(pdfPath), Nothing)
+            raf = New RandomAccessFileOrArray(pdfPath)
+            reader = New PdfReader(raf, Nothing)
             layers = ReadLayers(reader)
             bookmarks = ReadBookmarks(reader)
             documentHeaderFooter = ReadDocumentHeaderFooter(reader)
@@ -336,6 +338,11 @@ Partial Public Class Form1
             If reader IsNot Nothing Then
                 Try
                     reader.Close()
+                Catch
+                End Try
+            ElseIf raf IsNot Nothing Then
+                Try
+                    raf.Close()
                 Catch
                 End Try
             End If
