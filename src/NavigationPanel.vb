@@ -177,6 +177,11 @@ Public Class NavigationPanel
         _updatingChecks = True
         layerTree.BeginUpdate()
         Try
+            WalkNodes(layerTree.Nodes, Function(n As TreeNode)
+                                           ' Only label nodes own their font; a plain node's NodeFont can be the tree's own.
+                                           If DirectCast(n.Tag, LayerItem).IsLabel Then n.NodeFont.Dispose()
+                                           Return True
+                                       End Function)
             layerTree.Nodes.Clear()
             AddLayerNodes(layerTree.Nodes, _layers)
             ' The layer tree is always shown fully expanded, and collapsing a node there is not
@@ -235,6 +240,12 @@ Public Class NavigationPanel
             Else
                 item.Visible = e.Node.Checked
             End If
+            Dim parent As TreeNode = e.Node.Parent
+            While parent IsNot Nothing
+                Dim parentItem As LayerItem = TryCast(parent.Tag, LayerItem)
+                If parentItem IsNot Nothing AndAlso parentItem.IsLabel Then parent.Checked = AllChildrenVisible(parentItem)
+                parent = parent.Parent
+            End While
         Finally
             _updatingChecks = False
         End Try
