@@ -99,6 +99,7 @@ Public Class PageThumbnailPanel
             If value = _activePage Then Return
             _activePage = value
             EnsureVisible(value)
+            _renderTimer.Start()
             Invalidate()
         End Set
     End Property
@@ -383,6 +384,7 @@ Public Class PageThumbnailPanel
                 AutoScrollPosition = New Point(0, -AutoScrollPosition.Y + 20)
             End If
 
+            _renderTimer.Start()
             _dropIndex = GetDropIndexAt(e.Location)
             Invalidate()
         End If
