@@ -1672,7 +1672,7 @@ Public Class PdfAnnotationImporter
                                     ' matrix. The whole content stream is dropped, and
                                     ' IsQuataviaImageOnlyContentStream limits this to streams with
                                     ' a single Do, a cm, and no text or inline-image operators.
-                                    If contentText.IndexOf(doOperation, StringComparison.Ordinal) >= 0 AndAlso
+                                    If Regex.Replace(contentText, "\s+", " ").IndexOf(doOperation, StringComparison.Ordinal) >= 0 AndAlso
                                        IsQuataviaImageOnlyContentStream(contentText, importedImage.ResourceName) Then
 
                                         isCompleteImportedImage = True
