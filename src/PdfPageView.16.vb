@@ -627,6 +627,9 @@ Partial Public Class PdfPageView
         contextMenu.Items.Add(New ToolStripSeparator())
         contextMenu.Items.Add(deleteItem)
 
+        ' Release the menu once it has closed and any item click has been handled.
+        AddHandler contextMenu.Closed, Sub() BeginInvoke(New MethodInvoker(Sub() contextMenu.Dispose()))
+
         ' location is in this control's client coordinates, while Show expects screen coordinates.
         contextMenu.Show(PointToScreen(location))
     End Sub
