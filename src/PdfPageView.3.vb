@@ -127,6 +127,7 @@ Partial Public Class PdfPageView
                     ' The clip is restored even if drawing fails, so later fields are not clipped
                     ' to this one.
                     g.Clip = oldClip
+                    oldClip.Dispose()
                 End Try
 
             End Using
@@ -310,7 +311,10 @@ Partial Public Class PdfPageView
 
         Next
 
-        AddHandler menu.Closed, Sub() Invalidate()
+        AddHandler menu.Closed, Sub()
+                                    Invalidate()
+                                    BeginInvoke(New MethodInvoker(AddressOf menu.Dispose))
+                                End Sub
         Dim screenRect As RectangleF = GetFormScreenRect(widget)
         ' The menu is at least as wide as the field, with a minimum of 60px.
         menu.MinimumSize = New Size(Math.Max(60, CInt(screenRect.Width)), 0)
