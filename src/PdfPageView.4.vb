@@ -447,12 +447,14 @@ Partial Public Class PdfPageView
     End Sub
     Private Sub ShowMarkupMenu(markup As TextMarkupObject, clickPoint As Point)
         Dim menu As New ContextMenuStrip()
+        Dim swatches As New List(Of Bitmap)
         menu.Items.Add(Localization.Tr("Open Comment"), Nothing, Sub() MarkupOpenRequested?.Invoke(markup))
         Dim colorMenu As New ToolStripMenuItem(Localization.Tr("Color"))
         For Each entry In TextMarkupObject.Palette
             Dim colorName = entry.Item1
             Dim swatchColor = entry.Item2
             Dim bmp As New Bitmap(16, 16)
+            swatches.Add(bmp)
             Using gg = Graphics.FromImage(bmp)
                 Using bh As New SolidBrush(swatchColor) : gg.FillRectangle(bh, 1, 1, 14, 14) : End Using
                 gg.DrawRectangle(Pens.Gray, 1, 1, 13, 13)
@@ -471,6 +473,13 @@ Partial Public Class PdfPageView
                                          TextMarkupObject.DisplayName(markup.Kind) & " verwijderen"),
                        Nothing, Sub() MarkupDeleteRequested?.Invoke(markup))
         AddHandler menu.Closed, Sub()
+                                    ' Released after the item click has been handled.
+                                    BeginInvoke(New MethodInvoker(Sub()
+                                                                      menu.Dispose()
+                                                                      For Each b In swatches
+                                                                          b.Dispose()
+                                                                      Next
+                                                                  End Sub))
                                 End Sub
         menu.Show(Me, New Point(clickPoint.X - _viewOffset.X, clickPoint.Y - _viewOffset.Y))
     End Sub
