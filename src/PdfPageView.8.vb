@@ -72,7 +72,7 @@ Partial Public Class PdfPageView
                 Dim info = StickyTooltipProvider(sticky)
                 If info IsNot Nothing AndAlso info.Length >= 2 Then
                     author = info(0)
-                    content = info(1)
+                    content = If(info(1), "")
                 End If
             Catch
             End Try
@@ -120,7 +120,10 @@ Partial Public Class PdfPageView
                                                                            If StickyDeleteRequested IsNot Nothing Then StickyDeleteRequested.Invoke(sticky)
                                                                        End Sub)
         ' This records the close time in Environment.TickCount milliseconds.
-        AddHandler menu.Closed, Sub() _ctxMenuClosedAt = Environment.TickCount
+        AddHandler menu.Closed, Sub()
+                                    _ctxMenuClosedAt = Environment.TickCount
+                                    BeginInvoke(New MethodInvoker(AddressOf menu.Dispose))
+                                End Sub
         menu.Show(Me, New Point(location.X - _viewOffset.X, location.Y - _viewOffset.Y))
     End Sub
 
