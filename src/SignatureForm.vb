@@ -240,7 +240,7 @@ Public Class SignatureForm
 
     Private Sub LoadImage()
         Using dialog As New OpenFileDialog With {.Title = btnLoad.Text.Replace("...", ""),
-                                                 .Filter = Localization.Tr("Images (*.png;*.jpg;*.jpeg;*.bmp)|*.png;*.jpg;*.jpeg;*.bmp|")}
+                                                 .Filter = Localization.Tr("Images (*.png;*.jpg;*.jpeg;*.bmp)|*.png;*.jpg;*.jpeg;*.bmp|").TrimEnd("|"c)}
             If dialog.ShowDialog(Me) <> DialogResult.OK Then Return
             Try
                 ' Reading the bytes first and decoding from memory leaves the file unlocked. GDI+
