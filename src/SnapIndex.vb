@@ -81,22 +81,38 @@ Public Class SnapIndex
         ' about 6.7 apart. A zero-length segment still gets two samples in one cell.
         Dim n As Integer = Math.Max(1, CInt(Math.Ceiling(len / sampleStep)))
         Dim lastKey As Long = Long.MinValue
+        Dim lastCx As Integer = 0
+        Dim lastCy As Integer = 0
         For i As Integer = 0 To n
             Dim tF As Double = CDbl(i) / n
             Dim x As Double = s(0) + (s(2) - s(0)) * tF
             Dim y As Double = s(1) + (s(3) - s(1)) * tF
-            Dim key As Long = CellKey(CInt(Math.Floor(x / CellSize)), CInt(Math.Floor(y / CellSize)))
+            Dim cx As Integer = CInt(Math.Floor(x / CellSize))
+            Dim cy As Integer = CInt(Math.Floor(y / CellSize))
+            Dim key As Long = CellKey(cx, cy)
             If key = lastKey Then Continue For
-            lastKey = key
-            Dim lst As List(Of Integer) = Nothing
-            If Not _grid.TryGetValue(key, lst) Then
-                lst = New List(Of Integer)()
-                _grid(key) = lst
+            ' A diagonal step between samples may cut the corner of a neighbouring cell, so both
+            ' cells beside the step are registered as well.
+            If lastKey <> Long.MinValue AndAlso cx <> lastCx AndAlso cy <> lastCy Then
+                AddCell(CellKey(lastCx, cy), index)
+                AddCell(CellKey(cx, lastCy), index)
             End If
-            ' Indices are added in ascending order, so checking the last entry is enough to stop a
-            ' segment being listed twice when it re-enters a cell.
-            If lst.Count = 0 OrElse lst(lst.Count - 1) <> index Then lst.Add(index)
+            lastKey = key
+            lastCx = cx
+            lastCy = cy
+            AddCell(key, index)
         Next
+    End Sub
+
+    Private Sub AddCell(ByVal key As Long, ByVal index As Integer)
+        Dim lst As List(Of Integer) = Nothing
+        If Not _grid.TryGetValue(key, lst) Then
+            lst = New List(Of Integer)()
+            _grid(key) = lst
+        End If
+        ' Indices are added in ascending order, so checking the last entry is enough to stop a
+        ' segment being listed twice when it re-enters a cell.
+        If lst.Count = 0 OrElse lst(lst.Count - 1) <> index Then lst.Add(index)
     End Sub
 
     ''' <summary>Hitta snäppunkt vid en muspunkt. Prioritering:
