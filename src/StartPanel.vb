@@ -14,6 +14,9 @@ Partial Public Class StartPanel
     Public Event NewRequested()
     Public Event RecentRequested(filePath As String)
 
+    ' Lettertypen die ApplySizes zelf heeft aangemaakt.
+    Private ownedFonts As Font() = {}
+
     ''' <summary>
     ''' Construeerd ditw beginscherm met labels, buttons en 
     ''' event handlers waar nodig.
@@ -137,6 +140,10 @@ Partial Public Class StartPanel
         btnNew.Size = btnSize
         btnOpen.Font = New Font(Me.Font.FontFamily, Me.Font.SizeInPoints * 1.15F, FontStyle.Bold)
         btnNew.Font = btnOpen.Font
+        For Each f In ownedFonts
+            f.Dispose()
+        Next
+        ownedFonts = {lblTitle.Font, lblSubtitle.Font, lblRecent.Font, btnOpen.Font}
 
         ' Marges
         btnOpen.Margin = New Padding(0, 0, unit * 3, 0)
