@@ -35,6 +35,8 @@ Public Class TextCompareForm
     Private ReadOnly rtbText As New RichTextBox()
 
     Private _changes As New List(Of TextChange)
+    ' The redline's own fonts; the text box draws with them until its next Clear.
+    Private redlineFonts As Font() = {}
 
     Public Sub New(newRenderer As PdfiumRenderer, newTitle As String, oldPdfPath As String,
                    showInDocument As Action(Of Integer, List(Of RectangleF)), clearDocument As Action,
@@ -198,10 +200,14 @@ Public Class TextCompareForm
         ' Bij elke nieuwe pagina wordt een regel "— Pagina x —" ingevoegd.
         rtbText.SuspendLayout()
         rtbText.Clear()
+        For Each f In redlineFonts
+            f.Dispose()
+        Next
         Dim BasisFont = rtbText.Font
         Dim VerwijderdFont As New Font(BasisFont, FontStyle.Strikeout)
         Dim nieuweFont As New Font(BasisFont, FontStyle.Underline)
         Dim paginanummerFont As New Font(BasisFont.FontFamily, BasisFont.SizeInPoints - 1, FontStyle.Bold)
+        redlineFonts = {VerwijderdFont, nieuweFont, paginanummerFont}
 
         Dim buffer As New StringBuilder()
         Dim bufferOperatie = DiffOp.Equal
@@ -380,7 +386,11 @@ Public Class TextCompareForm
             Next
             ' Written as UTF-8 with a byte-order mark, so Excel reads accented characters
             ' correctly.
-            System.IO.File.WriteAllText(dlg.FileName, csv.ToString(), New UTF8Encoding(encoderShouldEmitUTF8Identifier:=True))
+            Try
+                System.IO.File.WriteAllText(dlg.FileName, csv.ToString(), New UTF8Encoding(encoderShouldEmitUTF8Identifier:=True))
+            Catch ex As Exception When TypeOf ex Is System.IO.IOException OrElse TypeOf ex Is UnauthorizedAccessException
+                MessageBox.Show(Me, ex.Message, dlg.Title, MessageBoxButtons.OK, MessageBoxIcon.Error)
+            End Try
         End Using
     End Sub
 
