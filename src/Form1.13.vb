@@ -796,6 +796,7 @@ Partial Public Class Form1
 
         AddHandler deleteItem.Click, AddressOf LineDeleteItem_Click
         menu.Items.Add(deleteItem)
+        AddHandler menu.Closed, AddressOf MainContextMenu_Closed
 
         menu.Show(screenLocation)
     End Sub
@@ -811,6 +812,7 @@ Partial Public Class Form1
 
         AddHandler deleteItem.Click, AddressOf FreeArrowDeleteItem_Click
         menu.Items.Add(deleteItem)
+        AddHandler menu.Closed, AddressOf MainContextMenu_Closed
 
         menu.Show(screenLocation)
     End Sub

@@ -239,7 +239,7 @@ Partial Public Class Form1
         DeleteFreeArrow(selectedFreeArrow)
     End Sub
 
-    ' The stamp and signature menus are built anew each time they open, so each is disposed once
+    ' The stamp, signature and object menus are built anew each time they open, so each is disposed once
     ' it has closed and its click has run.
     Private Sub MainContextMenu_Closed(sender As Object, e As ToolStripDropDownClosedEventArgs)
         Dim menu = TryCast(sender, ContextMenuStrip)

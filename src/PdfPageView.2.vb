@@ -613,6 +613,7 @@ Partial Public Class PdfPageView
                                                                          DimensionDeleteRequested?.Invoke(d)
                                                                      End Sub)
         AddHandler menu.Closed, Sub(s, a) DimensionMenuClosed?.Invoke(d)
+        AddHandler menu.Closed, Sub(s, a) BeginInvoke(Sub() menu.Dispose())
         ' The menu position is shifted by _viewOffset.
         menu.Show(Me, New Point(location.X - _viewOffset.X, location.Y - _viewOffset.Y))
 

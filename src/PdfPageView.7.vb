@@ -431,6 +431,7 @@ Partial Public Class PdfPageView
         menu.Items.Add(Localization.Tr("Delete Stamp"), Nothing, Sub() StampDeleteRequested?.Invoke(stamp))
         ' Returns focus to the view after the menu closes.
         AddHandler menu.Closed, Sub(sender, e) Focus()
+        AddHandler menu.Closed, Sub(sender, e) BeginInvoke(Sub() menu.Dispose())
         ' Offsets the click point by _viewOffset before showing the menu.
         menu.Show(Me, New Point(pt.X - _viewOffset.X, pt.Y - _viewOffset.Y))
     End Sub
