@@ -4,7 +4,7 @@ Imports System.Drawing.Printing
 Imports iTextSharp.text
 Imports iTextSharp.text.pdf
 
-''' <summary>File and page jobs of the main window (issue 8), through Form1's own members on a
+''' <summary>File and page jobs of the main window, through Form1's own members on a
 ''' PDF the test makes: three pages (A4 portrait with text, A4 landscape, 300 x 500 pt).</summary>
 Public Class MainWindowExportTests
     Implements IDisposable
@@ -129,6 +129,29 @@ Public Class MainWindowExportTests
         Dim result As New PdfReader(output)
         Assert.Contains("(Page 2 of 3 plan.pdf)", System.Text.Encoding.ASCII.GetString(result.GetPageContent(2)))
         result.Close()
+    End Sub
+
+    <Fact>
+    Public Sub RedactedPageKeepsNoFormFieldValue()
+        Dim filled = ViewPageHelpTests.MakePdf(Sub(writer) writer.AddAnnotation(New TextField(writer, New iTextSharp.text.Rectangle(100, 700, 300, 730), "name") With {.Text = "SECRETVALUE"}.GetTextField()))
+        Dim output = Path.Combine(folder, "redacted.pdf")
+        Dim png As New MemoryStream()
+        Using bmp As New Bitmap(10, 10)
+            bmp.Save(png, System.Drawing.Imaging.ImageFormat.Png)
+        End Using
+        Dim reader As New PdfReader(filled)
+        Using fs As New FileStream(output, FileMode.Create)
+            Dim stamper As New PdfStamper(reader, fs)
+            Run(Nothing, "ReplacePagesWithImages", reader, stamper, New Dictionary(Of Integer, Byte()) From {{0, png.ToArray()}}, New Dictionary(Of Integer, SizeF) From {{0, New SizeF(595, 842)}}, Nothing)
+            stamper.Close()
+        End Using
+        File.Delete(filled)
+        ' Neither a field's /V nor an appearance stream may keep the value.
+        Dim result As New PdfReader(output)
+        Dim streams = Enumerable.Range(1, result.XrefSize - 1).Select(Function(n) TryCast(result.GetPdfObject(n), PrStream)).Where(Function(s) s IsNot Nothing)
+        Dim text = System.Text.Encoding.ASCII.GetString(File.ReadAllBytes(output)) & String.Concat(streams.Select(Function(s) System.Text.Encoding.ASCII.GetString(PdfReader.GetStreamBytes(s))))
+        result.Close()
+        Assert.DoesNotContain("SECRETVALUE", text)
     End Sub
 
     <Fact>
