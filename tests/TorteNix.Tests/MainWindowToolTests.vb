@@ -64,6 +64,20 @@ Public Class MainWindowToolTests
     End Sub
 
     <Fact>
+    Public Sub ClickOnEmptySpaceDeselectsTheImage()
+        Dim form = OpenWindow()
+        Try
+            Dim image As New ImageObject With {.PageIndex = 0, .X = 10, .Y = 10}
+            AddObject(form, image)
+            Run(form, "ContinuousViewer_ImageSelected", image)
+            Run(form, "ContinuousViewer_SelectionCleared")
+            Assert.Null(GetValue(form, "selectedImage"))
+        Finally
+            form.Dispose()
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub ArrowHeadControlsChangeTheSelectedArrow()
         Dim form = OpenWindow()
         Try
