@@ -104,6 +104,40 @@ Public Class ViewPageHelpTests
         End Try
     End Sub
 
+    ' A shown comments panel: comment a has no author and editable text, comment b is by Bob.
+    Private Shared Function ShowComments(form As Form) As FlowLayoutPanel
+        Dim panel As New CommentsPanel With {.Dock = DockStyle.Fill}
+        form.Controls.Add(panel)
+        form.Show()
+        panel.SetItems(New List(Of CommentPanelItem) From {
+            New CommentPanelItem With {.Key = "a", .Author = Nothing, .Text = "one", .CanEditText = True},
+            New CommentPanelItem With {.Key = "b", .Author = "Bob", .Text = "two"}})
+        Return panel.Controls.OfType(Of FlowLayoutPanel)().Single()
+    End Function
+
+    <Fact>
+    Public Sub SearchingCommentsPassesOverOneWithoutAuthor()
+        Using form As New Form()
+            Dim cards = ShowComments(form)
+            Dim panel = DirectCast(cards.Parent, CommentsPanel)
+            DirectCast(GetType(CommentsPanel).GetField("txtFilter", Flags).GetValue(panel), TextBox).Text = "bob"
+            Assert.Single(cards.Controls.OfType(Of Panel)())
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ReplyOnAnotherCommentMovesTheOpenEditorThere()
+        Using form As New Form()
+            Dim cards = ShowComments(form)
+            DirectCast(cards.Parent, CommentsPanel).BeginEditText("a")
+            ' Reply is the first item of b's card menu (b's text is not editable).
+            cards.Controls(1).ContextMenuStrip.Items(0).PerformClick()
+            Application.DoEvents()
+            Assert.Empty(cards.Controls(0).Controls.OfType(Of TextBox)())
+            Assert.Single(cards.Controls(1).Controls.OfType(Of TextBox)())
+        End Using
+    End Sub
+
     <Fact>
     Public Sub FilledFormFieldIsDrawnOnThePage()
         Dim path = MakePdf(Sub(writer)
@@ -123,6 +157,19 @@ Public Class ViewPageHelpTests
                 Assert.True(dark > 50, "field value not drawn")
             End Using
         End Using
+    End Sub
+
+    <Fact>
+    Public Sub ChooseImageOpensTheFileDialog()
+        Dim seen As New HashSet(Of Form)
+        Using dlg As New SignatureForm()
+            dlg.Show()
+            DirectCast(GetType(SignatureForm).GetField("tabs", Flags).GetValue(dlg), TabControl).SelectedIndex = 2
+            Application.DoEvents()
+            Dim choose = DirectCast(GetType(SignatureForm).GetField("btnLoad", Flags).GetValue(dlg), Button)
+            MainWindowShellTests.Answering(DialogResult.Cancel, Sub() choose.PerformClick(), seen)
+        End Using
+        Assert.Single(seen)
     End Sub
 
     <Fact>
