@@ -73,6 +73,36 @@ Public Class CoreJobsTests
         Assert.False(history.IsModified)
     End Sub
 
+    <Fact>
+    Public Sub SecondExtensionLineRunsPastTheDimensionLine()
+        ' The dimension line lies at y 20, between P1 (0,0) and P2 (100,30): P2's extension line
+        ' goes up to it and 3 pt beyond.
+        Dim g = DimensionGeometry.Calculate(New DimensionObject With {.P2X = 100, .P2Y = 30, .Offset = 20, .Orientation = DimensionObject.OrientationHorizontal})
+        Assert.Equal(17.0F, g.Ext2End.Y)
+    End Sub
+
+    <Fact>
+    Public Sub ImportedImageWithDoOnTheNextLineIsLeftOutOfTheCleanPdf()
+        Dim source = TempPdf(), withImage = TempPdf()
+        PdfBuilder.Build(New NewPdfSettings With {.PageCount = 1}, source)
+        Dim reader As New PdfReader(source)
+        Using fs As New FileStream(withImage, FileMode.Create)
+            Dim stamper As New PdfStamper(reader, fs)
+            Dim page = reader.GetPageN(1), xObjects As New PdfDictionary()
+            Dim image As New PdfImage(iTextSharp.text.Image.GetInstance(2, 2, 3, 8, New Byte(11) {}), "", Nothing)
+            xObjects.Put(New PdfName("Im1"), stamper.Writer.AddToBody(image).IndirectReference)
+            page.GetAsDict(PdfName.Resources).Put(PdfName.Xobject, xObjects)
+            Dim stream As New PdfStream(Text.Encoding.ASCII.GetBytes("q 100 0 0 40 30 40 cm /Im1" & vbLf & "Do Q"))
+            page.Put(PdfName.Contents, New PdfArray(stamper.Writer.AddToBody(stream).IndirectReference))
+            stamper.Close()
+        End Using
+        reader.Close()
+
+        Dim importer As New PdfAnnotationImporter()
+        importer.ImportImages(withImage)
+        Assert.Equal(1, importer.CreatePdfWithoutImportedAnnotations(withImage, TempPdf()))
+    End Sub
+
     Private Shared Function Words(text As String) As List(Of DiffWord)
         Return text.Split(" "c).Select(Function(w) New DiffWord With {.Text = w, .Key = w}).ToList()
     End Function
