@@ -56,4 +56,50 @@ Public Class PageViewTests
             IO.File.Delete(path)
         End Try
     End Sub
+
+    <Fact>
+    Public Sub ThumbnailOfAFarActivePageIsRenderedOnceTheRenderingWentIdle()
+        Dim path = IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid().ToString("N") & ".pdf")
+        PdfBuilder.Build(New NewPdfSettings With {.PageSizeName = "A4", .PageCount = 40}, path)
+        Try
+            Using renderer As New PdfiumRenderer(), form As New Form With {.ClientSize = New Size(200, 400)}
+                Dim panel As New PageThumbnailPanel With {.Dock = DockStyle.Fill}
+                form.Controls.Add(panel)
+                form.Show()
+                Assert.True(renderer.Open(path))
+                Dim field = Function(name As String) GetType(PageThumbnailPanel).GetField(name, BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(panel)
+                Dim timer = CType(field("_renderTimer"), System.Windows.Forms.Timer)
+                Dim untilIdle = Sub()
+                                    Dim deadline = Date.Now.AddSeconds(20)
+                                    Do : Application.DoEvents() : Loop While timer.Enabled AndAlso Date.Now < deadline
+                                End Sub
+                panel.SetDocument(renderer)
+                untilIdle()
+                panel.ActivePage = 39
+                untilIdle()
+                Assert.True(CType(field("_thumbnails"), Dictionary(Of Integer, Bitmap)).ContainsKey(39))
+            End Using
+        Finally
+            IO.File.Delete(path)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub UncheckingALayerUnchecksItsLabelAfterARebuild()
+        Using form As New Form()
+            Dim panel As New NavigationPanel With {.Dock = DockStyle.Fill}
+            form.Controls.Add(panel)
+            form.Show()
+            Dim group As New LayerItem With {.Name = "Group", .Children = New List(Of LayerItem) From {
+                New LayerItem With {.Key = 1, .Name = "A"}, New LayerItem With {.Key = 2, .Name = "B"}}}
+            Dim layers As New List(Of LayerItem) From {group, New LayerItem With {.Key = 3, .Name = "C"}}
+            panel.SetLayers(layers)
+            ' The rebuild frees the label's bold font, not the tree's own font that plain layers show.
+            panel.SetLayers(layers)
+            Dim tree = CType(GetType(NavigationPanel).GetField("layerTree", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(panel), TreeView)
+            tree.Nodes(0).Nodes(0).Checked = False
+            Assert.False(tree.Nodes(0).Checked)
+            Assert.True(form.Font.Height > 0)
+        End Using
+    End Sub
 End Class
