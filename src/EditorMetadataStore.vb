@@ -222,9 +222,9 @@ Public Class EditorMetadataStore
                 If meta.Id <> Guid.Empty Then stampObj.Id = meta.Id
                 stampObj.PageIndex = pageIndex
                 stampObj.X = meta.X : stampObj.Y = meta.Y
-                ' Width stays at least DEFAULT_ARROW_LENGTH (10) and height at least 8, so a
+                ' Width stays at least 10 and height at least 8, so a
                 ' stored zero size still gives a visible stamp.
-                stampObj.Width = Math.Max(DEFAULT_ARROW_LENGTH, meta.Width)
+                stampObj.Width = Math.Max(10.0F, meta.Width)
                 stampObj.Height = Math.Max(8, meta.Height)
                 stampObj.StampText = If(meta.StampText, String.Empty)
                 stampObj.Subtitle = If(meta.Subtitle, String.Empty)

@@ -188,7 +188,7 @@ Partial Public Class Form1
         m.Unit = d.Unit
 
         If m.IsCount Then
-            m.LineColor = Color.FromArgb(200, HIGHLIGHTER_OPACITY, HIGHLIGHTER_OPACITY)
+            m.LineColor = Color.FromArgb(200, 40, 40)
             m.LineWidth = 1.5F
             m.FontSize = 10F
         End If

@@ -51,8 +51,8 @@ Partial Public Class Form1
             Next
 
             ' For example, a widest title of 120 pixels gives a right edge of
-            ' Ui(OCR_EXISTING_TEXT_MIN_CHARS) + 120 + Ui(14).
-            propertiesTitleAreaRight = Ui(OCR_EXISTING_TEXT_MIN_CHARS) + titleTextWidth + Ui(14)
+            ' Ui(20) + 120 + Ui(14).
+            propertiesTitleAreaRight = Ui(20) + titleTextWidth + Ui(14)
         End If
 
         ' The separator never moves left of its designed baseline. It only moves right when the
@@ -317,8 +317,8 @@ Partial Public Class Form1
         ' From here on, positions chain from the previous control's right edge and the labels'
         ' PreferredWidth, so longer translated labels push the combos right instead of overlapping
         ' them.
-        pnlPropertiesSeparator5.Left = nudArrowHeadWidth.Right + OCR_EXISTING_TEXT_MIN_CHARS
-        lblArrowStartHead.Left = pnlPropertiesSeparator5.Left + OCR_EXISTING_TEXT_MIN_CHARS
+        pnlPropertiesSeparator5.Left = nudArrowHeadWidth.Right + 20
+        lblArrowStartHead.Left = pnlPropertiesSeparator5.Left + 20
         lblArrowStartHead.Top = firstRowTop
         lblArrowStartHead.Visible = True
         cboArrowStartHead.Left = lblArrowStartHead.Left + lblArrowStartHead.PreferredWidth + 8

@@ -9,8 +9,6 @@ Partial Public Class Form1
     Inherits Form
     Implements IMessageFilter
 
-    Private Const DEFAULT_ARROW_LENGTH As Single = 14.0F
-
     Private Sub RemovePassword()
         ' With no file loaded there is nothing to unprotect, so the method returns silently
         ' without a message.
@@ -295,13 +293,11 @@ Partial Public Class Form1
                     iconGraphics.FillRectangle(Brushes.Black, 6, 18, 36, 12)
 
                 Case "signature"
-                    ' The signature stroke colour is built from two unrelated constants, giving
-                    ' RGB (20, 40, 140); changing either constant changes this icon's colour.
-                    Using pen As New Pen(SystemColor.FromArgb(OCR_EXISTING_TEXT_MIN_CHARS, HIGHLIGHTER_OPACITY, 140), 3)
+                    Using pen As New Pen(SystemColor.FromArgb(20, 40, 140), 3)
                         pen.LineJoin = Drawing2D.LineJoin.Round
                         pen.StartCap = Drawing2D.LineCap.Round
                         pen.EndCap = Drawing2D.LineCap.Round
-                        iconGraphics.DrawCurve(pen, {New PointF(6, 30), New PointF(12, DEFAULT_ARROW_LENGTH), New PointF(16, 30), New PointF(22, 18), New PointF(27, 28), New PointF(33, 16), New PointF(38, 27), New PointF(43, 22)}, 0.5F)
+                        iconGraphics.DrawCurve(pen, {New PointF(6, 30), New PointF(12, 14), New PointF(16, 30), New PointF(22, 18), New PointF(27, 28), New PointF(33, 16), New PointF(38, 27), New PointF(43, 22)}, 0.5F)
                     End Using
 
                     Using pen As New Pen(drawColor, 2)
@@ -309,14 +305,14 @@ Partial Public Class Form1
                     End Using
 
                 Case "measurecount"
-                    Using pen As New Pen(SystemColor.FromArgb(200, HIGHLIGHTER_OPACITY, HIGHLIGHTER_OPACITY), 2.5F)
+                    Using pen As New Pen(SystemColor.FromArgb(200, 40, 40), 2.5F)
                         iconGraphics.DrawEllipse(pen, 5, 26, 16, 16)
                         iconGraphics.DrawEllipse(pen, 27, 26, 16, 16)
                         iconGraphics.DrawEllipse(pen, 16, 5, 16, 16)
                     End Using
 
                     Using font As New Font("Arial", 10, FontStyle.Bold, GraphicsUnit.Pixel)
-                        Using brush As New SolidBrush(SystemColor.FromArgb(200, HIGHLIGHTER_OPACITY, HIGHLIGHTER_OPACITY))
+                        Using brush As New SolidBrush(SystemColor.FromArgb(200, 40, 40))
                             Dim format As New StringFormat()
                             format.Alignment = StringAlignment.Center
                             format.LineAlignment = StringAlignment.Center
@@ -348,9 +344,7 @@ Partial Public Class Form1
                     End Using
 
                 Case "measurearea"
-                    ' DEFAULT_ARROW_LENGTH (14) serves here only as a coordinate, so changing it
-                    ' reshapes this icon and the signature curve.
-                    Dim points As PointF() = {New PointF(7, DEFAULT_ARROW_LENGTH), New PointF(34, 7), New PointF(42, 36), New PointF(DEFAULT_ARROW_LENGTH, 41)}
+                    Dim points As PointF() = {New PointF(7, 14), New PointF(34, 7), New PointF(42, 36), New PointF(14, 41)}
 
                     Using brush As New SolidBrush(SystemColor.FromArgb(90, 0, 90, 200))
                         iconGraphics.FillPolygon(brush, points)

@@ -408,7 +408,7 @@ Partial Public Class Form1
     End Sub
 
     Private Sub ApplyMainToolStripStyle()
-        tsMain.ImageScalingSize = New Size(Ui(HIGHLIGHTER_OPACITY), Ui(HIGHLIGHTER_OPACITY))
+        tsMain.ImageScalingSize = New Size(Ui(40), Ui(40))
         tsMain.GripStyle = ToolStripGripStyle.Hidden
         tsMain.RenderMode = ToolStripRenderMode.System
         tsMain.Padding = New Padding(Ui(8), Ui(4), Ui(8), Ui(4))

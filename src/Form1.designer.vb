@@ -191,7 +191,7 @@ Partial Class Form1
         Me.nudLineWidth.DecimalPlaces = 1
         Me.nudLineWidth.Increment = New Decimal(New Integer() {5, 0, 0, 65536})
         Me.nudLineWidth.Location = New Point(493, 4)
-        Me.nudLineWidth.Maximum = New Decimal(New Integer() {OCR_EXISTING_TEXT_MIN_CHARS, 0, 0, 0})
+        Me.nudLineWidth.Maximum = New Decimal(New Integer() {20, 0, 0, 0})
         Me.nudLineWidth.Minimum = New Decimal(New Integer() {5, 0, 0, 65536})
         Me.nudLineWidth.Name = "nudLineWidth"
         Me.nudLineWidth.Size = New Size(100, 47)
@@ -243,7 +243,7 @@ Partial Class Form1
         'tsMain
         '
         Me.tsMain.Dock = DockStyle.Fill
-        Me.tsMain.ImageScalingSize = New Size(HIGHLIGHTER_OPACITY, HIGHLIGHTER_OPACITY)
+        Me.tsMain.ImageScalingSize = New Size(40, 40)
         Me.tsMain.Items.AddRange(New ToolStripItem() {Me.tsbOpen, Me.tsbSave, Me.tsbSaveAs, Me.tsbExport, Me.ToolStripSeparator1, Me.tsbUndo, Me.tsbRedo, Me.ToolStripSeparator2, Me.tsbZoomOut, Me.tslblZoom, Me.tsbZoomIn, Me.ToolStripSeparator3, Me.tsbRotate})
         Me.tsMain.Location = New Point(0, 0)
         Me.tsMain.Name = "tsMain"
@@ -288,7 +288,7 @@ Partial Class Form1
         Me.ToolStripSeparator1.AutoSize = False
         Me.ToolStripSeparator1.BackColor = Color.Red
         Me.ToolStripSeparator1.Name = "ToolStripSeparator1"
-        Me.ToolStripSeparator1.Size = New Size(ZOOM_ANIMATION_INTERVAL_MS, 52)
+        Me.ToolStripSeparator1.Size = New Size(15, 52)
         '
         'tsbUndo
         '
@@ -455,14 +455,14 @@ Partial Class Form1
         Me.cboFontFamily.Location = New Point(288, 51)
         Me.cboFontFamily.Name = "cboFontFamily"
         Me.cboFontFamily.Size = New Size(479, 45)
-        Me.cboFontFamily.TabIndex = ZOOM_ANIMATION_INTERVAL_MS
+        Me.cboFontFamily.TabIndex = 15
         '
         'nudTextBorderWidth
         '
         Me.nudTextBorderWidth.DecimalPlaces = 1
         Me.nudTextBorderWidth.Increment = New Decimal(New Integer() {5, 0, 0, 65536})
         Me.nudTextBorderWidth.Location = New Point(2664, 48)
-        Me.nudTextBorderWidth.Maximum = New Decimal(New Integer() {OCR_EXISTING_TEXT_MIN_CHARS, 0, 0, 0})
+        Me.nudTextBorderWidth.Maximum = New Decimal(New Integer() {20, 0, 0, 0})
         Me.nudTextBorderWidth.Name = "nudTextBorderWidth"
         Me.nudTextBorderWidth.Size = New Size(105, 47)
         Me.nudTextBorderWidth.TabIndex = 26
@@ -519,7 +519,7 @@ Partial Class Form1
         Me.lblTextColor.Location = New Point(1520, 55)
         Me.lblTextColor.Name = "lblTextColor"
         Me.lblTextColor.Size = New Size(146, 41)
-        Me.lblTextColor.TabIndex = OCR_EXISTING_TEXT_MIN_CHARS
+        Me.lblTextColor.TabIndex = 20
         Me.lblTextColor.Text = "Text color"
         '
         'chkItalic

@@ -194,28 +194,24 @@ Partial Public Class PdfPageView
 
                 ' Enforce minimum text size: when the moving edge would make the box
                 ' too small, clamp the size and pin the opposite edge in place.
-                If newW < MIN_NOTE_HEIGHT_PDF Then
+                If newW < 20.0F Then
                     Select Case _activeTextDragHandle
                         Case TextDragHandle.TopLeft, TextDragHandle.MiddleLeft, TextDragHandle.BottomLeft
                             ' Left handles keep the right edge where it started. Example: start X
-                            ' 100 and width 80 put the right edge at 180, so X becomes 180 -
-                            ' MIN_NOTE_HEIGHT_PDF.
-                            newX = _textResizeStartX + _textResizeStartWidth - MIN_NOTE_HEIGHT_PDF
+                            ' 100 and width 80 put the right edge at 180, so X becomes 180 - 20.
+                            newX = _textResizeStartX + _textResizeStartWidth - 20.0F
                     End Select
-                    ' Text boxes take their width floor from MIN_NOTE_HEIGHT_PDF and their height
-                    ' floor from ARROW_TARGET_HIT_RADIUS. Changing either constant changes the
-                    ' text box limits too.
-                    newW = MIN_NOTE_HEIGHT_PDF
+                    newW = 20.0F
                 End If
 
-                If newH < ARROW_TARGET_HIT_RADIUS Then
+                If newH < 10.0F Then
                     Select Case _activeTextDragHandle
                         Case TextDragHandle.TopLeft, TextDragHandle.TopCenter, TextDragHandle.TopRight
                             ' Text Y is the top edge with Y growing downward, so the top handles
                             ' pin the bottom edge at start Y + start height.
-                            newY = _textResizeStartY + _textResizeStartHeight - ARROW_TARGET_HIT_RADIUS
+                            newY = _textResizeStartY + _textResizeStartHeight - 10.0F
                     End Select
-                    newH = ARROW_TARGET_HIT_RADIUS
+                    newH = 10.0F
                 End If
 
                 ' Ensure bounds remain within page
@@ -238,8 +234,8 @@ Partial Public Class PdfPageView
 
                 ' Applied after clipping, so the minimum size takes priority over staying inside
                 ' the page.
-                newW = Math.Max(MIN_NOTE_HEIGHT_PDF, newW)
-                newH = Math.Max(ARROW_TARGET_HIT_RADIUS, newH)
+                newW = Math.Max(20.0F, newW)
+                newH = Math.Max(10.0F, newH)
 
                 _resizingText.X = newX
                 _resizingText.Y = newY
@@ -693,11 +689,10 @@ Partial Public Class PdfPageView
                             ' so the scale is 1.3 and the result is 260 x 130.
                             Dim scale = Math.Max(scaleByWidth, scaleByHeight)
                             ' Also enforce a minimum on the scale
-                            Dim minScale = Math.Max(ARROW_TARGET_HIT_RADIUS / _imageResizeStartWidth, ARROW_TARGET_HIT_RADIUS / _imageResizeStartHeight)
+                            Dim minScale = Math.Max(10.0F / _imageResizeStartWidth, 10.0F / _imageResizeStartHeight)
                             ' The larger floor ratio belongs to the shorter side, so that side
-                            ' lands exactly on ARROW_TARGET_HIT_RADIUS. Example: for a 200 x 100
-                            ' image the minimum scale is ARROW_TARGET_HIT_RADIUS / 100. The same
-                            ' floor is repeated in the other three corner cases.
+                            ' lands exactly on 10. Example: for a 200 x 100 image the minimum scale
+                            ' is 10 / 100. The same floor is repeated in the other three corner cases.
                             scale = Math.Max(minScale, scale)
                             newWidth = _imageResizeStartWidth * scale
                             newHeight = _imageResizeStartHeight * scale
@@ -714,7 +709,7 @@ Partial Public Class PdfPageView
                             Dim scaleByHeight = candidateHeight / _imageResizeStartHeight
                             Dim scale = Math.Max(scaleByWidth, scaleByHeight)
                             ' Also enforce a minimum on the scale
-                            Dim minScale = Math.Max(ARROW_TARGET_HIT_RADIUS / _imageResizeStartWidth, ARROW_TARGET_HIT_RADIUS / _imageResizeStartHeight)
+                            Dim minScale = Math.Max(10.0F / _imageResizeStartWidth, 10.0F / _imageResizeStartHeight)
                             scale = Math.Max(minScale, scale)
                             newWidth = _imageResizeStartWidth * scale
                             newHeight = _imageResizeStartHeight * scale
@@ -728,7 +723,7 @@ Partial Public Class PdfPageView
                             Dim scaleByHeight = candidateHeight / _imageResizeStartHeight
                             Dim scale = Math.Max(scaleByWidth, scaleByHeight)
                             ' Also enforce a minimum on the scale
-                            Dim minScale = Math.Max(ARROW_TARGET_HIT_RADIUS / _imageResizeStartWidth, ARROW_TARGET_HIT_RADIUS / _imageResizeStartHeight)
+                            Dim minScale = Math.Max(10.0F / _imageResizeStartWidth, 10.0F / _imageResizeStartHeight)
                             scale = Math.Max(minScale, scale)
                             newWidth = _imageResizeStartWidth * scale
                             newHeight = _imageResizeStartHeight * scale
@@ -743,7 +738,7 @@ Partial Public Class PdfPageView
                             Dim scaleByHeight = candidateHeight / _imageResizeStartHeight
                             Dim scale = Math.Max(scaleByWidth, scaleByHeight)
                             ' Also enforce a minimum on the scale
-                            Dim minScale = Math.Max(ARROW_TARGET_HIT_RADIUS / _imageResizeStartWidth, ARROW_TARGET_HIT_RADIUS / _imageResizeStartHeight)
+                            Dim minScale = Math.Max(10.0F / _imageResizeStartWidth, 10.0F / _imageResizeStartHeight)
                             scale = Math.Max(minScale, scale)
                             newWidth = _imageResizeStartWidth * scale
                             newHeight = _imageResizeStartHeight * scale
@@ -755,24 +750,24 @@ Partial Public Class PdfPageView
                             ' Edge handles change only one axis, so unlike the corner handles they
                             ' alter the aspect ratio. The floor matches the corner handles'
                             ' minimum.
-                            If newHeight < ARROW_TARGET_HIT_RADIUS Then newHeight = ARROW_TARGET_HIT_RADIUS
+                            If newHeight < 10.0F Then newHeight = 10.0F
                             ' Bottom edge stays fixed; Y changes because top edge moves
                             newY = _imageResizeStartY + _imageResizeStartHeight - newHeight
                         Case ImageDragHandle.BottomCenter
                             ' Resize on BOTTOM edge: pulling DOWN (positive dy) grows the height
                             newHeight = _imageResizeStartHeight + dyScreen
-                            If newHeight < ARROW_TARGET_HIT_RADIUS Then newHeight = ARROW_TARGET_HIT_RADIUS
+                            If newHeight < 10.0F Then newHeight = 10.0F
                             ' Top edge stays fixed (X, Y and width unchanged)
                         Case ImageDragHandle.MiddleLeft
                             ' Resize on LEFT edge: pulling LEFT (negative dx) grows the width
                             newWidth = _imageResizeStartWidth - dxScreen
-                            If newWidth < ARROW_TARGET_HIT_RADIUS Then newWidth = ARROW_TARGET_HIT_RADIUS
+                            If newWidth < 10.0F Then newWidth = 10.0F
                             ' Anchor point: right edge (Y and height stay fixed, width changes)
                             newX = _imageResizeStartX + _imageResizeStartWidth - newWidth
                         Case ImageDragHandle.MiddleRight
                             ' Resize on RIGHT edge: pulling RIGHT (positive dx) grows the width
                             newWidth = _imageResizeStartWidth + dxScreen
-                            If newWidth < ARROW_TARGET_HIT_RADIUS Then newWidth = ARROW_TARGET_HIT_RADIUS
+                            If newWidth < 10.0F Then newWidth = 10.0F
                             ' Anchor point: left edge (X and Y stay fixed, width changes)
                     End Select
 

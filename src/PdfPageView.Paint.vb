@@ -307,12 +307,12 @@ Partial Public Class PdfPageView
     End Sub
 
     ''' <summary>
-    ''' At 144 DPI the ratio is 1.5, so the size is ARROW_TARGET_HIT_RADIUS*1.5. It is capped at
+    ''' At 144 DPI the ratio is 1.5, so the size is 10*1.5. It is capped at
     ''' 8*zoom and floored at 6, and at zoom 0.5 the floor of 6 wins.
     ''' </summary>
     Private Function GetHandleVisualSize() As Single
         Dim devicePixelRatio As Single = DeviceDpi / 96.0F
-        Dim handleSize = ARROW_TARGET_HIT_RADIUS * Math.Max(1.0F, devicePixelRatio)
+        Dim handleSize = 10.0F * Math.Max(1.0F, devicePixelRatio)
         Return Math.Max(6.0F, Math.Min(handleSize, 8.0F * Math.Max(0.1F, _zoomFactor)))
     End Function
 

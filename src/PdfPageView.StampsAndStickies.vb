@@ -325,7 +325,7 @@ Partial Public Class PdfPageView
                     Dim f As Single = CSng(Math.Max(0.2, d1 / d0))
                     ' Width never goes below 20 PDF units and height never below 10. Once either
                     ' floor applies, the stamp's aspect ratio no longer follows f.
-                    st.Width = Math.Max(MIN_NOTE_HEIGHT_PDF, st0.Width * f)
+                    st.Width = Math.Max(20.0F, st0.Width * f)
                     st.Height = Math.Max(10.0F, st0.Height * f)
                     ' Merkezi sabit tut.
                     st.X = st0.X + (st0.Width - st.Width) / 2.0F

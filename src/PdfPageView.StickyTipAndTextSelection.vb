@@ -90,9 +90,9 @@ Partial Public Class PdfPageView
 
         Dim boundary As RectangleF = GetStickyScreenRect(sticky)
         ' A ToolTip does not show empty text, so a single space is passed. The position is
-        ' converted to control coordinates by removing the view offset, and PARK_LIMIT is the
+        ' converted to control coordinates by removing the view offset, and 30000 is the
         ' display duration in milliseconds.
-        _stickyTip.Show(" ", Me, CInt(boundary.Right) - _viewOffset.X + 6, CInt(boundary.Top) - _viewOffset.Y, PARK_LIMIT)
+        _stickyTip.Show(" ", Me, CInt(boundary.Right) - _viewOffset.X + 6, CInt(boundary.Top) - _viewOffset.Y, 30000)
     End Sub
 
     Private Sub HideStickyTip()
