@@ -626,10 +626,10 @@ Partial Public Class ContinuousPdfViewer
         If synchronous OrElse Pdfium Is Nothing Then
             ' Inline: beim Laden (Bilder muessen sofort stehen) und fuer
             ' pdfium-fremde Renderer
-            Dim PrioritySorter As Boolean = Pdfium IsNot Nothing
+            Dim canUseTiles As Boolean = Pdfium IsNot Nothing
             _isRendering = True
             Try
-                For Each job As RenderJob In PlanRenderJobs(PrioritySorter, False)
+                For Each job As RenderJob In PlanRenderJobs(canUseTiles, False)
                     Try
                         If job.Kind = RenderJobKind.Detail Then
                             job.Result = Pdfium.RenderPageRegion(job.PageIndex, job.Zoom, job.Region)

@@ -628,8 +628,8 @@ Public Class EditorMetadataStore
         Dim annot = PdfAnnotation.CreateText(stamper.Writer, rectangle, "VB PDF Editor", payload, False, "Comment")
         ' 34 is the sum of the PDF annotation flags Hidden (2) and NoView (32), which keeps the
         ' carrier off screen.
-        Const annotationPrintFlag As Integer = 34
-        annot.Put(PdfName.F, New PdfNumber(annotationPrintFlag))
+        Const hiddenNoViewFlags As Integer = 34
+        annot.Put(PdfName.F, New PdfNumber(hiddenNoViewFlags))
         annot.Put(NOTE_METADATA_KEY, New PdfString(payload))
         ' Stamper pages are 1-based and PageIndex is 0-based.
         stamper.AddAnnotation(annot, imageObject.PageIndex + 1)
@@ -827,8 +827,8 @@ Public Class EditorMetadataStore
         Dim payload = SerializeFreeArrow(arrow)
         Dim rectangle As New Rectangle(arrow.StartX, arrow.StartY, arrow.StartX + 1.0F, arrow.StartY + 1.0F)
         Dim annot = PdfAnnotation.CreateText(stamper.Writer, rectangle, "VB PDF Editor", payload, False, "Comment")
-        Const annotationPrintFlag As Integer = 34
-        annot.Put(PdfName.F, New PdfNumber(annotationPrintFlag))
+        Const hiddenNoViewFlags As Integer = 34
+        annot.Put(PdfName.F, New PdfNumber(hiddenNoViewFlags))
         annot.Put(NOTE_METADATA_KEY, New PdfString(payload))
         stamper.AddAnnotation(annot, arrow.PageIndex + 1)
     End Sub
@@ -849,8 +849,8 @@ Public Class EditorMetadataStore
         Dim payload = SerializeLine(line)
         Dim rectangle As New Rectangle(line.StartX, line.StartY, line.StartX + 1.0F, line.StartY + 1.0F)
         Dim annot = PdfAnnotation.CreateText(stamper.Writer, rectangle, "VB PDF Editor", payload, False, "Comment")
-        Const annotationPrintFlag As Integer = 34
-        annot.Put(PdfName.F, New PdfNumber(annotationPrintFlag))
+        Const hiddenNoViewFlags As Integer = 34
+        annot.Put(PdfName.F, New PdfNumber(hiddenNoViewFlags))
         annot.Put(NOTE_METADATA_KEY, New PdfString(payload))
         stamper.AddAnnotation(annot, line.PageIndex + 1)
     End Sub
@@ -860,8 +860,8 @@ Public Class EditorMetadataStore
         ' Unlike the other carriers, the note anchor spans Y-1 to Y.
         Dim rectangle As New Rectangle(note.X, note.Y - 1.0F, note.X + 1.0F, note.Y)
         Dim annot = PdfAnnotation.CreateText(stamper.Writer, rectangle, "VB PDF Editor", payload, False, "Comment")
-        Const annotationPrintFlag As Integer = 34
-        annot.Put(PdfName.F, New PdfNumber(annotationPrintFlag))
+        Const hiddenNoViewFlags As Integer = 34
+        annot.Put(PdfName.F, New PdfNumber(hiddenNoViewFlags))
         annot.Put(NOTE_METADATA_KEY, New PdfString(payload))
         stamper.AddAnnotation(annot, note.PageIndex + 1)
     End Sub
@@ -1006,8 +1006,8 @@ Public Class EditorMetadataStore
         Dim payload = SerializeRectangle(rectangle)
         Dim drawingRectangle As New Rectangle(rectangle.X, rectangle.Y, rectangle.X + 1.0F, rectangle.Y + 1.0F)
         Dim annot = PdfAnnotation.CreateText(stamper.Writer, drawingRectangle, "VB PDF Editor", payload, False, "Comment")
-        Const annotationPrintFlag As Integer = 34
-        annot.Put(PdfName.F, New PdfNumber(annotationPrintFlag))
+        Const hiddenNoViewFlags As Integer = 34
+        annot.Put(PdfName.F, New PdfNumber(hiddenNoViewFlags))
         annot.Put(NOTE_METADATA_KEY, New PdfString(payload))
         stamper.AddAnnotation(annot, rectangle.PageIndex + 1)
     End Sub
@@ -1020,8 +1020,8 @@ Public Class EditorMetadataStore
         Dim payload = SerializeText(textObject)
         Dim rectangle As New Rectangle(textObject.X, textObject.Y, textObject.X + 1.0F, textObject.Y + 1.0F)
         Dim annot = PdfAnnotation.CreateText(stamper.Writer, rectangle, "VB PDF Editor", payload, False, "Comment")
-        Const annotationPrintFlag As Integer = 34
-        annot.Put(PdfName.F, New PdfNumber(annotationPrintFlag))
+        Const hiddenNoViewFlags As Integer = 34
+        annot.Put(PdfName.F, New PdfNumber(hiddenNoViewFlags))
         annot.Put(NOTE_METADATA_KEY, New PdfString(payload))
         stamper.AddAnnotation(annot, textObject.PageIndex + 1)
     End Sub

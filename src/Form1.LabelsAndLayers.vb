@@ -31,17 +31,17 @@ Partial Public Class Form1
         For Each cmt In measures.Where(If(check, predA, predB))
             cmt.Description = ""
 
-            Dim cmdAdd As DelegateCommand.ExecuteDelegate =
+            Dim redoAction As DelegateCommand.ExecuteDelegate =
                 Sub()
                     RemoveMeasureInternal(cmt)
                 End Sub
 
-            Dim cmdRemove As DelegateCommand.ExecuteDelegate =
+            Dim undoAction As DelegateCommand.ExecuteDelegate =
                 Sub()
                     AddMeasureInternal(cmt)
                 End Sub
 
-            cmds.Add(New DelegateCommand(cmdRemove, cmdAdd))
+            cmds.Add(New DelegateCommand(undoAction, redoAction))
         Next
 
         If cmds.Any Then
@@ -65,25 +65,24 @@ Partial Public Class Form1
 
 #End Region
 
-    Private Sub ChangeTextMarkupColor(findtext As TextMarkupObject, newColor As Color)
-        Dim ds As TextMarkupObject = findtext
+    Private Sub ChangeTextMarkupColor(markup As TextMarkupObject, newColor As Color)
         ' The color is captured once, so undo always returns to the color from before this edit,
         ' even after a redo.
-        Dim oldColor = ds.MarkupColor
+        Dim oldColor = markup.MarkupColor
 
-        Dim cmdAdd As DelegateCommand.ExecuteDelegate =
+        Dim redoAction As DelegateCommand.ExecuteDelegate =
             Sub()
-                ds.MarkupColor = newColor
-                Me.continuousViewer?.RefreshEditorObjects(ds.PageIndex)
+                markup.MarkupColor = newColor
+                Me.continuousViewer?.RefreshEditorObjects(markup.PageIndex)
             End Sub
 
-        Dim cmdRemove As DelegateCommand.ExecuteDelegate =
+        Dim undoAction As DelegateCommand.ExecuteDelegate =
             Sub()
-                ds.MarkupColor = oldColor
-                Me.continuousViewer?.RefreshEditorObjects(ds.PageIndex)
+                markup.MarkupColor = oldColor
+                Me.continuousViewer?.RefreshEditorObjects(markup.PageIndex)
             End Sub
 
-        Me.undoRedoManager?.Push(New DelegateCommand(cmdRemove, cmdAdd))
+        Me.undoRedoManager?.Push(New DelegateCommand(undoAction, redoAction))
     End Sub
 
     Private Sub SimplifyTexts(state As FilterState, texts As IEnumerable(Of TextMarkupObject), text As String)
@@ -114,17 +113,17 @@ Partial Public Class Form1
         For Each cmt In texts.Where(If(check, predA, predB))
             cmt.Comment = ""
 
-            Dim cmdAdd As DelegateCommand.ExecuteDelegate =
+            Dim redoAction As DelegateCommand.ExecuteDelegate =
                 Sub()
                     RemoveMarkupInternal(cmt)
                 End Sub
 
-            Dim cmdRemove As DelegateCommand.ExecuteDelegate =
+            Dim undoAction As DelegateCommand.ExecuteDelegate =
                 Sub()
                     AddMarkupInternal(cmt)
                 End Sub
 
-            cmds.Add(New DelegateCommand(cmdRemove, cmdAdd))
+            cmds.Add(New DelegateCommand(undoAction, redoAction))
         Next
 
         If cmds.Any Then
@@ -192,17 +191,17 @@ Partial Public Class Form1
                 Me.ScheduleCommentsRefresh()
             End Sub
 
-        Dim cmdAdd As DelegateCommand.ExecuteDelegate =
+        Dim redoAction As DelegateCommand.ExecuteDelegate =
             Sub()
                 modifyStates(newScaleStates, newDimStates, newMeasureStates)
             End Sub
 
-        Dim cmdRemove As DelegateCommand.ExecuteDelegate =
+        Dim undoAction As DelegateCommand.ExecuteDelegate =
             Sub()
                 modifyStates(oldScaleStates, oldDimStates, oldMeasureStates)
             End Sub
 
-        Me.undoRedoManager?.Push(New DelegateCommand(cmdRemove, cmdAdd))
+        Me.undoRedoManager?.Push(New DelegateCommand(undoAction, redoAction))
         ' The new state is applied explicitly here, after the entry is recorded.
         modifyStates(newScaleStates, newDimStates, newMeasureStates)
     End Sub

@@ -168,13 +168,13 @@ Partial Public Class Form1
                 line.EndX = newEnd.X
                 line.EndY = newEnd.Y
             ElseIf TypeOf obj Is FreeArrowObject Then
-                Dim line As FreeArrowObject = DirectCast(obj, FreeArrowObject)
-                Dim newStart As PointF = PageGeometry.RotateBottomLeftPoint(line.StartX, line.StartY, clockwise, oldPageWidth, oldPageHeight)
-                Dim newEnd As PointF = PageGeometry.RotateBottomLeftPoint(line.EndX, line.EndY, clockwise, oldPageWidth, oldPageHeight)
-                line.StartX = newStart.X
-                line.StartY = newStart.Y
-                line.EndX = newEnd.X
-                line.EndY = newEnd.Y
+                Dim freeArrow As FreeArrowObject = DirectCast(obj, FreeArrowObject)
+                Dim newStart As PointF = PageGeometry.RotateBottomLeftPoint(freeArrow.StartX, freeArrow.StartY, clockwise, oldPageWidth, oldPageHeight)
+                Dim newEnd As PointF = PageGeometry.RotateBottomLeftPoint(freeArrow.EndX, freeArrow.EndY, clockwise, oldPageWidth, oldPageHeight)
+                freeArrow.StartX = newStart.X
+                freeArrow.StartY = newStart.Y
+                freeArrow.EndX = newEnd.X
+                freeArrow.EndY = newEnd.Y
             Else
                 ' Every type without its own branch above goes through RotateNewerObject90.
                 Form1.RotateNewerObject90(obj, clockwise, oldPageWidth, oldPageHeight)

@@ -1855,14 +1855,14 @@ Public Class ITextPdfExporter
         annotation.Put(New PdfName("RC"), New PdfString(rich, "UnicodeBig"))
         ' Without a visible border, /BS is written explicitly with width 0.
         If textObject.BorderEnabled AndAlso textObject.BorderWidth > 0 Then
-            Dim bsDict2 As New PdfDictionary()
-            bsDict2.Put(PdfName.W, New PdfNumber(textObject.BorderWidth))
-            bsDict2.Put(PdfName.S, PdfName.S)
-            annotation.Put(New PdfName("BS"), bsDict2)
+            Dim bsDict As New PdfDictionary()
+            bsDict.Put(PdfName.W, New PdfNumber(textObject.BorderWidth))
+            bsDict.Put(PdfName.S, PdfName.S)
+            annotation.Put(New PdfName("BS"), bsDict)
         Else
-            Dim bsDict2x As New PdfDictionary()
-            bsDict2x.Put(PdfName.W, New PdfNumber(0))
-            annotation.Put(New PdfName("BS"), bsDict2x)
+            Dim bsDict As New PdfDictionary()
+            bsDict.Put(PdfName.W, New PdfNumber(0))
+            annotation.Put(New PdfName("BS"), bsDict)
         End If
         annotation.Put(New PdfName("Q"), New PdfNumber(0))
 

@@ -329,12 +329,12 @@ Public Class SnapIndex
 
         ' Åt slutet av kedjan
         Dim count As Integer = 1
-        Dim anext As PointF
+        Dim nextPoint As PointF
         ' Each step adds the far end of one connected segment. Count starts at 1, so at most 12
         ' segments are added per direction.
-        While count <= 12 AndAlso FindConnected(cur, used, anext)
-            pts.Add(anext)
-            cur = anext
+        While count <= 12 AndAlso FindConnected(cur, used, nextPoint)
+            pts.Add(nextPoint)
+            cur = nextPoint
             count += 1
         End While
 

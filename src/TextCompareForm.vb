@@ -107,8 +107,8 @@ Public Class TextCompareForm
         Dim lblUitleg = New Label() With {.AutoSize = True, .Text = Localization.Pick("red struck through = removed" & "     " & "green underlined = added", "rood doorgehaald = verwijderd" & "     " & "groen onderstreept = toegevoegd"), .ForeColor = Color.FromArgb(90, 90, 90)}
         toolbar.Controls.AddRange({btnPrevious, btnNext, chkIgnoreCase, btnExport, lblUitleg, lblStatus})
         ' Runs after AddRange, so every toolbar control gets the same spacing.
-        For Each wgHandig As Control In toolbar.Controls
-            wgHandig.Margin = New Padding(0, Marge, Marge * 3, 0)
+        For Each ctl As Control In toolbar.Controls
+            ctl.Margin = New Padding(0, Marge, Marge * 3, 0)
         Next
 
         lstChanges.Dock = DockStyle.Fill
