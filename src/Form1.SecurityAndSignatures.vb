@@ -1,8 +1,6 @@
-Imports SdImaging = System.Drawing.Imaging
 Imports System.IO
 Imports System.IO.Compression
 Imports System.Security.Cryptography
-Imports SystemColor = System.Drawing.Color
 
 
 Partial Public Class Form1
@@ -113,12 +111,12 @@ Partial Public Class Form1
     ''' </summary>
     Friend Shared Function CreateToolIcon(kind As String) As Bitmap
         Dim icon As New Bitmap(48, 48)
-        Dim drawColor As SystemColor = SystemColor.FromArgb(32, 32, 32)
-        Dim fillColor As SystemColor = SystemColor.FromArgb(228, 228, 228)
+        Dim drawColor As Color = Color.FromArgb(32, 32, 32)
+        Dim fillColor As Color = Color.FromArgb(228, 228, 228)
 
         Using iconGraphics As Graphics = Graphics.FromImage(icon)
             iconGraphics.SmoothingMode = Drawing2D.SmoothingMode.AntiAlias
-            iconGraphics.Clear(SystemColor.Transparent)
+            iconGraphics.Clear(Color.Transparent)
 
             Select Case kind
                 Case "ellipse"
@@ -135,7 +133,7 @@ Partial Public Class Form1
                     End Using
 
                 Case "textselect"
-                    Using brush As New SolidBrush(SystemColor.FromArgb(150, 150, 150))
+                    Using brush As New SolidBrush(Color.FromArgb(150, 150, 150))
                         iconGraphics.FillRectangle(brush, 4, 10, 26, 4)
                         iconGraphics.FillRectangle(brush, 4, 22, 20, 4)
                         iconGraphics.FillRectangle(brush, 4, 34, 24, 4)
@@ -143,7 +141,7 @@ Partial Public Class Form1
 
                     ' A semi-transparent selection band over the middle line, so the text bar
                     ' stays visible underneath.
-                    Using brush As New SolidBrush(SystemColor.FromArgb(120, 0, 120, 215))
+                    Using brush As New SolidBrush(Color.FromArgb(120, 0, 120, 215))
                         iconGraphics.FillRectangle(brush, 2, 19, 34, 10)
                     End Using
 
@@ -154,7 +152,7 @@ Partial Public Class Form1
                     End Using
 
                 Case "pen"
-                    Using pen As New Pen(SystemColor.FromArgb(0, 70, 200), 3)
+                    Using pen As New Pen(Color.FromArgb(0, 70, 200), 3)
                         pen.StartCap = Drawing2D.LineCap.Round
                         pen.EndCap = Drawing2D.LineCap.Round
                         iconGraphics.DrawBezier(pen, New PointF(5, 41), New PointF(12, 31), New PointF(18, 47), New PointF(26, 39))
@@ -178,11 +176,11 @@ Partial Public Class Form1
                     End Using
 
                 Case "highlighttext"
-                    Using brush As New SolidBrush(SystemColor.FromArgb(170, 255, 225, 0))
+                    Using brush As New SolidBrush(Color.FromArgb(170, 255, 225, 0))
                         iconGraphics.FillRectangle(brush, 3, 15, 42, 14)
                     End Using
 
-                    Using brush As New SolidBrush(SystemColor.FromArgb(70, 70, 70))
+                    Using brush As New SolidBrush(Color.FromArgb(70, 70, 70))
                         iconGraphics.FillRectangle(brush, 6, 8, 30, 3)
                         iconGraphics.FillRectangle(brush, 6, 20, 36, 4)
                         iconGraphics.FillRectangle(brush, 6, 34, 26, 3)
@@ -193,19 +191,19 @@ Partial Public Class Form1
                     End Using
 
                 Case "underlinetext", "striketext"
-                    Using brush As New SolidBrush(SystemColor.FromArgb(70, 70, 70))
+                    Using brush As New SolidBrush(Color.FromArgb(70, 70, 70))
                         iconGraphics.FillRectangle(brush, 6, 8, 30, 3)
                         iconGraphics.FillRectangle(brush, 6, 18, 36, 8)
                         iconGraphics.FillRectangle(brush, 6, 36, 26, 3)
                     End Using
 
                     If kind = "underlinetext" Then
-                        Using pen As New Pen(SystemColor.FromArgb(0, 160, 60), 3.5F)
+                        Using pen As New Pen(Color.FromArgb(0, 160, 60), 3.5F)
                             ' Sits just below the middle text bar, which ends at y = 26.
                             iconGraphics.DrawLine(pen, 4, 30.5F, 44, 30.5F)
                         End Using
                     Else
-                        Using pen As New Pen(SystemColor.FromArgb(220, 30, 30), 3.5F)
+                        Using pen As New Pen(Color.FromArgb(220, 30, 30), 3.5F)
                             ' Crosses the middle of the text bar that spans y = 18 to 26.
                             iconGraphics.DrawLine(pen, 3, 22, 45, 22)
                         End Using
@@ -218,11 +216,11 @@ Partial Public Class Form1
                         iconGraphics.DrawLine(pen, 40, 40, 40, 10)
                     End Using
 
-                    Using pen As New Pen(SystemColor.FromArgb(0, 90, 200), 2.5F)
+                    Using pen As New Pen(Color.FromArgb(0, 90, 200), 2.5F)
                         iconGraphics.DrawLine(pen, 12, 22, 36, 22)
                     End Using
 
-                    Using brush As New SolidBrush(SystemColor.FromArgb(0, 90, 200))
+                    Using brush As New SolidBrush(Color.FromArgb(0, 90, 200))
                         ' Arrow tips sit at x = 9 and x = 39, just inside the extension lines at 8
                         ' and 40.
                         iconGraphics.FillPolygon(brush, {New PointF(9, 22), New PointF(16, 18), New PointF(16, 26)})
@@ -236,7 +234,7 @@ Partial Public Class Form1
                 Case "measurelength"
                     Dim points As PointF() = {New PointF(6, 38), New PointF(18, 20), New PointF(30, 30), New PointF(42, 10)}
 
-                    Using pen As New Pen(SystemColor.FromArgb(0, 90, 200), 3)
+                    Using pen As New Pen(Color.FromArgb(0, 90, 200), 3)
                         pen.LineJoin = Drawing2D.LineJoin.Round
                         iconGraphics.DrawLines(pen, points)
                     End Using
@@ -252,7 +250,7 @@ Partial Public Class Form1
                         iconGraphics.DrawEllipse(pen, 6, 6, 36, 36)
                     End Using
 
-                    Using pen As New Pen(SystemColor.FromArgb(0, 90, 200), 3)
+                    Using pen As New Pen(Color.FromArgb(0, 90, 200), 3)
                         If kind = "measurediameter" Then
                             ' The diameter passes through the circle's centre (24, 24) from edge
                             ' to edge. The radius variant below starts at that centre.
@@ -273,14 +271,14 @@ Partial Public Class Form1
                         iconGraphics.DrawEllipse(pen, 6, 6, 36, 36)
                     End Using
 
-                    Using pen As New Pen(SystemColor.FromArgb(0, 90, 200), 2)
+                    Using pen As New Pen(Color.FromArgb(0, 90, 200), 2)
                         pen.DashPattern = {2, 1.5F}
                         ' Runs from the centre (24, 24) to the right edge at x = 42, one radius of
                         ' 18.
                         iconGraphics.DrawLine(pen, 24, 24, 42, 24)
                     End Using
 
-                    Using brush As New SolidBrush(SystemColor.FromArgb(0, 90, 200))
+                    Using brush As New SolidBrush(Color.FromArgb(0, 90, 200))
                         iconGraphics.FillEllipse(brush, 21, 21, 6, 6)
                     End Using
 
@@ -293,7 +291,7 @@ Partial Public Class Form1
                     iconGraphics.FillRectangle(Brushes.Black, 6, 18, 36, 12)
 
                 Case "signature"
-                    Using pen As New Pen(SystemColor.FromArgb(20, 40, 140), 3)
+                    Using pen As New Pen(Color.FromArgb(20, 40, 140), 3)
                         pen.LineJoin = Drawing2D.LineJoin.Round
                         pen.StartCap = Drawing2D.LineCap.Round
                         pen.EndCap = Drawing2D.LineCap.Round
@@ -305,14 +303,14 @@ Partial Public Class Form1
                     End Using
 
                 Case "measurecount"
-                    Using pen As New Pen(SystemColor.FromArgb(200, 40, 40), 2.5F)
+                    Using pen As New Pen(Color.FromArgb(200, 40, 40), 2.5F)
                         iconGraphics.DrawEllipse(pen, 5, 26, 16, 16)
                         iconGraphics.DrawEllipse(pen, 27, 26, 16, 16)
                         iconGraphics.DrawEllipse(pen, 16, 5, 16, 16)
                     End Using
 
                     Using font As New Font("Arial", 10, FontStyle.Bold, GraphicsUnit.Pixel)
-                        Using brush As New SolidBrush(SystemColor.FromArgb(200, 40, 40))
+                        Using brush As New SolidBrush(Color.FromArgb(200, 40, 40))
                             Dim format As New StringFormat()
                             format.Alignment = StringAlignment.Center
                             format.LineAlignment = StringAlignment.Center
@@ -336,7 +334,7 @@ Partial Public Class Form1
                         iconGraphics.DrawLine(pen, 7, 40, 33, 9)
                     End Using
 
-                    Using pen As New Pen(SystemColor.FromArgb(0, 90, 200), 2.5F)
+                    Using pen As New Pen(Color.FromArgb(0, 90, 200), 2.5F)
                         ' The bounding box is centred on the shared vertex (7, 40) with radius 22,
                         ' and the sweep from -50 to 0 degrees spans the two legs, since the upper
                         ' leg rises at atan(31/26), about 50 degrees.
@@ -346,11 +344,11 @@ Partial Public Class Form1
                 Case "measurearea"
                     Dim points As PointF() = {New PointF(7, 14), New PointF(34, 7), New PointF(42, 36), New PointF(14, 41)}
 
-                    Using brush As New SolidBrush(SystemColor.FromArgb(90, 0, 90, 200))
+                    Using brush As New SolidBrush(Color.FromArgb(90, 0, 90, 200))
                         iconGraphics.FillPolygon(brush, points)
                     End Using
 
-                    Using pen As New Pen(SystemColor.FromArgb(0, 90, 200), 3)
+                    Using pen As New Pen(Color.FromArgb(0, 90, 200), 3)
                         pen.LineJoin = Drawing2D.LineJoin.Round
                         iconGraphics.DrawPolygon(pen, points)
                     End Using
@@ -373,15 +371,15 @@ Partial Public Class Form1
                         iconGraphics.DrawRectangle(pen, 7, 21, 34, 8)
                     End Using
 
-                    Using pen As New Pen(SystemColor.FromArgb(200, 30, 30), 3)
+                    Using pen As New Pen(Color.FromArgb(200, 30, 30), 3)
                         iconGraphics.DrawLine(pen, 6, 38, 42, 38)
                     End Using
 
                 Case "sticky"
-                    PdfPageView.DrawStickyIcon(iconGraphics, New RectangleF(5, 5, 38, 38), SystemColor.FromArgb(255, 210, 0))
+                    PdfPageView.DrawStickyIcon(iconGraphics, New RectangleF(5, 5, 38, 38), Color.FromArgb(255, 210, 0))
 
                 Case "highlighter"
-                    Using brush As New SolidBrush(SystemColor.FromArgb(150, 255, 220, 0))
+                    Using brush As New SolidBrush(Color.FromArgb(150, 255, 220, 0))
                         iconGraphics.FillRectangle(brush, 3, 36, 42, 9)
                     End Using
 
@@ -398,7 +396,7 @@ Partial Public Class Form1
 
                     Dim tipPoints As PointF() = {New PointF(10, 22), New PointF(24, 36), New PointF(18, 40), New PointF(6, 28)}
 
-                    Using brush As New SolidBrush(SystemColor.FromArgb(255, 210, 0))
+                    Using brush As New SolidBrush(Color.FromArgb(255, 210, 0))
                         iconGraphics.FillPolygon(brush, tipPoints)
                     End Using
 
@@ -472,7 +470,7 @@ Partial Public Class Form1
         Dim preview As New Bitmap(width, height)
         Try
             Using previewGraphics As Graphics = Graphics.FromImage(preview)
-                previewGraphics.Clear(SystemColor.White)
+                previewGraphics.Clear(Color.White)
                 previewGraphics.InterpolationMode = Drawing2D.InterpolationMode.HighQualityBicubic
                 ' The file is read fully into memory first, so the signature file is not held open
                 ' while the preview is drawn. The stream must stay open while the image is in use,

@@ -1,5 +1,5 @@
 ''' <summary>
-''' Eén-actie-commando dat door <see cref="CommandHistory"/> wordt bewaard
+''' Eén-actie-commando dat door <see cref="UndoRedoManager"/> wordt bewaard
 ''' voor undo- en redo-ondersteuning.
 ''' </summary>
 Public Interface IEditorCommand

@@ -1,5 +1,4 @@
 Imports System.Runtime.InteropServices
-Imports TorteNix.RdPDFiumInterop
 Imports PDFiumCore
 Partial Public Class PdfPageView
     Inherits Control
