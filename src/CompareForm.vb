@@ -121,12 +121,12 @@ Partial Public Class CompareForm
         nudNewPage.Minimum = CDec(1)
         nudNewPage.Maximum = CDec(Math.Max(1, _newRenderer.PageCount))
         ' newPageIndex is zero-based. The value is clamped into 1..Maximum.
-        nudNewPage.Value = CDec(Math.Max(1D, Math.Min(nudNewPage.Maximum, CDec(newPageIndex + 1))))
+        nudNewPage.Value = Math.Max(1D, Math.Min(nudNewPage.Maximum, CDec(newPageIndex + 1)))
         nudNewPage.Width = nudWidth
         nudOldPage.Minimum = CDec(1)
         nudOldPage.Maximum = CDec(Math.Max(1, oldPageCount))
         ' Defaults to the same page number, clamped to the old document's page count.
-        nudOldPage.Value = CDec(Math.Max(1D, Math.Min(nudOldPage.Maximum, CDec(newPageIndex + 1))))   ' same page number by default
+        nudOldPage.Value = Math.Max(1D, Math.Min(nudOldPage.Maximum, CDec(newPageIndex + 1)))   ' same page number by default
         nudOldPage.Width = nudWidth
 
         ' Quality: how finely we compare the pages (higher = finer lines
@@ -303,7 +303,7 @@ Partial Public Class CompareForm
         ' The old page is scaled to the new page's pixel width, not its height. ToInk then
         ' stretches it to _width x _height, so pages with a different aspect ratio are compared
         ' with a vertical stretch or squash.
-        Dim ofactor As Single = CSng(_width / System.Math.Max(1.0F, osz.Width))
+        Dim ofactor As Single = _width / System.Math.Max(1.0F, osz.Width)
         Using b As Bitmap = _oldRenderer.RenderPage(oldIdx, ofactor)
             _oldInk = ToInk(b, _width, _height)
         End Using

@@ -74,7 +74,7 @@ Public Class DimensionObject
     Public Function OffsetForPoint(p As PointF) As Single
         Dim dir As PointF = Direction()
         ' perpendicular signed distance from the measured point line:
-        Return CSng((p.X - P1X) * (-dir.Y) + (p.Y - P1Y) * dir.X)
+        Return (p.X - P1X) * (-dir.Y) + (p.Y - P1Y) * dir.X
     End Function
 
     ' Distance value with a scale and display unit

@@ -274,12 +274,12 @@ Partial Public Class Form1
                          reader.GetPageSizeWithRotation(pageNumber))
             ' left, center and right across the text width.
             Dim left = box.Left + margin
-            Dim center = CSng((box.Left + box.Right) / 2)
+            Dim center = (box.Left + box.Right) / 2
             Dim right = box.Right - margin
             ' The baseline sits 0.8 x font size below the margin so the letters stay inside it.
             ' Font size 10 with a 10 mm margin gives Top - 36.35.
-            Dim headerY = CSng(box.Top - margin - fontSize * 0.8F)
-            Dim footerY = CSng(box.Bottom + margin)
+            Dim headerY = box.Top - margin - fontSize * 0.8F
+            Dim footerY = box.Bottom + margin
             ' A new line first, so the code starts at the beginning of a line.
             Dim canvas = stamper.GetOverContent(pageNumber)
             ' A marker starting with % is a PDF comment, so viewers ignore it. The trailing line

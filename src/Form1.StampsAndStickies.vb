@@ -222,8 +222,8 @@ Partial Public Class Form1
         ' centred on it, then clamped to stay on the page. Example: at zoom 2 a click at X 400 is
         ' page X 200; a stamp 150 wide gets X 125. If the page is narrower than the stamp, the
         ' inner Min goes negative and Max pins X to 0.
-        stamp.X = CSng(Math.Max(0, Math.Min(pageSize.Width - stamp.Width, (pagePoint.X / zoom) - (stamp.Width / 2))))
-        stamp.Y = CSng(Math.Max(0, Math.Min(pageSize.Height - stamp.Height, (pagePoint.Y / zoom) - (stamp.Height / 2))))
+        stamp.X = Math.Max(0, Math.Min(pageSize.Width - stamp.Width, (pagePoint.X / zoom) - (stamp.Width / 2)))
+        stamp.Y = Math.Max(0, Math.Min(pageSize.Height - stamp.Height, (pagePoint.Y / zoom) - (stamp.Height / 2)))
 
         ' The stamp is added here directly, and the redo step calls the same method again. The
         ' FindObject check in AddStampInternal keeps that second add from creating a duplicate.

@@ -122,7 +122,7 @@ Partial Public Class Form1
             ' Pixels per PDF point at 100%. Example: 96 DPI gives 96/72 ≈ 1.333 and 144 DPI gives
             ' 2.0. Below 96 DPI the 96 value is used.
             Using g = CreateGraphics()
-                Return CSng(Math.Max(96, g.DpiX) / 72)
+                Return Math.Max(96, g.DpiX) / 72
             End Using
         End Get
     End Property

@@ -24,9 +24,9 @@ Public Class NoteMetadata
     ''' Colours are packed Int32 ARGB. With a high alpha byte the value is negative, for example
     ''' &amp;HFF000000 = -16777216.
     ''' </summary>
-    Public Property BackgroundColor As Integer = CInt(&HFFFFFFB4)
-    Public Property ForeColor As Integer = CInt(&HFF000000)
-    Public Property BorderColor As Integer = CInt(&HFFB49600)
+    Public Property BackgroundColor As Integer = &HFFFFFFB4
+    Public Property ForeColor As Integer = &HFF000000
+    Public Property BorderColor As Integer = &HFFB49600
     ''' <summary>
     ''' Created with each note, so Arrow is non-null on a new instance.
     ''' </summary>
@@ -40,7 +40,7 @@ Public Class NoteArrowMetadata
     Public Property HeadLength As Single = 10F
     Public Property HeadWidth As Single = 5F
     Public Property LineWidth As Single = 2F
-    Public Property LineColor As Integer = CInt(&HFFFF0000)
+    Public Property LineColor As Integer = &HFFFF0000
     Public Property HeadStyle As Integer = 0
 End Class
 
@@ -52,7 +52,7 @@ Public Class LineMetadata
     Public Property EndX As Single
     Public Property EndY As Single
     Public Property LineWidth As Single = 2F
-    Public Property LineColor As Integer = CInt(&HFF000000)
+    Public Property LineColor As Integer = &HFF000000
 End Class
 
 Public Class FreeArrowMetadata
@@ -63,7 +63,7 @@ Public Class FreeArrowMetadata
     Public Property EndX As Single
     Public Property EndY As Single
     Public Property LineWidth As Single = 2F
-    Public Property LineColor As Integer = CInt(&HFF000000)
+    Public Property LineColor As Integer = &HFF000000
     Public Property HeadLength As Single = 12F
     Public Property HeadWidth As Single = 7F
     Public Property HeadStyle As Integer = 0
@@ -82,9 +82,9 @@ Public Class RectangleMetadata
     Public Property Width As Single
     Public Property Height As Single
     Public Property LineWidth As Single = 2F
-    Public Property LineColor As Integer = CInt(&HFF000000)
+    Public Property LineColor As Integer = &HFF000000
     Public Property FillEnabled As Boolean = False
-    Public Property FillColor As Integer = CInt(&HFFFFFFFF)
+    Public Property FillColor As Integer = &HFFFFFFFF
     Public Property FillOpacity As Integer = 100
     Public Property IsEllipse As Boolean = False
 End Class
@@ -99,12 +99,12 @@ Public Class TextMetadata
     Public Property Text As String = ""
     Public Property FontFamily As String = "Segoe UI"
     Public Property FontSize As Single = 12F
-    Public Property TextColor As Integer = CInt(&HFF000000)
+    Public Property TextColor As Integer = &HFF000000
     Public Property Bold As Boolean = False
     Public Property Italic As Boolean = False
     Public Property Underline As Boolean = False
     Public Property BorderEnabled As Boolean = False
-    Public Property BorderColor As Integer = CInt(&HFF000000)
+    Public Property BorderColor As Integer = &HFF000000
     Public Property BorderWidth As Single = 1.0F
     Public Property Rotation As Integer = 0
 End Class
@@ -131,7 +131,7 @@ Public Class InkMetadata
     ''' </summary>
     Public Property Strokes As New List(Of Single())
     Public Property LineWidth As Single = 2F
-    Public Property LineColor As Integer = CInt(&HFF000000)
+    Public Property LineColor As Integer = &HFF000000
     Public Property Opacity As Integer = 100
     Public Property IsHighlighter As Boolean = False
 End Class

@@ -43,7 +43,7 @@ Public Class ITextPdfExporter
         ' The reply box hangs from the top-left corner of the parent's /Rect. Min and max make
         ' this hold whichever corner order /Rect was written in. Example: /Rect [100 200 150
         ' 260] gives the reply box [100 240 120 260].
-        Dim annotArr As PdfArray = CType(CType(annotation, PdfDictionary).GetAsArray(PdfName.Rect), PdfArray)
+        Dim annotArr As PdfArray = CType(annotation, PdfDictionary).GetAsArray(PdfName.Rect)
         ' Without a usable /Rect, replyRect stays Nothing and no replies are exported, even
         ' when the comment has some.
         If Not annotArr Is Nothing AndAlso annotArr.Size >= 4 Then
@@ -1103,7 +1103,7 @@ Public Class ITextPdfExporter
                 stamper = New PdfStamper(reader, fs)
 
                 For pageNumber As Integer = 1 To reader.NumberOfPages
-                    Dim annotsArray = CType(reader.GetPageN(pageNumber).GetAsArray(PdfName.Annots), PdfArray)
+                    Dim annotsArray = reader.GetPageN(pageNumber).GetAsArray(PdfName.Annots)
                     If annotsArray Is Nothing Then Continue For
 
                     For index As Integer = 0 To annotsArray.Size - 1
@@ -1184,7 +1184,7 @@ Public Class ITextPdfExporter
                 stamper = New PdfStamper(reader, fs)
 
                 For pageNumber As Integer = 1 To reader.NumberOfPages
-                    Dim annotsArray As PdfArray = CType(reader.GetPageN(pageNumber).GetAsArray(PdfName.Annots), PdfArray)
+                    Dim annotsArray As PdfArray = reader.GetPageN(pageNumber).GetAsArray(PdfName.Annots)
                     If annotsArray Is Nothing Then Continue For
 
                     For index As Integer = 0 To annotsArray.Size - 1
@@ -1252,7 +1252,7 @@ Public Class ITextPdfExporter
                 stamper = New PdfStamper(reader, fs)
 
                 For pageNumber As Integer = 1 To reader.NumberOfPages
-                    Dim annotsArray As PdfArray = CType(reader.GetPageN(pageNumber).GetAsArray(PdfName.Annots), PdfArray)
+                    Dim annotsArray As PdfArray = reader.GetPageN(pageNumber).GetAsArray(PdfName.Annots)
                     If annotsArray Is Nothing Then Continue For
 
                     For index As Integer = 0 To annotsArray.Size - 1
@@ -2048,7 +2048,7 @@ Public Class ITextPdfExporter
             appearance.SetGState(gs)
         End If
         appearance.SetRgbColorStroke(ink.LineColor.R, ink.LineColor.G, ink.LineColor.B)
-        appearance.SetLineWidth(lineWidth) : appearance.SetLineCap(CInt(PdfContentByte.LINE_CAP_ROUND)) : appearance.SetLineJoin(CInt(PdfContentByte.LINE_JOIN_ROUND))
+        appearance.SetLineWidth(lineWidth) : appearance.SetLineCap(PdfContentByte.LINE_CAP_ROUND) : appearance.SetLineJoin(PdfContentByte.LINE_JOIN_ROUND)
         For Each s In pdfStrokes
             appearance.MoveTo(s(0).X, s(0).Y)
             If s.Count = 1 Then
@@ -2098,7 +2098,7 @@ Public Class ITextPdfExporter
         appearance.ConcatCtm(1.0F, 0.0F, 0.0F, 1.0F, -l, -b)
         appearance.SetRgbColorStroke(line.LineColor.R, line.LineColor.G, line.LineColor.B)
         appearance.SetLineWidth(lineWidth)
-        appearance.SetLineCap(CInt(PdfContentByte.LINE_CAP_ROUND))
+        appearance.SetLineCap(PdfContentByte.LINE_CAP_ROUND)
         appearance.MoveTo(sx, sy) : appearance.LineTo(ex, ey) : appearance.Stroke()
         appearance.RestoreState()
         annotation.SetAppearance(PdfName.N, appearance)
@@ -2146,7 +2146,7 @@ Public Class ITextPdfExporter
         appearance.ConcatCtm(1.0F, 0.0F, 0.0F, 1.0F, -l, -b)
         appearance.SetRgbColorStroke(arrow.LineColor.R, arrow.LineColor.G, arrow.LineColor.B)
         appearance.SetLineWidth(lineWidth)
-        appearance.SetLineCap(CInt(PdfContentByte.LINE_CAP_ROUND))
+        appearance.SetLineCap(PdfContentByte.LINE_CAP_ROUND)
         appearance.MoveTo(sx, sy) : appearance.LineTo(ex, ey) : appearance.Stroke()
         DrawArrowHead(appearance, sx, sy, ex, ey, arrow.HeadLength, arrow.HeadWidth, arrow.LineColor, arrow.HeadStyle)
         ' The start head uses the reversed direction, so its tip points at the start.

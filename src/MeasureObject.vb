@@ -407,7 +407,7 @@ Public Class MeasureObject
 
 			For i As Integer = 0 To Points.Count - 1
 				Dim p1 As PointF = Points(i)
-				Dim p2 As PointF = Points(CInt((i + 1) Mod Points.Count))
+				Dim p2 As PointF = Points((i + 1) Mod Points.Count)
 
 				' This is the shoelace sum, with the last vertex wrapping to the first. Abs makes
 				' the winding order irrelevant. Example: a unit square gives 1.
@@ -530,7 +530,7 @@ Public Class MeasureObject
 
 			For i As Integer = 0 To Points.Count - 1
 				Dim p1 As PointF = Points(i)
-				Dim p2 As PointF = Points(CInt((i + 1) Mod Points.Count))
+				Dim p2 As PointF = Points((i + 1) Mod Points.Count)
 				Dim cross As Double = CDbl(p1.X) * CDbl(p2.Y) - CDbl(p2.X) * CDbl(p1.Y)
 
 				area += cross

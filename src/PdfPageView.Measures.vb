@@ -135,7 +135,7 @@ Partial Public Class PdfPageView
         ' The arithmetic is done in Double to limit Single rounding on large page coordinates.
         Dim d As Double = Math.Sqrt((CDbl(p2.X) - CDbl(p1.X)) ^ 2 + (CDbl(p2.Y) - CDbl(p1.Y)) ^ 2)
 
-        center = New PointF(CSng((p1.X + p2.X) / 2), CSng((p1.Y + p2.Y) / 2))
+        center = New PointF((p1.X + p2.X) / 2, (p1.Y + p2.Y) / 2)
         r = CSng(d / 2)
 
         ' Points closer than 0.5 page units give no circle. Example: (0,0) and (6,8) give center

@@ -679,10 +679,10 @@ Partial Public Class PdfPageView
             If lineObject IsNot Nothing AndAlso lineObject.IsVisible Then
                 ' PDF Y grows upward and screen Y grows downward, so screen y = (page height − y)
                 ' × zoom. With height 792, y 700 and zoom 1.5, the point lands at 138.
-                Dim startScreenPoint = New PointF(CSng(lineObject.StartX * zoom),
-                                               CSng((_pageSizePdf.Height - lineObject.StartY) * zoom))
-                Dim endScreenPoint = New PointF(CSng(lineObject.EndX * zoom),
-                                             CSng((_pageSizePdf.Height - lineObject.EndY) * zoom))
+                Dim startScreenPoint = New PointF(lineObject.StartX * zoom,
+                                               (_pageSizePdf.Height - lineObject.StartY) * zoom)
+                Dim endScreenPoint = New PointF(lineObject.EndX * zoom,
+                                             (_pageSizePdf.Height - lineObject.EndY) * zoom)
 
                 Dim distance = DistancePointToSegment(New PointF(CSng(screenPoint.X), CSng(screenPoint.Y)), startScreenPoint, endScreenPoint)
                 If distance <= hitTolerancePixels Then
