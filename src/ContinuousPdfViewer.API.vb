@@ -673,7 +673,6 @@ Partial Public Class ContinuousPdfViewer
     End Sub
 
     Private Sub LayoutPages()
-        Dim ClientSize As Size = Me.ClientSize
         ' The scrollbar width is always subtracted, whether or not the bar is shown, so centring
         ' does not shift when it appears.
         Dim AvailableWidth As Integer = Math.Max(1, ClientSize.Width - SystemInformation.VerticalScrollBarWidth)

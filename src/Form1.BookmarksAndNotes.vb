@@ -95,16 +95,14 @@ Partial Public Class Form1
         menu.Items.Add(Localization.Pick("Add Bookmark Here", "Bladwijzer hier toevoegen"),
                        Nothing,
                        Sub(sender As Object, e As EventArgs)
-                           Dim check = pageIndex
-                           refreshTabs(Sub() navigationPanel.AddBookmarkForPage(check, targetTop))
+                           refreshTabs(Sub() navigationPanel.AddBookmarkForPage(pageIndex, targetTop))
                        End Sub)
         If navigationPanel.HasSelectedBookmark Then
             menu.Items.Add(Localization.Pick("Point Selected Bookmark Here",
                                              "Geselecteerde bladwijzer hierheen laten wijzen"),
                            Nothing,
                            Sub(sender As Object, e As EventArgs)
-                               Dim check = pageIndex
-                               refreshTabs(Sub() navigationPanel.MoveSelectedBookmark(check, targetTop))
+                               refreshTabs(Sub() navigationPanel.MoveSelectedBookmark(pageIndex, targetTop))
                            End Sub)
         End If
 

@@ -105,14 +105,12 @@ Partial Public Class Form1
         Dim _rotateEditorPage = editorManager.Document.GetPage(pageIndex)
         If _rotateEditorPage Is Nothing Then Return
 
-        Dim _rotatePageHeight As Single = oldPageHeight
-        Dim _rotatePageWidth As Single = oldPageWidth
         Dim _pageRotationDelta As Integer = If(clockwise, 90, 270)
 
         For Each obj In _rotateEditorPage.Objects
             If TypeOf obj Is NoteObject Then
                 Dim n As NoteObject = DirectCast(obj, NoteObject)
-                Dim newRect As RectangleF = PageGeometry.ClampToPage(PageGeometry.RotateTopLeftRect(n.X, n.Y, n.Width, n.Height, clockwise, oldPageWidth, oldPageHeight), _rotatePageHeight, _rotatePageWidth)
+                Dim newRect As RectangleF = PageGeometry.ClampToPage(PageGeometry.RotateTopLeftRect(n.X, n.Y, n.Width, n.Height, clockwise, oldPageWidth, oldPageHeight), oldPageHeight, oldPageWidth)
                 n.X = newRect.X
                 n.Y = newRect.Y
                 n.Width = newRect.Width
@@ -122,7 +120,7 @@ Partial Public Class Form1
                 n.Rotation = (n.Rotation + _pageRotationDelta) Mod 360
             ElseIf TypeOf obj Is TextObject Then  ' Text objects
                 Dim t As TextObject = DirectCast(obj, TextObject)
-                Dim newRect As RectangleF = PageGeometry.ClampToPage(PageGeometry.RotateTopLeftRect(t.X, t.Y, t.Width, t.Height, clockwise, oldPageWidth, oldPageHeight), _rotatePageHeight, _rotatePageWidth)
+                Dim newRect As RectangleF = PageGeometry.ClampToPage(PageGeometry.RotateTopLeftRect(t.X, t.Y, t.Width, t.Height, clockwise, oldPageWidth, oldPageHeight), oldPageHeight, oldPageWidth)
                 t.X = newRect.X
                 t.Y = newRect.Y
                 t.Width = newRect.Width
@@ -130,7 +128,7 @@ Partial Public Class Form1
                 t.Rotation = (t.Rotation + _pageRotationDelta) Mod 360
             ElseIf TypeOf obj Is ImageObject Then  ' Image objects
                 Dim i As ImageObject = DirectCast(obj, ImageObject)
-                Dim newRect As RectangleF = PageGeometry.ClampToPage(PageGeometry.RotateTopLeftRect(i.X, i.Y, i.Width, i.Height, clockwise, oldPageWidth, oldPageHeight), _rotatePageHeight, _rotatePageWidth)
+                Dim newRect As RectangleF = PageGeometry.ClampToPage(PageGeometry.RotateTopLeftRect(i.X, i.Y, i.Width, i.Height, clockwise, oldPageWidth, oldPageHeight), oldPageHeight, oldPageWidth)
                 i.X = newRect.X
                 i.Y = newRect.Y
                 i.Width = newRect.Width
@@ -138,14 +136,14 @@ Partial Public Class Form1
                 i.Rotation = (i.Rotation + _pageRotationDelta) Mod 360
             ElseIf TypeOf obj Is RectangleObject Then
                 Dim r As RectangleObject = DirectCast(obj, RectangleObject)
-                Dim newRect As RectangleF = PageGeometry.ClampToPage(PageGeometry.RotateBottomLeftRect(r.X, r.Y, r.Width, r.Height, clockwise, oldPageWidth, oldPageHeight), _rotatePageHeight, _rotatePageWidth)
+                Dim newRect As RectangleF = PageGeometry.ClampToPage(PageGeometry.RotateBottomLeftRect(r.X, r.Y, r.Width, r.Height, clockwise, oldPageWidth, oldPageHeight), oldPageHeight, oldPageWidth)
                 r.X = newRect.X
                 r.Y = newRect.Y
                 r.Width = newRect.Width
                 r.Height = newRect.Height
             ElseIf TypeOf obj Is ArrowObject Then
                 Dim arr As ArrowObject = DirectCast(obj, ArrowObject)
-                Dim newEnd As PointF = PageGeometry.ClampPointToPage(PageGeometry.RotateBottomLeftPoint(arr.EndX, arr.EndY, clockwise, oldPageWidth, oldPageHeight), _rotatePageHeight, _rotatePageWidth)
+                Dim newEnd As PointF = PageGeometry.ClampPointToPage(PageGeometry.RotateBottomLeftPoint(arr.EndX, arr.EndY, clockwise, oldPageWidth, oldPageHeight), oldPageHeight, oldPageWidth)
                 arr.EndX = newEnd.X
                 arr.EndY = newEnd.Y
             ElseIf TypeOf obj Is InkObject Then

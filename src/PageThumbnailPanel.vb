@@ -146,8 +146,7 @@ Public Class PageThumbnailPanel
             imgHeight = Math.Min(imgHeight, imgWidth * 2)
 
             Dim x As Integer = margin * 2
-            Dim totalW As Integer = imgWidth
-            _itemRects.Add(New Rectangle(x, y, totalW, imgHeight))
+            _itemRects.Add(New Rectangle(x, y, imgWidth, imgHeight))
 
             y += imgHeight + LabelHeight + margin
         Next

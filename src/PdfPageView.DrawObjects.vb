@@ -545,8 +545,7 @@ Partial Public Class PdfPageView
                 g.DrawRectangle(selectionPen, rectPx.X, rectPx.Y, rectPx.Width, rectPx.Height)
             End Using
 
-            Dim handleVisualSize As Single = GetHandleVisualSize()
-            Dim handleSize As Single = handleVisualSize
+            Dim handleSize As Single = GetHandleVisualSize()
             Dim half As Single = handleSize / 2.0F
             Dim cx As Single = rectPx.Left + rectPx.Width / 2.0F
             Dim cy As Single = rectPx.Top + rectPx.Height / 2.0F
