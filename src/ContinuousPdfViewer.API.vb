@@ -477,19 +477,18 @@ Partial Public Class ContinuousPdfViewer
                 If Prefetch.Width > 0 AndAlso Prefetch.Height > 0 Then
                     Dim CenterX As Double = Visible.X + Visible.Width / 2.0
                     Dim CenterPageY As Double = Visible.Y + Visible.Height / 2.0
-                    Const Tile As Integer = 512
                     ' Cells are 512 pixels. The -1 on Bottom and Right stops an edge that falls
                     ' exactly on a cell boundary from adding an extra row or column: a prefetch
                     ' area 0..1024 tall gives rows 0 and 1. PdfPageView.TileRect must use the same
                     ' cell size for its regions to match these indices.
-                    For ty As Integer = Prefetch.Top \ Tile To (Prefetch.Bottom - 1) \ Tile
-                        For tx As Integer = Prefetch.Left \ Tile To (Prefetch.Right - 1) \ Tile
+                    For ty As Integer = Prefetch.Top \ PdfPageView.TILE_SIZE To (Prefetch.Bottom - 1) \ PdfPageView.TILE_SIZE
+                        For tx As Integer = Prefetch.Left \ PdfPageView.TILE_SIZE To (Prefetch.Right - 1) \ PdfPageView.TILE_SIZE
                             If page.HasTile(tx, ty, _zoomFactor) Then Continue For
                             Dim TileRegion As Rectangle = PdfPageView.TileRect(tx, ty)
                             Dim IsVisible As Boolean = TileRegion.IntersectsWith(Visible)
                             If IsVisible Then VisibleTilesPending = True
-                            Dim DistX As Double = TileRegion.X + Tile / 2.0 - CenterX
-                            Dim DistY As Double = TileRegion.Y + Tile / 2.0 - CenterPageY
+                            Dim DistX As Double = TileRegion.X + PdfPageView.TILE_SIZE / 2.0 - CenterX
+                            Dim DistY As Double = TileRegion.Y + PdfPageView.TILE_SIZE / 2.0 - CenterPageY
                             ' Within one page, visible tiles come first, then the base image
                             ' (+0.1), then prefetch tiles (+0.2). The distance term, scaled by
                             ' 1e-9, only orders tiles by closeness to the view centre.

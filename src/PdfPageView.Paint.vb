@@ -260,8 +260,8 @@ Partial Public Class PdfPageView
             End If
             ' The parked coordinates are clamped so the window position stays bounded however far
             ' the page is scrolled away.
-            cx = Math.Max(-30000, Math.Min(PARK_LIMIT, cx))
-            cy = Math.Max(-30000, Math.Min(PARK_LIMIT, cy))
+            cx = Math.Max(-PARK_LIMIT, Math.Min(PARK_LIMIT, cx))
+            cy = Math.Max(-PARK_LIMIT, Math.Min(PARK_LIMIT, cy))
             clipRect = New Rectangle(cx, cy, 1, 1)
         End If
 
@@ -380,7 +380,7 @@ Partial Public Class PdfPageView
         Dim y = note.Y * zoomFactor
         Dim w = note.Width * zoomFactor
         Dim h = note.Height * zoomFactor
-        Dim handleSize As Single = Math.Max(6.0F, 8.0F * zoomFactor)
+        Dim handleSize As Single = Math.Max(6.0F, NOTE_RESIZE_HANDLE_SIZE * zoomFactor)
         Dim halfHandle = handleSize / 2
         Dim topLeft As RectangleF = New RectangleF(x - halfHandle, y - halfHandle, handleSize, handleSize)
         Dim topRight As RectangleF = New RectangleF(x + w - halfHandle, y - halfHandle, handleSize, handleSize)
@@ -416,7 +416,7 @@ Partial Public Class PdfPageView
         Dim h = selectedNote.Height * zoomFactor
         ' This geometry must match GetNoteResizeHandle, or the drawn handles and the hit areas
         ' drift apart.
-        Dim handleSize As Single = Math.Max(6.0F, 8.0F * zoomFactor)
+        Dim handleSize As Single = Math.Max(6.0F, NOTE_RESIZE_HANDLE_SIZE * zoomFactor)
         Dim halfHandle = handleSize / 2
 
         Dim [handles] As RectangleF() = New RectangleF() {

@@ -22,10 +22,10 @@ Partial Public Class PdfPageView
                        TextRenderer.MeasureText(_stickyTipBody, _stickyTipFont, New Size(STICKY_TIP_MAX_WIDTH, 0), fl))
         ' This adds 8 px padding on each side and uses a 140 px minimum width. A 100 px title with
         ' a 250 px body gives 266.
-        Dim w = Math.Max(140, Math.Max(tSize.Width, bSize.Width)) + 16
+        Dim w = Math.Max(140, Math.Max(tSize.Width, bSize.Width)) + 2 * STICKY_TIP_PADDING
         ' This must match DrawStickyTip: padding, title, an 8 px gap and body. A 15 px title with
         ' a 45 px body gives 15 + 53 + 16 = 84.
-        Dim h = tSize.Height + (If(bSize.Height > 0, bSize.Height + 8, 0)) + 16
+        Dim h = tSize.Height + (If(bSize.Height > 0, bSize.Height + 8, 0)) + 2 * STICKY_TIP_PADDING
         Return New Size(w, h)
     End Function
 
@@ -41,7 +41,7 @@ Partial Public Class PdfPageView
             g.DrawRectangle(p, tipBounds.X, tipBounds.Y, tipBounds.Width - 1, tipBounds.Height - 1)
         End Using
         Dim fl As TextFormatFlags = TextFormatFlags.WordBreak Or TextFormatFlags.NoPrefix
-        Dim content = New Rectangle(tipBounds.X + 8, tipBounds.Y + 8, tipBounds.Width - 16, tipBounds.Height - 16)
+        Dim content = New Rectangle(tipBounds.X + STICKY_TIP_PADDING, tipBounds.Y + STICKY_TIP_PADDING, tipBounds.Width - 2 * STICKY_TIP_PADDING, tipBounds.Height - 2 * STICKY_TIP_PADDING)
         ' The content width equals the measured text width (at least 140), so the title wraps as
         ' it did in MeasureStickyTip.
         Dim titleSize = TextRenderer.MeasureText(_stickyTipTitle, _stickyTipTitleFont, New Size(content.Width, 0), fl)
