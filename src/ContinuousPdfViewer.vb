@@ -105,7 +105,7 @@ Partial Public Class ContinuousPdfViewer
     Private _renderGeneration As Integer = 0
     Private _documentGeneration As Integer = 0
 
-    ' Hintergrund-Render-Worker (Phase 3): zeichnet Während des Scrollens
+    ' Hintergrund-Render-Worker: zeichnet Während des Scrollens
     ' nicht die PDF, sondern zeigt die vorhandenen Seiten-Bilder skaliert.
     ' Der Worker rendert außerhalb des UI-Threads und liefert Bitmaps per
     ' BeginInvoke an den UI-Thread zurück (Single-Thread-Zugriff auf Image/_tiles).
