@@ -99,6 +99,7 @@ Public Class PageThumbnailPanel
             If value = _activePage Then Return
             _activePage = value
             EnsureVisible(value)
+            _renderTimer.Start()
             Invalidate()
         End Set
     End Property
@@ -145,8 +146,7 @@ Public Class PageThumbnailPanel
             imgHeight = Math.Min(imgHeight, imgWidth * 2)
 
             Dim x As Integer = margin * 2
-            Dim totalW As Integer = imgWidth
-            _itemRects.Add(New Rectangle(x, y, totalW, imgHeight))
+            _itemRects.Add(New Rectangle(x, y, imgWidth, imgHeight))
 
             y += imgHeight + LabelHeight + margin
         Next
@@ -383,6 +383,7 @@ Public Class PageThumbnailPanel
                 AutoScrollPosition = New Point(0, -AutoScrollPosition.Y + 20)
             End If
 
+            _renderTimer.Start()
             _dropIndex = GetDropIndexAt(e.Location)
             Invalidate()
         End If

@@ -22,10 +22,10 @@ Partial Public Class PdfPageView
                        TextRenderer.MeasureText(_stickyTipBody, _stickyTipFont, New Size(STICKY_TIP_MAX_WIDTH, 0), fl))
         ' This adds 8 px padding on each side and uses a 140 px minimum width. A 100 px title with
         ' a 250 px body gives 266.
-        Dim w = Math.Max(140, Math.Max(tSize.Width, bSize.Width)) + 16
+        Dim w = Math.Max(140, Math.Max(tSize.Width, bSize.Width)) + 2 * STICKY_TIP_PADDING
         ' This must match DrawStickyTip: padding, title, an 8 px gap and body. A 15 px title with
         ' a 45 px body gives 15 + 53 + 16 = 84.
-        Dim h = tSize.Height + (If(bSize.Height > 0, bSize.Height + 8, 0)) + 16
+        Dim h = tSize.Height + (If(bSize.Height > 0, bSize.Height + 8, 0)) + 2 * STICKY_TIP_PADDING
         Return New Size(w, h)
     End Function
 
@@ -41,7 +41,7 @@ Partial Public Class PdfPageView
             g.DrawRectangle(p, tipBounds.X, tipBounds.Y, tipBounds.Width - 1, tipBounds.Height - 1)
         End Using
         Dim fl As TextFormatFlags = TextFormatFlags.WordBreak Or TextFormatFlags.NoPrefix
-        Dim content = New Rectangle(tipBounds.X + 8, tipBounds.Y + 8, tipBounds.Width - 16, tipBounds.Height - 16)
+        Dim content = New Rectangle(tipBounds.X + STICKY_TIP_PADDING, tipBounds.Y + STICKY_TIP_PADDING, tipBounds.Width - 2 * STICKY_TIP_PADDING, tipBounds.Height - 2 * STICKY_TIP_PADDING)
         ' The content width equals the measured text width (at least 140), so the title wraps as
         ' it did in MeasureStickyTip.
         Dim titleSize = TextRenderer.MeasureText(_stickyTipTitle, _stickyTipTitleFont, New Size(content.Width, 0), fl)
@@ -72,7 +72,7 @@ Partial Public Class PdfPageView
                 Dim info = StickyTooltipProvider(sticky)
                 If info IsNot Nothing AndAlso info.Length >= 2 Then
                     author = info(0)
-                    content = info(1)
+                    content = If(info(1), "")
                 End If
             Catch
             End Try
@@ -90,9 +90,9 @@ Partial Public Class PdfPageView
 
         Dim boundary As RectangleF = GetStickyScreenRect(sticky)
         ' A ToolTip does not show empty text, so a single space is passed. The position is
-        ' converted to control coordinates by removing the view offset, and PARK_LIMIT is the
+        ' converted to control coordinates by removing the view offset, and 30000 is the
         ' display duration in milliseconds.
-        _stickyTip.Show(" ", Me, CInt(boundary.Right) - _viewOffset.X + 6, CInt(boundary.Top) - _viewOffset.Y, PARK_LIMIT)
+        _stickyTip.Show(" ", Me, CInt(boundary.Right) - _viewOffset.X + 6, CInt(boundary.Top) - _viewOffset.Y, 30000)
     End Sub
 
     Private Sub HideStickyTip()
@@ -120,7 +120,10 @@ Partial Public Class PdfPageView
                                                                            If StickyDeleteRequested IsNot Nothing Then StickyDeleteRequested.Invoke(sticky)
                                                                        End Sub)
         ' This records the close time in Environment.TickCount milliseconds.
-        AddHandler menu.Closed, Sub() _ctxMenuClosedAt = Environment.TickCount
+        AddHandler menu.Closed, Sub()
+                                    _ctxMenuClosedAt = Environment.TickCount
+                                    BeginInvoke(New MethodInvoker(AddressOf menu.Dispose))
+                                End Sub
         menu.Show(Me, New Point(location.X - _viewOffset.X, location.Y - _viewOffset.Y))
     End Sub
 

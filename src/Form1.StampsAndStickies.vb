@@ -108,7 +108,7 @@ Partial Public Class Form1
         Dim storedColor As Integer
         ' The colour is stored as an ARGB integer in invariant culture. A missing or unparsable
         ' value leaves currentStampColor at its default.
-        If Integer.TryParse(AppSettings.GetString("StampColor", ""), storedColor) Then
+        If Integer.TryParse(AppSettings.GetString("StampColor", ""), Globalization.NumberStyles.Integer, Globalization.CultureInfo.InvariantCulture, storedColor) Then
             currentStampColor = Color.FromArgb(storedColor)
         End If
     End Sub
@@ -222,8 +222,8 @@ Partial Public Class Form1
         ' centred on it, then clamped to stay on the page. Example: at zoom 2 a click at X 400 is
         ' page X 200; a stamp 150 wide gets X 125. If the page is narrower than the stamp, the
         ' inner Min goes negative and Max pins X to 0.
-        stamp.X = CSng(Math.Max(0, Math.Min(pageSize.Width - stamp.Width, (pagePoint.X / zoom) - (stamp.Width / 2))))
-        stamp.Y = CSng(Math.Max(0, Math.Min(pageSize.Height - stamp.Height, (pagePoint.Y / zoom) - (stamp.Height / 2))))
+        stamp.X = Math.Max(0, Math.Min(pageSize.Width - stamp.Width, (pagePoint.X / zoom) - (stamp.Width / 2)))
+        stamp.Y = Math.Max(0, Math.Min(pageSize.Height - stamp.Height, (pagePoint.Y / zoom) - (stamp.Height / 2)))
 
         ' The stamp is added here directly, and the redo step calls the same method again. The
         ' FindObject check in AddStampInternal keeps that second add from creating a duplicate.

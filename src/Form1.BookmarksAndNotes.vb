@@ -95,16 +95,14 @@ Partial Public Class Form1
         menu.Items.Add(Localization.Pick("Add Bookmark Here", "Bladwijzer hier toevoegen"),
                        Nothing,
                        Sub(sender As Object, e As EventArgs)
-                           Dim check = pageIndex
-                           navigationPanel.AddBookmarkForPage(check, targetTop)
+                           refreshTabs(Sub() navigationPanel.AddBookmarkForPage(pageIndex, targetTop))
                        End Sub)
         If navigationPanel.HasSelectedBookmark Then
             menu.Items.Add(Localization.Pick("Point Selected Bookmark Here",
                                              "Geselecteerde bladwijzer hierheen laten wijzen"),
                            Nothing,
                            Sub(sender As Object, e As EventArgs)
-                               Dim check = pageIndex
-                               navigationPanel.MoveSelectedBookmark(check, targetTop)
+                               refreshTabs(Sub() navigationPanel.MoveSelectedBookmark(pageIndex, targetTop))
                            End Sub)
         End If
 
@@ -261,7 +259,7 @@ Partial Public Class Form1
             Dim descendants = WriteOutlineLevel(reader, writer, item.Children, refs(index), dict)
             If item.Children.Count > 0 Then
                 ' A negative count tells viewers the subtree starts closed
-                dict.Put(NameCount, New PdfNumber(If(item.IsOpen, descendants, -item.Children.Count)))
+                dict.Put(NameCount, New PdfNumber(If(item.IsOpen, descendants, -descendants)))
             End If
 
             writer.AddToBody(dict, refs(index))
@@ -796,6 +794,7 @@ Partial Public Class Form1
 
         AddHandler deleteItem.Click, AddressOf LineDeleteItem_Click
         menu.Items.Add(deleteItem)
+        AddHandler menu.Closed, AddressOf MainContextMenu_Closed
 
         menu.Show(screenLocation)
     End Sub
@@ -811,6 +810,7 @@ Partial Public Class Form1
 
         AddHandler deleteItem.Click, AddressOf FreeArrowDeleteItem_Click
         menu.Items.Add(deleteItem)
+        AddHandler menu.Closed, AddressOf MainContextMenu_Closed
 
         menu.Show(screenLocation)
     End Sub

@@ -105,14 +105,12 @@ Partial Public Class Form1
         Dim _rotateEditorPage = editorManager.Document.GetPage(pageIndex)
         If _rotateEditorPage Is Nothing Then Return
 
-        Dim _rotatePageHeight As Single = oldPageHeight
-        Dim _rotatePageWidth As Single = oldPageWidth
         Dim _pageRotationDelta As Integer = If(clockwise, 90, 270)
 
         For Each obj In _rotateEditorPage.Objects
             If TypeOf obj Is NoteObject Then
                 Dim n As NoteObject = DirectCast(obj, NoteObject)
-                Dim newRect As RectangleF = PageGeometry.ClampToPage(PageGeometry.RotateTopLeftRect(n.X, n.Y, n.Width, n.Height, clockwise, oldPageWidth, oldPageHeight), _rotatePageHeight, _rotatePageWidth)
+                Dim newRect As RectangleF = PageGeometry.ClampToPage(PageGeometry.RotateTopLeftRect(n.X, n.Y, n.Width, n.Height, clockwise, oldPageWidth, oldPageHeight), oldPageHeight, oldPageWidth)
                 n.X = newRect.X
                 n.Y = newRect.Y
                 n.Width = newRect.Width
@@ -122,7 +120,7 @@ Partial Public Class Form1
                 n.Rotation = (n.Rotation + _pageRotationDelta) Mod 360
             ElseIf TypeOf obj Is TextObject Then  ' Text objects
                 Dim t As TextObject = DirectCast(obj, TextObject)
-                Dim newRect As RectangleF = PageGeometry.ClampToPage(PageGeometry.RotateTopLeftRect(t.X, t.Y, t.Width, t.Height, clockwise, oldPageWidth, oldPageHeight), _rotatePageHeight, _rotatePageWidth)
+                Dim newRect As RectangleF = PageGeometry.ClampToPage(PageGeometry.RotateTopLeftRect(t.X, t.Y, t.Width, t.Height, clockwise, oldPageWidth, oldPageHeight), oldPageHeight, oldPageWidth)
                 t.X = newRect.X
                 t.Y = newRect.Y
                 t.Width = newRect.Width
@@ -130,7 +128,7 @@ Partial Public Class Form1
                 t.Rotation = (t.Rotation + _pageRotationDelta) Mod 360
             ElseIf TypeOf obj Is ImageObject Then  ' Image objects
                 Dim i As ImageObject = DirectCast(obj, ImageObject)
-                Dim newRect As RectangleF = PageGeometry.ClampToPage(PageGeometry.RotateTopLeftRect(i.X, i.Y, i.Width, i.Height, clockwise, oldPageWidth, oldPageHeight), _rotatePageHeight, _rotatePageWidth)
+                Dim newRect As RectangleF = PageGeometry.ClampToPage(PageGeometry.RotateTopLeftRect(i.X, i.Y, i.Width, i.Height, clockwise, oldPageWidth, oldPageHeight), oldPageHeight, oldPageWidth)
                 i.X = newRect.X
                 i.Y = newRect.Y
                 i.Width = newRect.Width
@@ -138,14 +136,14 @@ Partial Public Class Form1
                 i.Rotation = (i.Rotation + _pageRotationDelta) Mod 360
             ElseIf TypeOf obj Is RectangleObject Then
                 Dim r As RectangleObject = DirectCast(obj, RectangleObject)
-                Dim newRect As RectangleF = PageGeometry.ClampToPage(PageGeometry.RotateBottomLeftRect(r.X, r.Y, r.Width, r.Height, clockwise, oldPageWidth, oldPageHeight), _rotatePageHeight, _rotatePageWidth)
+                Dim newRect As RectangleF = PageGeometry.ClampToPage(PageGeometry.RotateBottomLeftRect(r.X, r.Y, r.Width, r.Height, clockwise, oldPageWidth, oldPageHeight), oldPageHeight, oldPageWidth)
                 r.X = newRect.X
                 r.Y = newRect.Y
                 r.Width = newRect.Width
                 r.Height = newRect.Height
             ElseIf TypeOf obj Is ArrowObject Then
                 Dim arr As ArrowObject = DirectCast(obj, ArrowObject)
-                Dim newEnd As PointF = PageGeometry.ClampPointToPage(PageGeometry.RotateBottomLeftPoint(arr.EndX, arr.EndY, clockwise, oldPageWidth, oldPageHeight), _rotatePageHeight, _rotatePageWidth)
+                Dim newEnd As PointF = PageGeometry.ClampPointToPage(PageGeometry.RotateBottomLeftPoint(arr.EndX, arr.EndY, clockwise, oldPageWidth, oldPageHeight), oldPageHeight, oldPageWidth)
                 arr.EndX = newEnd.X
                 arr.EndY = newEnd.Y
             ElseIf TypeOf obj Is InkObject Then
@@ -168,13 +166,13 @@ Partial Public Class Form1
                 line.EndX = newEnd.X
                 line.EndY = newEnd.Y
             ElseIf TypeOf obj Is FreeArrowObject Then
-                Dim line As FreeArrowObject = DirectCast(obj, FreeArrowObject)
-                Dim newStart As PointF = PageGeometry.RotateBottomLeftPoint(line.StartX, line.StartY, clockwise, oldPageWidth, oldPageHeight)
-                Dim newEnd As PointF = PageGeometry.RotateBottomLeftPoint(line.EndX, line.EndY, clockwise, oldPageWidth, oldPageHeight)
-                line.StartX = newStart.X
-                line.StartY = newStart.Y
-                line.EndX = newEnd.X
-                line.EndY = newEnd.Y
+                Dim freeArrow As FreeArrowObject = DirectCast(obj, FreeArrowObject)
+                Dim newStart As PointF = PageGeometry.RotateBottomLeftPoint(freeArrow.StartX, freeArrow.StartY, clockwise, oldPageWidth, oldPageHeight)
+                Dim newEnd As PointF = PageGeometry.RotateBottomLeftPoint(freeArrow.EndX, freeArrow.EndY, clockwise, oldPageWidth, oldPageHeight)
+                freeArrow.StartX = newStart.X
+                freeArrow.StartY = newStart.Y
+                freeArrow.EndX = newEnd.X
+                freeArrow.EndY = newEnd.Y
             Else
                 ' Every type without its own branch above goes through RotateNewerObject90.
                 Form1.RotateNewerObject90(obj, clockwise, oldPageWidth, oldPageHeight)
@@ -202,13 +200,16 @@ Partial Public Class Form1
 
         Dim _reader As iTextSharp.text.pdf.PdfReader = Nothing
         Dim _stamper As iTextSharp.text.pdf.PdfStamper = Nothing
+        Dim _oldPageWidth As Single = 0
+        Dim _oldPageHeight As Single = 0
+        Dim _objectsRotated As Boolean = False
 
         Try
             ' The old size must be read before the renderer is closed. Editor objects are rotated
             ' against the dimensions from before the turn.
             Dim oldPageSize = pdfRenderer.GetPageSize(pageIndex)
-            Dim _oldPageWidth As Single = oldPageSize.Width
-            Dim _oldPageHeight As Single = oldPageSize.Height
+            _oldPageWidth = oldPageSize.Width
+            _oldPageHeight = oldPageSize.Height
 
             Dim sourcePdf = GetActivePdfPath()
 
@@ -242,6 +243,7 @@ Partial Public Class Form1
                     _newRotation = (_existingRotation + 270) Mod 360
                     RotateEditorObjectsCounterClockwise90(pageIndex, _oldPageWidth, _oldPageHeight)
                 End If
+                _objectsRotated = True
 
                 ' Put replaces any /Rotate already on the page.
                 _pageDict.Put(iTextSharp.text.pdf.PdfName.Rotate, New iTextSharp.text.pdf.PdfNumber(_newRotation))
@@ -268,6 +270,7 @@ Partial Public Class Form1
             If pdfRenderer IsNot Nothing Then pdfRenderer.Close()
 
             SetWorkingPdf(_tempPath)
+            _objectsRotated = False
             ' Once the file is the working PDF, clearing the path keeps the failure path from
             ' deleting it.
             _tempPath = String.Empty
@@ -315,6 +318,18 @@ Partial Public Class Form1
                 If _reader IsNot Nothing Then _reader.Close()
             Catch
             End Try
+
+            ' The page keeps its old rotation, so the editor objects are turned back to match it.
+            If _objectsRotated Then
+                Try
+                    If clockwise Then
+                        RotateEditorObjectsCounterClockwise90(pageIndex, _oldPageHeight, _oldPageWidth)
+                    Else
+                        RotateEditorObjectsClockwise90(pageIndex, _oldPageHeight, _oldPageWidth)
+                    End If
+                Catch
+                End Try
+            End If
 
             If File.Exists(_tempPath) Then
                 Try
