@@ -28,9 +28,8 @@ Partial Public Class Form1
         ' If any label on the current page matches, only that page is cleared. Otherwise every
         ' page is. For example, with "Wall" once on the current page 3 and twice on page 5, only
         ' the page-3 label is cleared.
-        For Each cmt In measures.Where(If(check, predA, predB))
-            cmt.Description = ""
-
+        Dim matched = measures.Where(If(check, predA, predB)).ToList()
+        For Each cmt In matched
             Dim redoAction As DelegateCommand.ExecuteDelegate =
                 Sub()
                     RemoveMeasureInternal(cmt)
@@ -56,6 +55,10 @@ Partial Public Class Form1
                 Next
             End If
 
+            ' The descriptions are cleared only now, as the removal above matches on them.
+            For Each cmt In matched
+                cmt.Description = ""
+            Next
             undoRedoManager?.Push(New DelegateCommand(cmds))
         End If
 
@@ -110,9 +113,8 @@ Partial Public Class Form1
         Dim cmds As New List(Of DelegateCommand)
         ' Each matching markup gets its own undo/redo pair. They are grouped into one history
         ' entry, so one undo restores them all.
-        For Each cmt In texts.Where(If(check, predA, predB))
-            cmt.Comment = ""
-
+        Dim matched = texts.Where(If(check, predA, predB)).ToList()
+        For Each cmt In matched
             Dim redoAction As DelegateCommand.ExecuteDelegate =
                 Sub()
                     RemoveMarkupInternal(cmt)
@@ -136,6 +138,10 @@ Partial Public Class Form1
                     RemoveMarkupInternal(textMarkupObject)
                 Next
             End If
+            ' The comments are cleared only now, as the removal above matches on them.
+            For Each cmt In matched
+                cmt.Comment = ""
+            Next
             undoRedoManager?.Push(New DelegateCommand(cmds))
         End If
 

@@ -81,4 +81,27 @@ Public Class AnnotationToolTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub SimplifyingALabelTextRemovesTheMeasuresAndMarkupsThatCarryIt()
+        Dim form = MainWindowToolTests.OpenWindow()
+        Try
+            Dim manager = DirectCast(GetValue(form, "editorManager"), EditorDocumentManager)
+            Dim page = manager.Document.Pages(0)
+            Dim wall As New MeasureObject With {.PageIndex = 0, .Description = "Wall"}
+            Dim door As New MeasureObject With {.PageIndex = 0, .Description = "Door"}
+            Dim marked As New TextMarkupObject With {.PageIndex = 0, .Kind = "Highlight", .Comment = "Wall"}
+            page.Objects.AddRange(New EditorObject() {wall, door, marked})
+            Dim state = Activator.CreateInstance(GetType(Form1).GetNestedType("FilterState", Flags), manager.Document, 0)
+
+            Run(form, "SimplifyMeasures", state, page.Objects.OfType(Of MeasureObject)().ToList(), " wall")
+            Run(form, "SimplifyTexts", state, page.Objects.OfType(Of TextMarkupObject)().ToList(), "Wall ")
+            Assert.Same(door, page.Objects.Single())
+            form.tsbUndo.PerformClick()
+            form.tsbUndo.PerformClick()
+            Assert.Equal(3, page.Objects.Count)
+        Finally
+            form.Dispose()
+        End Try
+    End Sub
+
 End Class
